@@ -1,0 +1,55 @@
+Partial Class PresenceList
+    Inherits System.Windows.Forms.UserControl
+
+    Friend WithEvents Grid As System.Windows.Forms.DataGridView
+    Friend WithEvents Toolbar As System.Windows.Forms.ToolStrip
+    Friend WithEvents tsAdd As System.Windows.Forms.ToolStripButton
+    Friend WithEvents GroupByToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuGroupDept As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuGroupState As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SortByToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSortDept As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSortName As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSortState As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSortTel As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItem1 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents mnuGroupNone As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSortDirection As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSortUserState As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents pnlPeer As System.Windows.Forms.Panel
+    Friend WithEvents lblName As System.Windows.Forms.Label
+    Friend WithEvents lblCurrentTel As System.Windows.Forms.Label
+    Friend WithEvents lblContact As System.Windows.Forms.Label
+    Friend WithEvents tsActions As System.Windows.Forms.ToolStrip
+    Friend WithEvents lblBorder As System.Windows.Forms.Label
+    Friend WithEvents tsSendMsg As System.Windows.Forms.ToolStripButton
+    Friend WithEvents tsMakeCall As System.Windows.Forms.ToolStripButton
+    Friend WithEvents lblDept As System.Windows.Forms.Label
+    Friend WithEvents picDirection As System.Windows.Forms.Label
+    Friend WithEvents lblBorder2 As System.Windows.Forms.Label
+    Friend WithEvents picForward As System.Windows.Forms.Label
+    Friend WithEvents lblMessage As System.Windows.Forms.Label
+    Friend WithEvents lblForward As System.Windows.Forms.Label
+    Friend WithEvents tsTransfer As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripLabel1 As System.Windows.Forms.ToolStripLabel
+    Friend WithEvents mnuContext As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents mnuMakeCall As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuTransfer As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents pnlTransparent As FenviLor.ctlTransparent
+    Friend WithEvents mnuGroupDirection As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuGroupUserState As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents picVM As System.Windows.Forms.Label
+    Friend WithEvents tsRemove As System.Windows.Forms.ToolStripButton
+    Friend WithEvents ToolStripSeparator1 As System.Windows.Forms.ToolStripSeparator
+    Public WithEvents BottomToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents mnuSendSms As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents tsLabel As System.Windows.Forms.ToolStripLabel
+    Friend WithEvents tsSearch As System.Windows.Forms.ToolStripTextBox
+    Friend WithEvents btnDial As System.Windows.Forms.Button
+    Friend WithEvents mnuColumns As System.Windows.Forms.ContextMenuStrip
+    Public WithEvents tsView As System.Windows.Forms.ToolStripDropDownButton
+    Public WithEvents mnuView As System.Windows.Forms.ToolStripMenuItem
+    Public WithEvents mnuViewExts As System.Windows.Forms.ToolStripMenuItem
+    Public WithEvents mnuViewUsers As System.Windows.Forms.ToolStripMenuItem
+    Public WithEvents mnuViewCustom As System.Windows.Forms.ToolStripMenuItem
+End Class
