@@ -125,6 +125,7 @@ DoError:
 
         ' With no device the grid stays empty and no event handler is attached.
         If m_Device Is Nothing Then Exit Sub
+        m_LocalTel = Device.GetProperty("Data").Value("CurrentTel")
         AddHandler m_Device.DeviceEvent, AddressOf Device_DeviceEvent
         NavPage_TextChanged(Nothing, Nothing)
 

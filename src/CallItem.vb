@@ -24,6 +24,7 @@ Friend Class CallItem
 
       ' Cleared first so a failed lookup leaves Redraw and the timer doing nothing.
       Connection = Nothing
+      EntityName = UCase(sEntityType)
 
       Select Case UCase(sEntityType)
         Case "CONNECTION"
@@ -68,7 +69,7 @@ L0:
       If Me.InvokeRequired Then
         ' Entity events may arrive off the UI thread, so queue the call onto the thread that owns
         ' the labels and return.
-        Me.BeginInvoke(New Delegate_ItemUpdated(AddressOf Connection_Updated), New Object() {sEntityId, sChanges})
+        Me.BeginInvoke(New Delegate_ItemUpdated(AddressOf Connection_Updated), New Object() {sEntityId, Packet, sChanges})
         Exit Sub
       End If
 
@@ -91,8 +92,8 @@ L0:
         txtCaller.Text = Connection.Value("Call\CallerContact\Tel") & " " & Connection.Value("Call\CallerContact\Name")
         txtExtension.Text = Connection.Value("Contact\Tel")
       ElseIf EntityName = "CALL" Then
-        txtCalled.Text = Connection.Value("CalledContact\Tel") & " " & Connection.Value("CalledContact\Name")
-        txtCaller.Text = Connection.Value("CallerContact\Tel") & " " & Connection.Value("CallerContact\Name")
+        txtCalled.Text = Connection.Value("Call\CalledContact\Tel") & " " & Connection.Value("Call\CalledContact\Name")
+        txtCaller.Text = Connection.Value("Call\CallerContact\Tel") & " " & Connection.Value("Call\CallerContact\Name")
         txtExtension.Text = ""
       End If
 
@@ -103,8 +104,8 @@ L0:
       If DurationTotal = 0 Then DurationTotal = CInt(DateDiff(DateInterval.Second, _
                                                               CDate(Connection.Value("Start", Now)), _
                                                               Now))
-      ' Shows the duration at once instead of after the next tick; each call also adds one second.
-      Timer1_Tick(Nothing, Nothing)
+      ' Shows the duration at once instead of after the next tick.
+      txtDuration.Text = New TimeSpan(0, 0, DurationTotal).ToString()
 
       Exit Sub
 L0:

@@ -229,25 +229,22 @@ FuncFail:
         Dim lHead As Label
         Dim ForeColor As Color = Color.Black
 
-		' Only update and remove events go on. MessageReceived is raised for every update, before
-		' the thread and parent-form checks.
+		' Only update events go on; a removed message is not drawn. MessageReceived is raised for
+		' every update, before the thread check.
 		Select Case UCase(Packet.Value("Event"))
 			Case "MESSAGEUPDATE"
 				RaiseEvent MessageReceived(Packet.Id, Packet)
-			Case "MESSAGEREMOVE"
 			Case Else
 				Exit Sub
 		End Select
-        ' Without a parent form there is nothing to marshal to, so the packet is not shown.
-        If Me.ParentForm Is Nothing Then Exit Sub
 
         ' Ids are compared on their last 36 characters, so only this thread's packets are shown.
         If Microsoft.VisualBasic.Right(CStr(Packet.Value("ThreadMessageId")), 36) <> Microsoft.VisualBasic.Right(m_ThreadId, 36) Then Exit Sub
-        If Me.ParentForm.InvokeRequired Then
+        If Me.InvokeRequired Then
             If IsTrue(Packet.Value("Block")) Then
-                Me.ParentForm.Invoke(New Delegate_Device_DeviceEvent(AddressOf m_Device_DeviceEvent), New Object() {Packet})
+                Me.Invoke(New Delegate_Device_DeviceEvent(AddressOf m_Device_DeviceEvent), New Object() {Packet})
             Else
-                Me.ParentForm.BeginInvoke(New Delegate_Device_DeviceEvent(AddressOf m_Device_DeviceEvent), New Object() {Packet})
+                Me.BeginInvoke(New Delegate_Device_DeviceEvent(AddressOf m_Device_DeviceEvent), New Object() {Packet})
             End If
         Else
             dDate = CDate(Packet.Value("Sent", Now))

@@ -38,8 +38,9 @@ Public Class Contacts
         On Error GoTo Failed_Initialize
 
         If m_Reset Then
-            ' Setting the text raises NavPage_TextChanged, which re-enters Initialize with m_Reset
-            ' False.
+            ' Setting the text raises NavPage_TextChanged; with no mode set it reloads nothing, so
+            ' only this call searches, with the new filter.
+            m_Mode = 0
             NavPage.Text = 1
             m_Page = 1
         End If
@@ -90,6 +91,7 @@ Failed_Initialize:
 
         tsDial.Visible = True
         If m_Reset Then
+            m_Mode = 0
             NavPage.Text = 1
             m_Page = 1
         End If
@@ -423,7 +425,7 @@ Failed_NavPage_TextChanged:
             GoTo Not_Shown
         End If
 
-        If sDeviceId = m_Device.Id Then
+        If m_Device IsNot Nothing AndAlso sDeviceId = m_Device.Id Then
             xDevice = m_Device
         Else
             xDevice = AccountManagementGlobal.GetDevice(sDeviceId)
@@ -461,7 +463,7 @@ Failed_ShowAction:
 
         Select Case UCase(sender.name)
             Case "TSDIAL"
-                CType(m_Device, IDeviceTelephony).MakeCall(xRow.Value("DialTel"))
+                CType(FenviLor.gDevice, IDeviceTelephony).MakeCall(xRow.Value("Dial1"))
 
             Case "TSSHOWCONTACT"
                 ShowAction(xRow)
@@ -488,7 +490,7 @@ Failed_ts_Click:
         ' The menu item's text is the number it was created with in Grid_CellMouseClick.
         sNumber = sender.ToString
 
-        CType(m_Device, IDeviceTelephony).MakeCall(sNumber)
+        CType(FenviLor.gDevice, IDeviceTelephony).MakeCall(sNumber)
 
 Escaping:
 

@@ -1264,7 +1264,7 @@ StartProcedure:
                                 sExpr2 = Mid(sExpr2, 2)
                             End If
                             sExpr2 = DateSerial(Val(Mid(sExpr2, 1, 4)), Val(Mid(sExpr2, 6, 2)), Val(Mid(sExpr2, 9, 2)))
-                            sExpr2 = Day(CDate(sExpr2)) & " {{" & Choose(Month(CDate(sExpr2)), _
+                            sExpr2 = DateAndTime.Day(CDate(sExpr2)) & " {{" & Choose(Month(CDate(sExpr2)), _
                             "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", _
                             "Aug", "Sep", "Oct", "Nov", "Dec") & "}} " & Year(CDate(sExpr2))
 
@@ -1288,7 +1288,7 @@ StartProcedure:
                                 sExpr2 = Choose(Weekday(CDate(sExpr2), FirstDayOfWeek.Sunday), "{{Sunday}}", "{{Monday}}", "{{Tuesday}}", _
                                                     "{{Wednesday}}", "{{Thursday}}", "{{Friday}}", "{{Saturday}}")
                             Else
-                                sExpr2 = Day(CDate(sExpr2)) & " {{" & Choose(Month(CDate(sExpr2)), _
+                                sExpr2 = DateAndTime.Day(CDate(sExpr2)) & " {{" & Choose(Month(CDate(sExpr2)), _
                                 "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", _
                                 "Aug", "Sep", "Oct", "Nov", "Dec") & "}} " & Year(CDate(sExpr2))
                             End If

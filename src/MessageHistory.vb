@@ -70,9 +70,8 @@ PROC_ERR:
 		' the packet is ordered by date.
 		dTopDate = #1/1/1999#
 
-        ' These styles are rebuilt from the grid default on each redraw. Messages_Update also
-        ' applies StyleGroup, so Redraw must have run first. White and black selection colours
-        ' keep group and unread rows from showing a highlight.
+        ' These styles are rebuilt from the grid default on each redraw. White and black selection
+        ' colours keep group and unread rows from showing a highlight.
         StyleGroup = New DataGridViewCellStyle(grdDevice.DefaultCellStyle)
         StyleGroup.Font = New Font(StyleGroup.Font, FontStyle.Bold)
 		StyleGroup.SelectionBackColor = Color.White
@@ -86,8 +85,7 @@ PROC_ERR:
 
         grdDevice.Rows.Clear()
 
-		' m_TopDate holds the day of the topmost group. Messages_Update compares against it to
-		' decide whether a new group row is needed.
+		' m_TopDate holds the day of the topmost group.
 		m_TopDate = CType(Packet.Value("#1\Sent", "00:00:00"), Date).Date
         If Packet.Count = 0 Then
             Exit Sub
@@ -137,81 +135,6 @@ PROC_EXIT:
 
 PROC_ERR:
         DealError(Err.Description & "  @  MessageHistory.Redraw")
-        Resume Next
-
-    End Sub
-
-    ' --------------------------------------------------
-    ' Messages_Update: Adds a new message on top
-    ' --------------------------------------------------
-    Private Sub Messages_Update(ByVal sCategory As String, ByVal sEvent As String, ByVal xPacket As dbPacket)
-
-        On Error GoTo PROC_ERR
-
-        Dim sRowDate As String
-        Dim sRowText As String
-
-        Dim xValues As dbPacket
-
-        Dim xStyle As DataGridViewCellStyle
-        Dim dDate As Date
-
-        ' Only the first page is updated
-        If Val(NavPage.Text) <> 1 Then
-            Exit Sub
-        End If
-
-        If sEvent <> "ADD" Then
-            Exit Sub
-        End If
-
-        ' The grid may only be changed on the UI thread. The re-posted call repeats the checks
-        ' there.
-        If InvokeRequired Then
-            BeginInvoke(New Delegate_Event(AddressOf Messages_Update), sCategory, sEvent, xPacket)
-            Exit Sub
-        End If
-
-        xValues = xPacket.SubPacket("Values", False)
-        sRowText = ""
-        sRowDate = ""
-        If Not xValues.Valid() Then
-            Exit Sub
-        End If
-
-        xStyle = New DataGridViewCellStyle(grdDevice.DefaultCellStyle)
-		xStyle.ForeColor = Color.White
-
-		dDate = xValues.Value("Sent", "00:00:00")
-
-        ' Date
-        If m_TopDate <> dDate.Date Then
-
-            ' Clear if unknown
-            If m_TopDate = #1/1/1999# Then
-                grdDevice.Rows.Clear()
-            End If
-
-            grdDevice.Rows.Insert(0, My.Resources.TreeOpen, My.Resources.Blank1, NiceDateTime(dDate, True))
-            grdDevice.Rows(0).Height = RowHeightGroup
-            grdDevice.Rows(0).DefaultCellStyle = StyleGroup
-            grdDevice.Rows(0).Tag = New dbValues("Open=Y")
-            m_TopDate = dDate.Date
-
-		End If
-
-        grdDevice.Rows.Insert(1, Resources.GetPicture("message16"), "a", "b", "c")
-        grdDevice.Rows(1).Height = RowHeightLine
-        grdDevice.Rows(1).Tag = xValues
-
-		' The new row fades from white to black, driven from a pool thread.
-		ThreadPool.QueueUserWorkItem(AddressOf RowFadeIn, grdDevice.Rows(1))
-
-PROC_EXIT:
-        Exit Sub
-
-PROC_ERR:
-        DealError(Err.Description & "  @  MessageHistory.ConnectionsUpdate")
         Resume Next
 
     End Sub

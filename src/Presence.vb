@@ -111,9 +111,9 @@ L0:
         ' The entity type is matched case-insensitively; only DEVICE and USER are accepted.
         Select Case UCase(sEntityType)
             Case "DEVICE"
-                sIncludeFields = "Id,ShortName,Name,State,DirectionState,ContactState,UserState,Message"
+                sIncludeFields = "Id,ShortName,Name,State,DirectionState,ContactState,UserState,AbsenceText"
             Case "USER"
-                sIncludeFields = "Id,ShortName,Name,State,DirectionState,ContactState,UserState,Message"""
+                sIncludeFields = "Id,ShortName,Name,State,DirectionState,ContactState,UserState,AbsenceText"
             Case Else
                 'OK.. wrong entity type
                 Return False
@@ -173,7 +173,7 @@ L0:
         '--Invoked because this is called by a different thread.
         '--Must invoke, otherwise crash.
         If Me.InvokeRequired Then
-            BeginInvoke(New Delegate_ItemUpdated(AddressOf Device_Updated), sEntityId, sChanges)
+            BeginInvoke(New Delegate_ItemUpdated(AddressOf Device_Updated), sEntityId, Packet, sChanges)
             Exit Sub
         End If
 
@@ -296,10 +296,10 @@ L0:
         m_Device.Value("ShortName") = Packet.Value("ShortName", m_Device.Value("ShortName"))
         m_Device.Value("Name") = Packet.Value("Name", m_Device.Value("Name"))
         m_Device.Value("State") = Packet.Value("State", m_Device.Value("State"))
-        m_Device.Value("Direction") = Packet.Value("DirectionState", m_Device.Value("Direction"))
+        m_Device.Value("DirectionState") = Packet.Value("DirectionState", m_Device.Value("DirectionState"))
         m_Device.Value("UserState") = Packet.Value("UserState", m_Device.Value("UserState"))
-        m_Device.Value("Direction") = Packet.Value("DirectionState", m_Device.Value("Direction"))
-        m_Device.Value("Contact") = Packet.Value("ContactState", m_Device.Value("Contact"))
+        m_Device.Value("DirectionState") = Packet.Value("DirectionState", m_Device.Value("DirectionState"))
+        m_Device.Value("ContactState") = Packet.Value("ContactState", m_Device.Value("ContactState"))
         m_Device.Value("AbsenceText") = Packet.Value("AbsenceText", m_Device.Value("AbsenceText"))
 
         ' Keeps the name at least 30 px right of the short name's width. For example, a short name
@@ -469,6 +469,12 @@ L0:
         '---------------------------------------------------------------------------
         On Error GoTo L0
         '---------------------------------------------------------------------------
+
+        ' The timer ticks on a pool thread; the picture is changed on the UI thread.
+        If Me.InvokeRequired Then
+            BeginInvoke(New RingTimerClass.TickEventHandler(AddressOf RingTimer_Tick), Quarter)
+            Exit Sub
+        End If
 
         If m_State = "RINGING" Then
             Select Case Quarter

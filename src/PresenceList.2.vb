@@ -50,10 +50,12 @@ Partial Public Class PresenceList
 
         PresenceList_Disposed()
         m_Mode = ""
+        m_View = "CUSTOM"
 
         Me.mnuView.Visible = False
 
         m_Device = devCommon
+        m_DeviceT = gDevice
         Me.tsActions.Visible = False
         Me.lblBorder.Visible = False
         ' Example: with Height 400 and Grid.Top 30, the grid is 296 high and ends at 326. The peer
@@ -63,6 +65,14 @@ Partial Public Class PresenceList
 
         Me.tsAdd.Visible = True
         Me.tsRemove.Visible = True
+
+        ' The saved custom list is shown; its ids are cleared first so that AddPeer adds them.
+        Call LoadCustom()
+        Dim sId As String, sIds() As String = Split(m_CustomIds, ",")
+        m_CustomIds = ""
+        For Each sId In sIds
+            If Len(sId) Then AddPeer(sId)
+        Next
 
         Call InitVars()
 
@@ -84,6 +94,8 @@ done:
         If gSession Is Nothing Then Exit Sub
 
         PresenceList_Disposed()
+        m_DeviceT = gDevice
+        m_View = UCase(sEntityType)
 
         Me.tsActions.Visible = False
         Me.lblBorder.Visible = False
@@ -127,6 +139,7 @@ done:
 
         m_NoRescan = False
 
+        Call LoadCustom()
         Call InitVars()
 
         Exit Sub
@@ -244,11 +257,15 @@ done:
                 ' InStr returns a position, so any "Demo1" in the command line takes the peer path
                 ' just as a first-party device does.
                 If m_FirstParty Or InStr(Command(), "Demo1", CompareMethod.Text) Then
+                    ' AddPeer records every peer of the view in m_CustomIds; the saved custom list
+                    ' is put back afterwards so that SaveCustom keeps it.
+                    Dim sCustomIds As String = m_CustomIds
                     m_CustomIds = ""
                     mesg = m_Device.GetPeers(New dbFilter("PeerType", sView))
                     For Each SubMesg In mesg.SubPackets
                         Call AddPeer(SubMesg.Id)
                     Next
+                    m_CustomIds = sCustomIds
 
                 Else
                     Select Case m_View
@@ -340,6 +357,7 @@ done:
         If Me.Grid.RowCount > 0 Then Me.Grid.Rows(0).Selected = True
 
         mnuSendMsg.Visible = False
+        Me.tsAdd.Enabled = True
 
         RingTimer.AttachEvent(AddressOf RingTimer_Tick)
 

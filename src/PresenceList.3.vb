@@ -1,7 +1,6 @@
 Partial Public Class PresenceList
     Inherits System.Windows.Forms.UserControl
 
-    Delegate Sub Delegate_AddPeer(ByVal sPeerIds As String)
 
     Private Sub Devices_Updated(ByVal sEntityId As String, ByVal EntityOrPeer As UCClient.dbPacket, ByVal sChanges As String) Handles m_Devices.Updated, m_Peers.Updated
         On Error GoTo errHandler
@@ -93,10 +92,10 @@ errHandler:
             Exit Sub
         End If
 
-        ' The trailing comma in the check keeps the match to whole entries. The id is recorded
+        ' The commas on both sides in the check keep the match to whole entries. The id is recorded
         ' before the empty and hidden checks, so a hidden peer stays recorded and later adds of
         ' the same id are ignored.
-        If InStr(m_CustomIds, sId & ",") > 0 Then Exit Sub
+        If InStr("," & m_CustomIds, "," & sId & ",") > 0 Then Exit Sub
         m_CustomIds &= sId & ","
 
         Dim Row As New DataGridViewRow
@@ -164,6 +163,8 @@ errHandler:
         Dim Row As DataGridViewRow
         Dim Peer As UCClient.dbPacket
         Dim nCol As Integer
+        ' The timer ticks on a pool thread; the cells are changed on the UI thread.
+        If InvokeRequired Then BeginInvoke(New RingTimerClass.TickEventHandler(AddressOf RingTimer_Tick), Quarter) : Exit Sub
         For Each Row In Grid.Rows
             If Not Row.Tag Is Nothing Then
                 Peer = Nothing
@@ -214,7 +215,16 @@ errHandler:
     Friend Sub HandleAction(ByVal sAction As String, ByVal xValues As UCClient.dbPacket)
         On Error GoTo errHandler
 
+        ' The host asks for one of the list's own actions (the Tags that tsAction_Click takes, e.g.
+        ' "MakeCall" or "History"), on xValues when given, otherwise on the selected peer.
         If Len(sAction) > 0 Then
+            If xValues IsNot Nothing Then
+                Toolbar.Tag = xValues
+                m_ActionTel = xValues.Value("CurrentTel", xValues.Value("ShortName"))
+            End If
+            Dim oItem As New ToolStripButton
+            oItem.Tag = sAction
+            tsAction_Click(oItem, Nothing)
         End If
 
         Exit Sub
@@ -282,16 +292,16 @@ errHandler:
                     ' unchanged.
                     Select Case UCase(xPeer.Value("DirectionState"))
                         Case "O"
-                            Row.Cells(nCol).Value = Translate("Out", False, "", "")
+                            Row.Cells(nCol).Value = FenviLor.Translate("Out", False, "", "")
                         Case "I"
-                            Row.Cells(nCol).Value = Translate("In", False, "", "")
+                            Row.Cells(nCol).Value = FenviLor.Translate("In", False, "", "")
                         Case "N"
-                            Row.Cells(nCol).Value = Translate("Internal", False, "", "")
+                            Row.Cells(nCol).Value = FenviLor.Translate("Internal", False, "", "")
                         Case ""
                             Row.Cells(nCol).Value = ""
                     End Select
                 Case "STATE", "USERSTATE", "AGENTSTATE", "FORWARDSTATE", "DNDSTATE", "MESSAGESTATE"
-                    Row.Cells(nCol).Value = Translate(Proper(xPeer.Value(Col.DataPropertyName), False), False, "", "")
+                    Row.Cells(nCol).Value = FenviLor.Translate(Proper(xPeer.Value(Col.DataPropertyName), False), False, "", "")
                 Case "MESSAGE"
                     ' Falls back to AbsenceText when no message is set.
                     Row.Cells(nCol).Value = xPeer.Value(Col.DataPropertyName, xPeer.Value("AbsenceText"))
@@ -358,6 +368,8 @@ errHandler:
 
         Dim xPeer As UCClient.dbPacket = Grid.Rows(e.RowIndex).Tag
         Dim sConnID As String
+        ' A group header row (it has an Open value) has no number to call.
+        If xPeer.Value("Open", "@@@") <> "@@@" Then Exit Sub
 
         ' A connected or conferenced call takes priority and is transferred, then a ringing call
         ' is deflected, and only with no call is a new call made.
@@ -385,7 +397,8 @@ errHandler:
         On Error GoTo errHandler
 
         If e.Button = Windows.Forms.MouseButtons.Right Then
-            mnuColumns.Show(Grid, e.Location)
+            ' e.Location is relative to the header cell, so the cell's place in the grid is added.
+            mnuColumns.Show(Grid, New Point(Grid.GetCellDisplayRectangle(e.ColumnIndex, -1, True).Left + e.X, Grid.GetCellDisplayRectangle(e.ColumnIndex, -1, True).Top + e.Y))
         Else
             Select Case UCase(Grid.Columns(e.ColumnIndex).Name)
                 Case "COLDEPARTMENT" : mnuSort_Click(mnuSortDept, Nothing)

@@ -226,7 +226,7 @@ error_handler:
             row.Cells(2).Value = My.Resources.TreeOpen
             Dim dbP As New dbPacket("Row", "Open=Y")
             dbP.Value("Group", True) = sSubGroup
-            If sSubGroup = "ZZZZZZ" Then sSubGroup = gTranslate.Translate("(No department)")
+            If sSubGroup = "ZZZZZZ" Then sSubGroup = IIf(m_Group = "COLDEPARTMENT", gTranslate.Translate("(No department)"), "")
             row.Cells(Me.colName.Index).Value = sSubGroup
             row.Tag = dbP
             row.DefaultCellStyle = StyleGroup
@@ -275,9 +275,10 @@ error_handler:
         Resume Next
     End Sub
 
-    Private Sub PresenceList_Disposed()
+    Private Sub PresenceList_Disposed() Handles Me.Disposed
         On Error GoTo error_handler
         ' The entity and peer collections are disposed before the references are dropped.
+        RemoveHandler RingTimer.Tick, AddressOf RingTimer_Tick
         If Not m_Devices Is Nothing Then m_Devices.Dispose()
         If Not m_Peers Is Nothing Then m_Peers.Dispose()
         ClearGrid()
@@ -452,7 +453,7 @@ error_handler:
             ' The colour has to change before the text. Setting the text fires TextChanged, which
             ' treats LightGray as "no filter" rather than filtering on the placeholder.
             tsSearch.ForeColor = Color.LightGray
-            tsSearch.Text = Translate("(Enter search text or number to dial)", False, "", "")
+            tsSearch.Text = FenviLor.Translate("(Enter search text or number to dial)", False, "", "")
             btnDial.Visible = False
         End If
         Exit Sub

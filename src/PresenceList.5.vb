@@ -47,10 +47,10 @@ Partial Public Class PresenceList
         ' show nothing.
         If Len(StateForward) > 0 And UCase(StateForward) <> "OFF" Then
             picForward.Image = My.Resources.ForwardAll16
-            lblForward.Text = Translate(StateDirection.Value("ForwardState", "OFF"))
+            lblForward.Text = FenviLor.Translate(StateDirection.Value("ForwardState", "OFF"))
         ElseIf IsTrue(CType(StateDirection.Value("DndState", "OFF"), String)) Then
             picForward.Image = My.Resources.Dnd16
-            lblForward.Text = Translate("DND", False, "", "")
+            lblForward.Text = FenviLor.Translate("DND", False, "", "")
         Else
             picForward.Image = My.Resources.ForwardNone16
             lblForward.Text = ""
@@ -70,8 +70,8 @@ Partial Public Class PresenceList
         End If
         ' History, SendMsg and SendSms read the selected packet from here, not from the grid.
         Toolbar.Tag = StateDirection
-        If m_Device IsNot Nothing Then
-            RedrawActions(CType(m_Device, UCClient.Interfaces.IDevice).State, StateDirection)
+        If m_DeviceT IsNot Nothing Then
+            RedrawActions(CType(m_DeviceT, UCClient.Interfaces.IDevice).State, StateDirection)
         End If
 
         Exit Sub
@@ -95,22 +95,22 @@ eh:
         ' The selected peer ringing is tested before the local device ringing, so Pickup wins over
         ' Deflect when both hold.
         If sState = "RINGING" Then
-            tsMakeCall.Text = Translate("Pickup", False, "", "")
+            tsMakeCall.Text = FenviLor.Translate("Pickup", False, "", "")
             tsMakeCall.Tag = "Pickup"
             tsTransfer.Enabled = False
             If gSession IsNot Nothing Then
                 tsMakeCall.Enabled = (gSession.HasPolicy("Pickup"))
             End If
         ElseIf sLocalState = "RINGING" Then
-            tsMakeCall.Text = Translate("Deflect", False, "", "")
+            tsMakeCall.Text = FenviLor.Translate("Deflect", False, "", "")
             tsMakeCall.Tag = "Deflect"
             tsTransfer.Enabled = False
         ElseIf sLocalState = "HELD" Or sLocalState = "OFFHOOK" Then
-            tsMakeCall.Text = Translate("Consult", False, "", "")
+            tsMakeCall.Text = FenviLor.Translate("Consult", False, "", "")
             tsMakeCall.Tag = "Consult"
             tsTransfer.Enabled = True
         Else
-            tsMakeCall.Text = Translate("Make call", False, "", "")
+            tsMakeCall.Text = FenviLor.Translate("Make call", False, "", "")
             tsMakeCall.Tag = "MakeCall"
             tsTransfer.Enabled = False
         End If
@@ -273,7 +273,7 @@ eh:
         Dim oPacket As UCClient.dbPacket
 
         ' The connection check applies only when not first party, and it disables the button until
-        ' re-enabled elsewhere.
+        ' the list is initialised again (InitVars).
         If Not m_FirstParty Then
             If gSession IsNot Nothing Then
                 If Not gSession.Connected Then
@@ -402,8 +402,9 @@ eh:
 
             End If
             Grid.Rows.Remove(oRow)
-            ' Ids are kept as "id," entries: removing "a" from "a,b," leaves "b,".
-            m_CustomIds = Replace(m_CustomIds, oPeer.Id & ",", "")
+            ' Ids are kept as "id," entries: removing "a" from "a,b," leaves "b,". The leading comma
+            ' keeps "12" from matching inside "112,".
+            m_CustomIds = Mid(Replace("," & m_CustomIds, "," & oPeer.Id & ",", ","), 2)
         Next
 
         If Not m_NoRescan Then Rescan()

@@ -86,7 +86,7 @@ ErrHand:
         ' "LAST" restores the saved view, and falls back to EXTENSION if none was saved.
         If m_View = "LAST" Then m_View = CStr(dbP.Value("View", "EXTENSION"))
 
-        m_Sort = UCase(dbP.Value("Sort", ""))
+        m_Sort = UCase(dbP.Value("Sort", "COLCURRENTTEL"))
         m_Group = UCase(dbP.Value("Group", ""))
 
         ' The default "1" converts to CheckState.Checked.

@@ -125,13 +125,13 @@ Partial Class PresenceView
         '
         'PresenceView
         '
-        Me.colState.Text = "State"
-        Me.colDirectionState.Text = "Direction"
-        Me.colUserState.Text = "User state"
-        Me.colAgentState.Text = "Agent state"
-        Me.colDND.Text = "DND"
-        Me.colForward.Text = "Forward"
-        Me.colMessageState.Text = "Voice mail"
+        Me.colState.Tag = "State" : Me.colState.Text = "State"
+        Me.colDirectionState.Tag = "DirectionState" : Me.colDirectionState.Text = "Direction"
+        Me.colUserState.Tag = "UserState" : Me.colUserState.Text = "User state"
+        Me.colAgentState.Tag = "AgentState" : Me.colAgentState.Text = "Agent state"
+        Me.colDND.Tag = "DndState" : Me.colDND.Text = "DND"
+        Me.colForward.Tag = "ForwardState" : Me.colForward.Text = "Forward"
+        Me.colMessageState.Tag = "MessageState" : Me.colMessageState.Text = "Voice mail"
         Me.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.colTel, Me.colName, Me.colDepartment, Me.colState, Me.colDirectionState, Me.colUserState, Me.colAgentState, Me.colDND, Me.colForward, Me.colMessageState, Me.colLastChange})
         Me.mnuContext.ResumeLayout(False)
         Me.ResumeLayout(False)

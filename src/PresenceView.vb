@@ -146,6 +146,8 @@ Overrun:
         If UCase(sEntityType) = "CUSTOM" Then
             ' Add the peers one-at-a-time from the current PeerIds list
             xConfigValues = m_CustomIds.Split(","c)
+            ' AddPeer skips ids already listed, so the list is emptied before they are added again.
+            m_CustomIds = ""
             For Each sId As String In xConfigValues
                 If Len(sId) Then AddPeer(sId)
             Next
@@ -465,6 +467,8 @@ Overrun:
 
         If m_Devices IsNot Nothing Then m_Devices.Dispose()
         m_Devices = Nothing
+        ' Initialize attaches the ring timer again.
+        RemoveHandler RingTimer.Tick, AddressOf RingTimer_Tick
 
         ' Recreate the image lists
         If m_ImageList1.Images.Count = 0 OrElse m_ImageList1.Tag & "" = "CUSTOM" Then
@@ -633,6 +637,9 @@ Overrun:
         ' Redraw the forward state
         tsForward.Tag = "FORWARD"
         tsDND.Tag = "DND"
+        ' Availability sets the user's state and absence text on the server (USER rows only).
+        tsProfile.Tag = "PROFILE"
+        tsProfile.Visible = Not m_FirstParty And UCase(m_EntityType) = "USER"
         ' An active forward or DND hides both setters and offers only the matching cancel. In
         ' first-party mode, neither setters nor cancels are shown.
         If Len(xOther("ForwardState")) > 0 And UCase(xOther("ForwardState")) <> "OFF" Then
@@ -672,7 +679,8 @@ Overrun:
 
         If xOther Is Nothing Then Exit Sub
         If m_DeviceT Is Nothing Then Exit Sub
-        sTel = CStr(xOther("ShortName"))
+        ' The number RedrawActions chose: CurrentTel, or ShortName when there is none.
+        sTel = m_ActionTel
         Select Case UCase(sender.tag)
             Case "MAKECALL" : m_DeviceT.MakeCall(sTel)
             Case "PICKUP" : m_DeviceT.Pickup(sTel)
@@ -707,7 +715,7 @@ Overrun:
                 If xOther Is Nothing Then Exit Sub
                 RaiseEvent DoAction("Message(,Destination=" & xOther("Mobile") & ")", Nothing)
             Case "PROFILE"
-                Dim frmProfile As Object = Nothing
+                Dim frmProfile As Object = New FenviLor.frmProfile
                 Dim xReturn As dbResult = DirectCast(frmProfile.AttemptConfigure(xOther), dbResult)
                 If xReturn.Success Then
                     xCommand("UserState") = xReturn("UserState")
@@ -843,7 +851,8 @@ Overrun:
             End If
         End If
 
-        BackBrush.Dispose() : ForeBrush.Dispose() : shBrush.Dispose()
+        ' shBrush is a stock brush and is not disposed.
+        BackBrush.Dispose() : ForeBrush.Dispose()
         img1.Dispose() : img2.Dispose()
         Exit Sub
 

@@ -30,6 +30,8 @@ StartProc:
 		tsForwardDest.Text = QT("(Enter destination)")
 		picVM.Image = My.Resources.MailOn
 		ToolTip1.SetToolTip(picVM, QT("Message waiting"))
+		' A second Initialize attaches the tick only once.
+		RemoveHandler RingTimer.Tick, AddressOf Me.RingTimer_Tick
 		RingTimer.AttachEvent(New RingTimerClass.TickEventHandler(AddressOf Me.RingTimer_Tick))
 		Redraw()
 	End Sub
@@ -251,6 +253,11 @@ ErrorHandler:
 		DealError(Err.Description + "  @  SessionStatus.RingTimer_Tick")
 		Resume Next
 StartProc:
+		' The timer ticks on a pool thread; the picture is changed on the UI thread.
+		If Me.InvokeRequired Then
+			BeginInvoke(New RingTimerClass.TickEventHandler(AddressOf RingTimer_Tick), Quarter)
+			Exit Sub
+		End If
 		If m_State = "RINGING" Then
 			Select Case Quarter
 				Case 0

@@ -37,13 +37,13 @@ Public Class ctlCallPlayer
 
         sPath = IO.Path.Combine(sPath, sFile)
         If sPath.EndsWith(".vaw", StringComparison.CurrentCultureIgnoreCase) Then
-            If sLastFile <> "" AndAlso sLastFile <> sPath Then If IO.File.Exists(sLastFile) Then IO.File.Delete(sLastFile)
+            If sLastFile <> "" AndAlso sLastFile <> IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Recordings", sFile & ".wav") Then If IO.File.Exists(sLastFile) Then IO.File.Delete(sLastFile)
 
             Dim sVawPath As Object = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Recordings")
             If Not IsInsideFolder(CStr(sVawPath), IO.Path.Combine(CStr(sVawPath), sFile & ".wav")) Then
                 Return New dbResult("FAILURE", "NOTAVAILABLE", "File '" & sFile & "' is not a valid recording name")
             End If
-            If Not IO.File.Exists(IO.Path.Combine(sVawPath, sFile)) Then
+            If Not IO.File.Exists(IO.Path.Combine(sVawPath, sFile) & ".wav") Then
                 Dim result As Integer = vawDecrypt(sPath, IO.Path.Combine(sVawPath, sFile) & ".wav", dbpConnection.Value("Password", "passwordpasswordpasswordpassword"))
                 If result <> 0 Then
                     Return New dbResult("FAILURE", "UNDERLYING", "Decryption error: " & result)
@@ -194,7 +194,7 @@ ErrorHandler:
         InitializeComponent()
 
         Dim p As String
-        For Each p In System.IO.Directory.GetFiles(System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData), "*.wav")
+        For Each p In System.IO.Directory.GetFiles(System.IO.Directory.CreateDirectory(System.IO.Path.Combine(System.Environment.GetFolderPath(System.Environment.SpecialFolder.LocalApplicationData), "Recordings")).FullName, "*.wav")
             Try
                 System.IO.File.Delete(p)
             Catch

@@ -30,7 +30,7 @@ skiperrorhandler:
         AddHandler ctl.Resize, AddressOf ctl_Resize
 
         ' ctl must have a setValues method taking the packet; the call is bound at run time.
-        ctl.setValues(xConfig)
+        CObj(ctl).setValues(xConfig)
 
     End Sub
 

@@ -29,7 +29,7 @@ Partial Public Class frmCall
       txtHeld.Text = Duration(oPkt.Value("DurationHeld", Nothing))
       txtOther.Text = Duration(oPkt.Value("DurationOther", Nothing))
       txtRinging.Text = Duration(oPkt.Value("DurationRinging", Nothing))
-      txtStart.Text = Format(oPkt.Value("Start", Nothing), "G")
+      txtStart.Text = Format(CDate(oPkt.Value("Start", Nothing)), "G")
       txtTrunk.Text = oPkt.Value("Trunk", Nothing)
 
       picCalled.Image = EntityPicture("Contact", oPkt.Value("CalledContact\ClassType", Nothing), 0)
@@ -41,7 +41,7 @@ Partial Public Class frmCall
         ' Values must follow the grid's column order: picture, start, tel, name, direction,
         ' duration.
         Grid.Rows.Add(EntityPicture("Direction", oRow.Value("Direction", Nothing), 0),
-        Format(oRow.Value("Start", Nothing), "t"),
+        Format(CDate(oRow.Value("Start", Nothing)), "t"),
         oRow.Value("ContactTel", Nothing),
         oRow.Value("Contact\Name", Nothing),
         Direction(oRow.Value("Direction", Nothing), False),

@@ -60,6 +60,7 @@ errHandler:
         oFilter("CallHistory.Direction") = Me.cmbDirection.SelectedItem.id
         oFilter("CallHistory.Missed") = Me.cmbAnswered.SelectedItem.id
         oFilter("CallHistory.External") = Me.cmbExternal.SelectedItem.id
+        oFilter("Day") = Me.cmbDay.SelectedItem.id
 
         If Len(txtDur1.Text) > 0 Then
             oTemp = New dbPacket("Duration1")

@@ -159,7 +159,7 @@ Partial Public Class frmConfig
             pnlDevUC.Visible = True
             pnldevOther.Visible = False
         Else
-            Dim pc As dbPacket = m_Config.SubPacket(m_DevMode & "\Devices\MainDevice", True)
+            Dim pc As dbPacket = m_Config.SubPacket(m_Config.Value("Machine\DeviceMode", "MACHINE") & "\Devices\MainDevice", True)
 
             pnlDevUC.Visible = False
             pnldevOther.Visible = True
@@ -297,6 +297,7 @@ Err_:
                 sDir = Replace(sDir, "file:\", "", , , vbTextCompare)
 
                 coll = My.Computer.FileSystem.GetFiles(sDir, FileIO.SearchOption.SearchTopLevelOnly, "*.dll", "*.exe")
+                verGrid.Rows.Clear()
                 For Each f As String In coll
                     Dim ffi As dbPacket = Resources.FileVersionInfo(f)
                     ' Files without version information are left out of the grid.

@@ -90,9 +90,9 @@ Partial Public Class frmConfig
             m_Config.Value("User\Language", Nothing) = cmbLanguage.SelectedItem.Id
         End If
 
-        ' SelectedIndex + 2 picks the value: -1 -> "", 0 -> "", 1 -> "AERO", 2 -> "NONE"; an index
-        ' above 2 makes Choose return Nothing.
-        m_Config.Value("User\Interface\Branding", Nothing) = Choose(cmbBranding.SelectedIndex + 2, "", "", "AERO", "NONE")
+        ' SelectedIndex + 2 picks the value: -1 -> "", 0 -> "BRANDED", 1 -> "AERO", 2 -> "NONE"; an
+        ' index above 2 makes Choose return Nothing.
+        m_Config.Value("User\Interface\Branding", Nothing) = Choose(cmbBranding.SelectedIndex + 2, "", "BRANDED", "AERO", "NONE")
 
         ' Mode is written, and licences are checked below, only when the mode list has entries.
         If cmbMode.Items.Count > 0 Then
@@ -349,7 +349,7 @@ ErrorHandler:
             lApp = lForm.Controls(lForm.Controls.Count - 1)
 
             lData = Nothing
-            lData = lApp.GetValues
+            lData = CObj(lApp).GetValues
 
             For Each lOption In lData.SubPackets
                 lPacket.Append(lOption)

@@ -159,11 +159,11 @@ Partial Public Class frmConfig
     ''' </summary>
     Friend m_Apply As Boolean
     ''' <summary>
-    ''' The field is Nothing until a dictionary is assigned to it. On that dictionary, Add with an
+    ''' The dictionary is created with the form. Add with an
     ''' existing key throws ArgumentException, while assigning through the indexer replaces the
     ''' stored packet.
     ''' </summary>
-    Private cfgCrm As Dictionary(Of String, dbPacket)
+    Private cfgCrm As New Dictionary(Of String, dbPacket)
     ''' <summary>
     ''' UdpClient is not a Component, so the components container never disposes it. Its socket
     ''' stays bound until Close or Dispose is called on this instance.

@@ -6,15 +6,16 @@ Public Class frmPlayer
         oCall = gSession.GetCallData(sCallId)
         Dim sFile As String
 
-        ' Connections are played in packet order. Each one gets the call's Path and FilenameFormat
-        ' copied onto it, so the player receives everything in one packet.
+        ' The first connection with a recording is played (one player, one file). It gets the call's
+        ' Path and FilenameFormat copied onto it, so the player receives everything in one packet.
         With oCall.Packet.SubPacket("Call")
             For Each x As UCClient.dbPacket In .SubPacket("Connections").SubPackets()
                 sFile = x.Value("Filename")
-                If Len(sFile) >= 0 Then
+                If Len(sFile) > 0 Then
                     x.Value("Path") = .Value("Path")
                     x.Value("FilenameFormat") = .Value("FilenameFormat")
                     Me.PlayConnection(x)
+                    Exit For
                 End If
             Next
         End With

@@ -124,6 +124,7 @@ Error_Handler:
         m_Filter("PeerType") = sPeerType
 
         Init()
+        Grid.MultiSelect = m_Multiple
 
         ' With no Equipment branding text and a session that exists but is not connected, the
         ' dialog is never shown.

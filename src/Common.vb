@@ -1,0 +1,769 @@
+''' <summary>
+''' The program's globals and shared helpers, and its start (Sub Main): the local settings, the
+''' sign-in, the main device, the tray and the windows its actions open.
+''' </summary>
+Public Module Common
+
+  '--- globals
+
+  Public gSession As UCClient.Session
+  Public gDevice As UCClient.Interfaces.IDevice
+  Public gTranslate As UCClient.Translation
+  Public gTrayMenu As TrayMenu
+  Public gfrmDial As frmDial
+  Public RingTimer As RingTimerClass
+  ''' <summary>The local settings merged with the signed-in user's server profile.</summary>
+  Public xCombinedSettings As UCClient.dbPacket = New UCClient.dbPacket("Settings")
+  ''' <summary>The folder name under the user's application data.</summary>
+  Public gAppName As String = "FenviLor"
+  Public gAppDisplayName As String = "FenviLor"
+  ''' <summary>MACHINE or USER: where the device settings are kept.</summary>
+  Public gDeviceMode As String = "MACHINE"
+  Public gAccounts As New List(Of UCClient.Interfaces.IDevice)
+  Public gxAddins As UCClient.dbPacket
+  ''' <summary>"@@@" until the clipboard is first read.</summary>
+  Public gLastClipText As String = "@@@"
+  Public gLastDialWindow As IntPtr
+  Public ClipDialing As Boolean = False
+  Public gNoTransparency As Boolean = False
+  Public UCServer As String = ""
+  ''' <summary>The open chat threads, ",id,id,".</summary>
+  Public m_ActiveThreads As String = ","
+  Public devCommon As UCClient.Interfaces.IDevicePeers
+  Public AccountManagementGlobal As UCClient.AccountManagement
+
+  Private m_Settings As UCClient.dbPacket
+  Private m_ContactCache As New Dictionary(Of String, UCClient.dbPacket)
+  Private m_Host As Form
+  Private m_Windows As New Dictionary(Of String, Form)
+
+  '--- the start
+
+  <STAThread()>
+  Public Sub Main()
+    On Error GoTo eTrap
+    Application.EnableVisualStyles()
+    AddHandler Application.ThreadException, Sub(s, e) DealError(e.Exception.Message & "  @  " & e.Exception.TargetSite?.Name)
+
+    LoadSettings()
+    gAppDisplayName = GetSetting("Machine\ApplicationName", gAppName)
+
+    ' Sign in with the local settings; a failed sign-in opens the settings until it works.
+    gSession = New UCClient.Session
+    Do Until SignIn()
+      If Not Configure(gAppDisplayName & " - " & QT("Sign in failed")) Then Exit Sub
+    Loop
+    gTranslate = gSession.GetTranslation(My.Application.Info.ProductName)
+    CombineSettings()
+
+    ' The main device: the built-in one, or the device library the settings name.
+    gDeviceMode = UCase(xCombinedSettings.Value("Machine\DeviceMode", "MACHINE"))
+    Dim xDevice As UCClient.dbPacket = xCombinedSettings.SubPacket(gDeviceMode & "\Devices\MainDevice", True).Clone("Config")
+    Dim sDevice As String = xDevice.Value("ShortName", "devUC.Device")
+    xDevice.Value("Extension") = xDevice.Value("Device")
+    xDevice.Value("DropFolder") = xDevice.Value("DropFolder", System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), gAppName, "Drop"))
+    System.IO.Directory.CreateDirectory(xDevice.Value("DropFolder"))
+    Dim oDevice As Object
+    If UCase(sDevice) = "DEVUC.DEVICE" Then
+      oDevice = New UCClient.Device
+    Else
+      oDevice = CreateNetObjectFrom(System.IO.Path.Combine(Application.StartupPath, Left(sDevice, InStrRev(sDevice, ".") - 1) & ".dll"), sDevice)
+    End If
+    Dim xResult As UCClient.dbResult = oDevice.Initialize(xDevice)
+    If Not xResult.Success Then DealError(QT("The device did not start") & ": " & xResult.Reason & " " & xResult.ErrorText & "  @  Common.Main")
+    gDevice = oDevice
+    UCClient.AccountManagement.Register(gDevice)
+    gAccounts.Add(gDevice)
+    devCommon = gSession.CommonDevice
+    AccountManagementGlobal = New UCClient.AccountManagement("")
+    RingTimer = New RingTimerClass
+    LoadBranding()
+    gfrmDial = New frmDial
+    m_ActiveThreads = ","
+
+    ' The tray lives on a hidden form, so its actions are marshalled to this thread.
+    m_Host = New Form
+    m_Host.ShowInTaskbar = False
+    gTrayMenu = New TrayMenu
+    m_Host.Controls.Add(gTrayMenu)
+    Dim hHandle As IntPtr = m_Host.Handle
+    hHandle = gTrayMenu.Handle
+    AddHandler gTrayMenu.DoAction, AddressOf RunAction
+    ApplySettings()
+    Dim xMenu As UCClient.dbPacket = UCClient.UCDatabase.StringToPacket(System.IO.File.ReadAllText(System.IO.Path.Combine(Application.StartupPath, "Menu.xml")))
+    gTrayMenu.Initialize(gAppDisplayName, xMenu, gDevice)
+
+    Application.Run()
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.Main")
+    Resume Next
+  End Sub
+
+  Private Function SignIn() As Boolean
+    On Error GoTo eTrap
+    UCServer = GetSetting("Machine\Server", "127.0.0.1")
+    Dim sMode As String = GetSetting("Machine\UserMode", "SIMPLE")
+    Dim sUser As String = GetSetting("User\Username", "")
+    ' Windows sign-in (NT) uses the account the program runs under.
+    If Len(sUser) = 0 AndAlso UCase(sMode) = "NT" Then sUser = Environment.UserName
+    Return gSession.Connect(UCServer, sUser, GetSetting("User\Password", ""), sMode, DataFile())
+eTrap:
+    DealError(Err.Description & "  @  Common.SignIn")
+    Return False
+  End Function
+
+  ''' <summary>The server's data file: the setting Machine\DataFile, else the sample beside the
+  ''' program or in the repository's stubs folder.</summary>
+  Private Function DataFile() As String
+    Dim sFile As String = GetSetting("Machine\DataFile", "")
+    If Len(sFile) > 0 Then Return sFile
+    For Each sFile In New String() {System.IO.Path.Combine(Application.StartupPath, "SampleData.xml"),
+                                    System.IO.Path.Combine(Application.StartupPath, "..", "..", "..", "..", "stubs", "SampleData.xml")}
+      If System.IO.File.Exists(sFile) Then Return System.IO.Path.GetFullPath(sFile)
+    Next
+    Return ""
+  End Function
+
+  ''' <summary>The flags the tray, the previews and the dialing take from the settings.</summary>
+  Private Sub ApplySettings()
+    On Error GoTo eTrap
+    gNoTransparency = (UCase(xCombinedSettings.Value("User\Interface\Branding")) = "NONE")
+    ClipDialing = IsTrue(xCombinedSettings.Value("User\Dialing\ClipboardOn"))
+    gTrayMenu.PreviewCalls = IsTrue(xCombinedSettings.Value("User\Interface\Preview", "1"))
+    gTrayMenu.PreviewMessages = IsTrue(xCombinedSettings.Value("User\Interface\PreviewMessage", "1"))
+    gTrayMenu.SupportDtmf = TypeOf gDevice Is UCClient.Interfaces.IDeviceTelephony
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.ApplySettings")
+    Resume Next
+  End Sub
+
+  ''' <summary>Runs the settings dialog on the current settings and keeps what it returns.</summary>
+  Private Function Configure(ByVal sCaption As String) As Boolean
+    On Error GoTo eTrap
+    Dim f As New frmConfig
+    Dim xResult As UCClient.dbResult = f.AttemptConfigure(sCaption, xCombinedSettings.Clone(""))
+    If xResult Is Nothing OrElse Not xResult.Success Then Return False
+    m_Settings = xResult.Packet.Clone("Settings")
+    SaveSettings()
+    xCombinedSettings = m_Settings.Clone("")
+    If gTrayMenu IsNot Nothing Then ApplySettings()
+    Return True
+eTrap:
+    DealError(Err.Description & "  @  Common.Configure")
+    Return False
+  End Function
+
+  '--- the actions the tray and the windows raise
+
+  ''' <summary>Handles TrayMenu.DoAction and the windows' DoAction: each action of a ";" chain
+  ''' does what its name says.</summary>
+  Public Sub RunAction(ByVal sCommand As String, ByVal xValues As UCClient.dbPacket)
+    On Error GoTo eTrap
+    For Each sAction As String In Split(Replace(sCommand & "", "~~", ";"), ";")
+      Dim sName As String = UCase(Trim(Left(sAction, InStr(sAction & "(", "(") - 1)))
+      ' The first bare argument: "Dial(123)" gives "123", "setread(Message,Id=5)" gives "Message".
+      Dim sParam As String = Mid(sAction, InStr(sAction & "(", "(") + 1)
+      If Right(sParam, 1) = ")" Then sParam = Left(sParam, Len(sParam) - 1)
+      sParam = Left(sParam, InStr(sParam & ",", ",") - 1)
+      If InStr(sParam, "=") > 0 Then sParam = ""
+
+      Select Case sName
+        Case "DIAL"
+          Dim sDestination As String = GetParam(sAction, "Destination")
+          If Len(sDestination) = 0 Then sDestination = sParam
+          CType(gDevice, UCClient.Interfaces.IDeviceTelephony).MakeCall(sDestination)
+        Case "SHOWCALL"
+          ShowCall(sParam, Nothing)
+        Case "MESSAGE", "NEWMESSAGE"
+          OpenChat(sAction, xValues)
+        Case "SETREAD"
+          CType(gDevice, UCClient.Interfaces.IDeviceMessaging).SetRead(sParam, GetParam(sAction, "Id"), True)
+        Case "OTHERHISTORY"
+          Dim xFilter As New UCClient.dbFilter
+          If xValues IsNot Nothing Then
+            For Each xField As UCClient.dbPacket In xValues.SubPacket("Filter").SubPackets
+              xFilter.Add(xField.Name, xField.Value(""))
+            Next
+          End If
+          Dim cHistory As New CallHistory
+          ShowInWindow(cHistory, QT("Call history") & ": " & GetParam(sAction, "Name"), "", 600, 400)
+          cHistory.Initialize("CONNECTION", xFilter)
+        Case "SENDDIGITS"
+          Dim fDigits As New frmDigits
+          fDigits.Device = CType(gDevice, UCClient.Interfaces.IDeviceTelephony)
+          fDigits.ConnectionId = GetParam(sAction, "ConnectionId")
+          fDigits.Show()
+          fDigits.Activate()
+        Case "MULTIACTION"
+          Dim oDevice As Object = AccountManagementGlobal.GetDevice(GetParam(sAction, "DeviceId"))
+          If oDevice IsNot Nothing Then oDevice.DoAction("MultiAction", "", xValues)
+        Case "CLICK", "DOUBLECLICK"
+          OpenWindow("Presence")
+        Case "OPEN"
+          OpenWindow(sParam)
+        Case "SETTINGS"
+          Configure("")
+        Case "EXIT"
+          gTrayMenu.TrayIcon.Visible = False
+          Application.Exit()
+      End Select
+    Next
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.RunAction")
+    Resume Next
+  End Sub
+
+  ''' <summary>Opens (or brings back) the window a menu item names, each holding one control.</summary>
+  Private Sub OpenWindow(ByVal sName As String)
+    On Error GoTo eTrap
+    Dim f As Form = Nothing
+    If m_Windows.TryGetValue(UCase(sName), f) AndAlso Not f.IsDisposed Then
+      f.WindowState = FormWindowState.Normal
+      f.Activate()
+      Exit Sub
+    End If
+
+    Select Case UCase(sName)
+      Case "STATUS"
+        Dim c As New SessionStatus
+        ShowInWindow(c, QT("Status"), sName, 320, 120)
+        c.Initialize(CType(gDevice, UCClient.Interfaces.IDeviceTelephony))
+      Case "PRESENCE"
+        Dim c As New PresenceList
+        ShowInWindow(c, QT("Presence"), sName, 360, 520)
+        AddHandler c.DoAction, AddressOf RunAction
+        c.Initialize(CType(gDevice, UCClient.Interfaces.IDeviceTelephony), "USER")
+      Case "OPERATOR"
+        Dim c As New PresenceView
+        ShowInWindow(c, QT("Operator view"), sName, 640, 480)
+        AddHandler c.DoAction, AddressOf RunAction
+        c.Initialize(CType(devCommon, UCClient.Interfaces.IDevice), "USER", New UCClient.dbFilter, "OPERATOR")
+      Case "CONTACTS"
+        Dim c As New Contacts
+        ShowInWindow(c, QT("Contacts"), sName, 560, 420)
+        c.Initialize(New UCClient.dbFilter)
+      Case "CALLHISTORY"
+        Dim c As New CallHistory
+        ShowInWindow(c, QT("Call history"), sName, 600, 400)
+        c.Initialize(gDevice)
+      Case "MESSAGES"
+        Dim c As New MessageHistory
+        ShowInWindow(c, QT("Messages"), sName, 560, 420)
+        AddHandler c.DoAction, AddressOf RunAction
+        c.Initialize(gDevice)
+    End Select
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.OpenWindow")
+    Resume Next
+  End Sub
+
+  ''' <summary>Shows a control docked in a plain window; a named window is opened only once.</summary>
+  Private Function ShowInWindow(ByVal ctl As Control, ByVal sTitle As String, ByVal sName As String, ByVal nWidth As Integer, ByVal nHeight As Integer) As Form
+    Dim f As New Form
+    f.Text = sTitle
+    f.ClientSize = New Size(nWidth, nHeight)
+    f.StartPosition = FormStartPosition.CenterScreen
+    ctl.Dock = DockStyle.Fill
+    f.Controls.Add(ctl)
+    If Len(sName) > 0 Then m_Windows(UCase(sName)) = f
+    f.Show()
+    Return f
+  End Function
+
+  ''' <summary>Opens a chat: on a thread (ThreadMessageId=), to a destination (Destination=), on
+  ''' the message it is given, or a new one.</summary>
+  Private Sub OpenChat(ByVal sAction As String, ByVal xValues As UCClient.dbPacket)
+    On Error GoTo eTrap
+    Dim c As New Chat
+    Dim f As Form = ShowInWindow(c, QT("Message"), "", 420, 480)
+    AddHandler c.DoAction, AddressOf RunAction
+    AddHandler c.EscapePressed, AddressOf Chat_EscapePressed
+    Dim sThread As String = GetParam(sAction, "ThreadMessageId")
+    Dim sDestination As String = GetParam(sAction, "Destination")
+    If Len(sThread) > 0 Then
+      ' The thread's latest message seeds the chat (its sender becomes the destination).
+      If xValues Is Nothing OrElse xValues.Value("ThreadMessageId") <> sThread Then
+        xValues = New UCClient.dbPacket("Message", "ThreadMessageId=" & sThread)
+        Dim xResult As UCClient.dbResult = CType(gDevice, UCClient.Interfaces.IDeviceMessaging).GetMessages(New UCClient.dbFilter("ThreadMessageId", sThread), 100)
+        If xResult.Success Then
+          For Each xMessage As UCClient.dbPacket In xResult.Entities
+            xValues = xMessage
+          Next
+        End If
+      End If
+      c.Initialize(CType(gDevice, UCClient.Interfaces.IDeviceTelephony), xValues)
+    ElseIf Len(sDestination) > 0 Then
+      c.Initialize(CType(gDevice, UCClient.Interfaces.IDeviceTelephony), sDestination)
+    ElseIf xValues IsNot Nothing AndAlso xValues.Valid AndAlso Len(xValues.Value("ThreadMessageId")) > 0 Then
+      c.Initialize(CType(gDevice, UCClient.Interfaces.IDeviceTelephony), xValues)
+    Else
+      c.Initialize(CType(gDevice, UCClient.Interfaces.IDeviceTelephony))
+    End If
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.OpenChat")
+    Resume Next
+  End Sub
+
+  Private Sub Chat_EscapePressed(ByVal sender As Object, ByVal e As EventArgs)
+    Dim f As Form = CType(sender, Control).FindForm()
+    If f IsNot Nothing Then f.Close()
+  End Sub
+
+  '--- settings
+
+  Private Function SettingsFile() As String
+    Return System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), gAppName, "Settings.xml")
+  End Function
+
+  ''' <summary>The local machine and user settings: one XML file under ApplicationData\gAppName.</summary>
+  Private Sub LoadSettings()
+    On Error GoTo eTrap
+    If System.IO.File.Exists(SettingsFile()) Then m_Settings = UCClient.UCDatabase.StringToPacket(System.IO.File.ReadAllText(SettingsFile()))
+    If m_Settings Is Nothing OrElse Not m_Settings.Valid Then m_Settings = New UCClient.dbPacket("Settings")
+    xCombinedSettings = m_Settings.Clone("")
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.LoadSettings")
+    Resume Next
+  End Sub
+
+  Private Sub SaveSettings()
+    On Error GoTo eTrap
+    System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(SettingsFile()))
+    System.IO.File.WriteAllText(SettingsFile(), m_Settings.OuterXml)
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.SaveSettings")
+    Resume Next
+  End Sub
+
+  ''' <summary>xCombinedSettings: the local settings, with each part of the User settings that the
+  ''' signed-in user's server profile (USERPROFILE) holds taken from there.</summary>
+  Private Sub CombineSettings()
+    On Error GoTo eTrap
+    xCombinedSettings = m_Settings.Clone("")
+    If gSession.User Is Nothing Then Exit Sub
+    Dim xResult As UCClient.dbResult = gSession.dbGet("USERPROFILE", New UCClient.dbFilter("UserId=" & gSession.User.Id))
+    If xResult Is Nothing OrElse Not xResult.Success OrElse xResult.FirstEntity Is Nothing Then Exit Sub
+    For Each xPart As UCClient.dbPacket In xResult.FirstEntity.SubPacket("Settings").SubPackets
+      xCombinedSettings.SubPacket("User\" & xPart.Name, True) = xPart
+    Next
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.CombineSettings")
+    Resume Next
+  End Sub
+
+  ''' <summary>A local setting by path, e.g. "User\Hint\Mute" or "Machine\Server".</summary>
+  Public Function GetSetting(ByVal sPath As String, ByVal sDefault As String) As String
+    If m_Settings Is Nothing Then LoadSettings()
+    Return CStr(m_Settings.Value(sPath, sDefault))
+  End Function
+
+  Public Sub SaveSetting(ByVal sPath As String, ByVal sValue As String)
+    If m_Settings Is Nothing Then LoadSettings()
+    m_Settings.Value(sPath) = sValue
+    xCombinedSettings.Value(sPath) = sValue
+    SaveSettings()
+  End Sub
+
+  '--- errors and words
+
+  ''' <summary>Where every error handler of the program reports.</summary>
+  Public Sub DealError(ByVal sMessage As String)
+    Try
+      Console.Error.WriteLine(Format(Now, "yyyy-MM-dd HH:mm:ss") & "  " & sMessage)
+    Catch
+    End Try
+  End Sub
+
+  Public Function QT(ByVal sText As String, Optional ByVal bMenu As Boolean = False, Optional ByVal p1 As String = "", Optional ByVal p2 As String = "") As String
+    Return Translate(sText, bMenu, p1, p2)
+  End Function
+
+  ''' <summary>The user's words for a text; "&lt;1&gt;" and "&lt;2&gt;" become p1 and p2.</summary>
+  Public Function Translate(ByVal sText As String, Optional ByVal bMenu As Boolean = False, Optional ByVal p1 As String = "", Optional ByVal p2 As String = "") As String
+    If Len(sText) = 0 Then Return ""
+    Dim s As String = sText
+    If gTranslate IsNot Nothing Then s = gTranslate.Translate(sText, bMenu, p1, p2)
+    Return Replace(Replace(s, "<1>", p1 & ""), "<2>", p2 & "")
+  End Function
+
+  ''' <summary>Translates the captions of a control and everything in it (menus and column
+  ''' headers too); what the user types is left alone.</summary>
+  Public Sub Translate(ByVal ctl As Control)
+    On Error GoTo eTrap
+    If ctl Is Nothing Then Exit Sub
+    If Not (TypeOf ctl Is TextBoxBase OrElse TypeOf ctl Is ListControl OrElse TypeOf ctl Is UpDownBase) Then
+      ctl.Text = Translate(ctl.Text, InStr(ctl.Text, "&") > 0)
+    End If
+    If TypeOf ctl Is ToolStrip Then TranslateItems(CType(ctl, ToolStrip).Items)
+    If TypeOf ctl Is DataGridView Then
+      For Each col As DataGridViewColumn In CType(ctl, DataGridView).Columns
+        col.HeaderText = Translate(col.HeaderText)
+      Next
+    End If
+    For Each c As Control In ctl.Controls
+      Translate(c)
+    Next
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.Translate")
+    Resume Next
+  End Sub
+
+  Private Sub TranslateItems(ByVal cItems As ToolStripItemCollection)
+    For Each tsi As ToolStripItem In cItems
+      If Not TypeOf tsi Is ToolStripTextBox Then tsi.Text = Translate(tsi.Text, InStr(tsi.Text, "&") > 0)
+      tsi.ToolTipText = Translate(tsi.ToolTipText)
+      If TypeOf tsi Is ToolStripDropDownItem Then TranslateItems(CType(tsi, ToolStripDropDownItem).DropDownItems)
+    Next
+  End Sub
+
+  '--- values
+
+  ''' <summary>True for "1", "-1", "Y", "Yes", "T", "True", "On", any other non-zero number and
+  ''' True; False for everything else, "" and Nothing among them.</summary>
+  Public Function IsTrue(ByVal v As Object) As Boolean
+    If v Is Nothing OrElse TypeOf v Is DBNull Then Return False
+    If TypeOf v Is Boolean Then Return CBool(v)
+    Dim s As String = UCase(Trim(v.ToString()))
+    Select Case s
+      Case "Y", "YES", "T", "TRUE", "ON"
+        Return True
+    End Select
+    Return IsNumeric(s) AndAlso Val(s) <> 0
+  End Function
+
+  Public Function IsFalse(ByVal v As Object) As Boolean
+    Return Not IsTrue(v)
+  End Function
+
+  ''' <summary>Each word capitalised ("ONHOOK" gives "Onhook"); with bSentence only the first
+  ''' letter.</summary>
+  Public Function Proper(ByVal s As String, Optional ByVal bSentence As Boolean = False) As String
+    If Len(s) = 0 Then Return ""
+    If bSentence Then Return UCase(Left(s, 1)) & LCase(Mid(s, 2))
+    Return StrConv(s, VbStrConv.ProperCase)
+  End Function
+
+  ''' <summary>A time of day (TimeSpan) as short time; a date with bDate as "Today", "Yesterday" or
+  ''' the long date; any other date as short time today, else short date and time.</summary>
+  Public Function NiceDateTime(ByVal d As Object, Optional ByVal bDate As Boolean = False) As String
+    If d Is Nothing Then Return ""
+    If TypeOf d Is TimeSpan Then Return Date.Today.Add(CType(d, TimeSpan)).ToString("t")
+    If Not IsDate(d) Then Return d.ToString()
+    Dim dt As Date = CDate(d)
+    If bDate Then
+      If dt.Date = Date.Today Then Return QT("Today")
+      If dt.Date = Date.Today.AddDays(-1) Then Return QT("Yesterday")
+      Return dt.ToString("D")
+    End If
+    If dt.Date = Date.Today Then Return dt.ToString("t")
+    Return dt.ToString("g")
+  End Function
+
+  ''' <summary>The digits of s; with bStrict False also "+", "*" and "#".</summary>
+  Public Function DigitsOnly(ByVal s As String, Optional ByVal bStrict As Boolean = True) As String
+    Dim sb As New System.Text.StringBuilder
+    For Each ch As Char In s & ""
+      If Char.IsDigit(ch) OrElse (Not bStrict AndAlso InStr("+*#", ch) > 0) Then sb.Append(ch)
+    Next
+    Return sb.ToString()
+  End Function
+
+  Public Function GetGuid(Optional ByVal bBraces As Boolean = True) As String
+    Return Guid.NewGuid().ToString(If(bBraces, "B", "D"))
+  End Function
+
+  ''' <summary>The value of Name= in an action such as "Dial(Destination=123)" ("" if none).</summary>
+  Public Function GetParam(ByVal sCommand As String, ByVal sName As String) As String
+    Dim sArgs As String = Mid(sCommand & "", InStr(sCommand & "", "(") + 1)
+    If Right(sArgs, 1) = ")" Then sArgs = Left(sArgs, Len(sArgs) - 1)
+    For Each sArg As String In Split(sArgs, ",")
+      Dim iEq As Integer = InStr(sArg, "=")
+      If iEq > 0 AndAlso String.Equals(Trim(Left(sArg, iEq - 1)), sName, StringComparison.OrdinalIgnoreCase) Then Return Mid(sArg, iEq + 1)
+    Next
+    Return ""
+  End Function
+
+  Public Function GetDisplayName(ByVal xContact As UCClient.dbPacket) As String
+    If xContact Is Nothing Then Return ""
+    Dim s As String = xContact.Value("DisplayName")
+    If Len(s) = 0 Then s = Trim(xContact.Value("FirstName") & " " & xContact.Value("LastName"))
+    If Len(s) = 0 Then s = xContact.Value("Name")
+    If Len(s) = 0 Then s = xContact.Value("Company")
+    Return s
+  End Function
+
+  ''' <summary>A number fit to dial ("" if none): digits with a leading "+", spaces and "-()./"
+  ''' dropped, its digit count within User\Dialing\ValidMin..ValidMax and, when
+  ''' User\Dialing\ValidStart lists prefixes (comma-separated), starting with one of them.</summary>
+  Public Function DialValidTel(ByVal s As String) As String
+    Dim sTel As String = ""
+    s = Trim(s & "")
+    For i As Integer = 1 To Len(s)
+      Dim ch As String = Mid(s, i, 1)
+      If Char.IsDigit(CChar(ch)) OrElse (ch = "+" AndAlso Len(sTel) = 0) Then
+        sTel &= ch
+      ElseIf InStr(" -()./", ch) = 0 Then
+        Return ""
+      End If
+    Next
+    Dim nDigits As Integer = Len(DigitsOnly(sTel))
+    If nDigits < Val(xCombinedSettings.Value("User\Dialing\ValidMin", "3")) Then Return ""
+    If nDigits > Val(xCombinedSettings.Value("User\Dialing\ValidMax", "20")) Then Return ""
+    Dim sStart As String = xCombinedSettings.Value("User\Dialing\ValidStart")
+    If Len(sStart) = 0 Then Return sTel
+    For Each sPrefix As String In Split(sStart, ",")
+      If Len(Trim(sPrefix)) > 0 AndAlso sTel.StartsWith(Trim(sPrefix)) Then Return sTel
+    Next
+    Return ""
+  End Function
+
+  Public Function CheckOverlap(ByVal r1 As Rectangle, ByVal r2 As Rectangle) As Boolean
+    Return r1.IntersectsWith(r2)
+  End Function
+
+  '--- files
+
+  ''' <summary>The file name part of a path.</summary>
+  Public Function FileEnd(ByVal sPath As String) As String
+    sPath = sPath & ""
+    Return Mid(sPath, Math.Max(InStrRev(sPath, "\"), InStrRev(sPath, "/")) + 1)
+  End Function
+
+  Public Function Exist(ByVal sFile As String) As Boolean
+    Return System.IO.File.Exists(sFile) OrElse System.IO.Directory.Exists(sFile)
+  End Function
+
+  ''' <summary>Loads a class from a library file (a device or branding plug-in).</summary>
+  Public Function CreateNetObjectFrom(ByVal sAssemblyFile As String, ByVal sClassName As String) As Object
+    On Error GoTo eTrap
+    Return System.Reflection.Assembly.LoadFrom(sAssemblyFile).CreateInstance(sClassName, True)
+eTrap:
+    DealError(Err.Description & "  @  Common.CreateNetObjectFrom")
+    Return Nothing
+  End Function
+
+  ''' <summary>HTML templates of HtmlFile: files in the Html folder beside the program.</summary>
+  Public Function GetHtmlFile(ByVal sName As String) As String
+    On Error GoTo eTrap
+    If Not HtmlExist(sName) Then Return ""
+    Return System.IO.File.ReadAllText(System.IO.Path.Combine(Application.StartupPath, "Html", sName))
+eTrap:
+    DealError(Err.Description & "  @  Common.GetHtmlFile")
+    Return ""
+  End Function
+
+  Public Function HtmlExist(ByVal sName As String) As Boolean
+    Return Len(sName) > 0 AndAlso System.IO.File.Exists(System.IO.Path.Combine(Application.StartupPath, "Html", sName))
+  End Function
+
+  '--- pictures
+
+  ''' <summary>The picture of an entity in a state: a branded or built-in "Type-State" image if
+  ''' there is one, else the stock picture for that kind of state.</summary>
+  Public Function EntityPicture(ByVal sEntityType As String, ByVal sState As String, Optional ByVal nSize As Integer = 0) As Image
+    Dim sType As String = UCase(sEntityType & "")
+    Dim s As String = UCase(sState & "")
+    Dim sPicture As String
+    Dim oPicture As Image = Resources.GetPicture(Proper(sType) & "-" & Proper(s) & If(nSize = 32, "32", "16"))
+    If oPicture IsNot Nothing Then Return oPicture
+    Select Case sType
+      Case "DIRECTION"
+        Select Case s
+          Case "I", "IN", "INBOUND" : sPicture = "DirectionIn"
+          Case "O", "OUT", "OUTBOUND" : sPicture = "DirectionOut"
+          Case "N", "INT", "INTERNAL" : sPicture = "DirectionInt"
+          Case "M", "MISSED" : sPicture = "DirectionMissed"
+          Case Else : sPicture = ""
+        End Select
+      Case "FORWARD"
+        sPicture = If(IsTrue(s), "ForwardAll16", "ForwardNone16")
+      Case "DND"
+        sPicture = If(IsTrue(s), "Dnd16", "")
+      Case "USERSTATE", "PROFILE"
+        Select Case s
+          Case "BUSY", "MEETING" : sPicture = "Busy16"
+          Case "AWAY", "OUT OF OFFICE" : sPicture = "Away16"
+          Case "" : sPicture = ""
+          Case Else : sPicture = "Profile16"
+        End Select
+      Case "CONTACT"
+        sPicture = "Contact16"
+      Case Else
+        Select Case s
+          Case "ONHOOK", "IDLE", "AVAILABLE", "ONLINE" : sPicture = "CircleGreen16"
+          Case "OFFHOOK", "CONNECTED", "CONFERENCED", "DIALTONE", "DIALING", "BUSY" : sPicture = "CircleRed16"
+          Case "RINGING", "HELD", "HELDXFER", "ALERTING" : sPicture = "CircleYellow16"
+          Case "MISSING", "OFFLINE" : sPicture = "CircleTrans16"
+          Case Else : sPicture = "CircleGrey16"
+        End Select
+    End Select
+    oPicture = Resources.GetPicture(sPicture)
+    If oPicture Is Nothing Then oPicture = My.Resources.Blank1
+    Return oPicture
+  End Function
+
+  ''' <summary>The picture of a peer: its line state, unless it is idle and then the most telling
+  ''' of do-not-disturb, forwarding and availability.</summary>
+  Public Function PeerPicture(ByVal sType As String, ByVal sState As String, Optional ByVal sUserState As String = "", Optional ByVal sDirectionState As String = "", Optional ByVal sForwardState As String = "", Optional ByVal sDndState As String = "") As Image
+    Select Case UCase(sState & "")
+      Case "ONHOOK", "IDLE", "AVAILABLE", "ONLINE"
+        If IsTrue(sDndState) Then Return EntityPicture("Dnd", sDndState)
+        If IsTrue(sForwardState) Then Return EntityPicture("Forward", sForwardState)
+        Select Case UCase(sUserState & "")
+          Case "BUSY", "AWAY" : Return EntityPicture("UserState", sUserState)
+        End Select
+    End Select
+    Return EntityPicture(sType, sState)
+  End Function
+
+  '--- user, contacts and calls
+
+  ''' <summary>Sets the user's availability (and absence text) on every account device.</summary>
+  Public Sub SetUserState(ByVal sUserState As String, Optional ByVal sAbsenceText As String = "", Optional ByVal xExtra As Object = Nothing)
+    On Error GoTo eTrap
+    For Each oDevice As UCClient.Interfaces.IDevice In gAccounts
+      oDevice.SetProperty("UserState", UCase(sUserState))
+      oDevice.SetProperty("AbsenceText", sAbsenceText)
+    Next
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.SetUserState")
+    Resume Next
+  End Sub
+
+  ''' <summary>The contact last seen on a call with this number (Nothing if none).</summary>
+  Public Function ContactCacheGet(ByVal sTel As String) As UCClient.dbPacket
+    Dim xContact As UCClient.dbPacket = Nothing
+    SyncLock m_ContactCache
+      m_ContactCache.TryGetValue(DigitsOnly(sTel), xContact)
+    End SyncLock
+    Return xContact
+  End Function
+
+  Public Sub ContactCacheUpdate(ByVal xContact As UCClient.dbPacket)
+    If xContact Is Nothing OrElse Not xContact.Valid Then Exit Sub
+    Dim sTel As String = DigitsOnly(xContact.Value("Tel"))
+    If Len(sTel) = 0 Then Exit Sub
+    SyncLock m_ContactCache
+      m_ContactCache(sTel) = xContact.Clone("")
+    End SyncLock
+  End Sub
+
+  ''' <summary>Runs an action string through the tray's action router, with its Name=Value
+  ''' arguments as the values.</summary>
+  Public Sub DeviceAction(ByVal sAction As String)
+    On Error GoTo eTrap
+    Dim xValues As New UCClient.dbPacket("Values")
+    Dim sArgs As String = Mid(sAction & "", InStr(sAction & "", "(") + 1)
+    If Right(sArgs, 1) = ")" Then sArgs = Left(sArgs, Len(sArgs) - 1)
+    For Each sArg As String In Split(sArgs, ",")
+      If InStr(sArg, "=") > 1 Then xValues.Value(Trim(Left(sArg, InStr(sArg, "=") - 1))) = Mid(sArg, InStr(sArg, "=") + 1)
+    Next
+    gTrayMenu.RaiseAction(sAction, xValues)
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.DeviceAction")
+    Resume Next
+  End Sub
+
+  ''' <summary>Runs an event's program (xApp: Application, Parameters) with the call's values put
+  ''' in for each %path% of the parameters; no program opens the parameters as a web page.</summary>
+  Public Sub DoAppAction(ByVal sAppName As String, ByVal xApp As UCClient.dbPacket, ByVal xConnection As UCClient.dbPacket)
+    On Error GoTo eTrap
+    Dim sProgram As String = xApp.Value("Application")
+    Dim sParams As String = xApp.Value("Parameters") & ""
+    For Each m As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(sParams, "%([^%]+)%")
+      sParams = Replace(sParams, m.Value, If(xConnection Is Nothing, "", CStr(xConnection.Value(m.Groups(1).Value))))
+    Next
+    If Len(sProgram) = 0 Then
+      System.Diagnostics.Process.Start(sParams)
+    Else
+      System.Diagnostics.Process.Start(sProgram, sParams)
+    End If
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.DoAppAction " & sAppName)
+    Resume Next
+  End Sub
+
+  ''' <summary>Opens the details of a call.</summary>
+  Public Sub ShowCall(ByVal sParam As String, ByVal owner As Form)
+    On Error GoTo eTrap
+    Dim f As New frmCall
+    f.Id = sParam
+    If owner Is Nothing Then f.Show() Else f.Show(owner)
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.ShowCall")
+    Resume Next
+  End Sub
+
+  ''' <summary>Plays the recordings of a call.</summary>
+  Public Sub PlayRecording(ByVal sParam As String)
+    On Error GoTo eTrap
+    Dim f As New frmPlayer
+    f.PlayCall(sParam)
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.PlayRecording")
+    Resume Next
+  End Sub
+
+  ''' <summary>Lets the user pick peers: SUCCESS with an Entities packet, or FAILURE.</summary>
+  Public Function SelectPeers(ByVal sPeerType As String, ByVal Filter As UCClient.dbFilter, ByVal bAllowMultiple As Boolean) As UCClient.dbResult
+    Using f As New frmSelectPeers
+      Return f.AttemptSelect(sPeerType, Filter, bAllowMultiple)
+    End Using
+  End Function
+
+  ''' <summary>Plays a sound file, or the sound the settings give for that kind of sound.</summary>
+  Public Sub PlaySound(ByVal eType As SoundType, ByVal sFile As String)
+    On Error GoTo eTrap
+    If Len(sFile) = 0 Then sFile = xCombinedSettings.Value("User\Interface\" & If(eType = SoundType.Message, "MessageSound", "RingingSound"))
+    If Not System.IO.File.Exists(sFile) Then Exit Sub
+    Dim oPlayer As New System.Media.SoundPlayer(sFile)
+    oPlayer.Play()
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.PlaySound")
+    Resume Next
+  End Sub
+
+  ''' <summary>A known internet application (User\Recording\Applications, Type Internet) for the
+  ''' detected page's domain and page, or Nothing.</summary>
+  Public Function GetInternetKnown(ByVal xPacket As UCClient.dbPacket) As UCClient.dbPacket
+    For Each xApp As UCClient.dbPacket In xCombinedSettings.SubPacket("User\Recording\Applications").SubPackets
+      If UCase(xApp.Value("Type")) = "INTERNET" AndAlso String.Equals(xApp.Value("Application"), xPacket.Value("Domain"), StringComparison.OrdinalIgnoreCase) _
+         AndAlso String.Equals(xApp.Value("Form"), xPacket.Value("Page"), StringComparison.OrdinalIgnoreCase) Then Return xApp
+    Next
+    Return Nothing
+  End Function
+
+  '--- combo boxes
+
+  ''' <summary>Selects the item (an IdName or a packet) whose Id is vId; none matching selects none.</summary>
+  Public Sub SetComboId(ByVal cmb As ComboBox, ByVal vId As Object)
+    For i As Integer = 0 To cmb.Items.Count - 1
+      If String.Equals(CStr(cmb.Items(i).Id & ""), CStr(vId & ""), StringComparison.OrdinalIgnoreCase) Then
+        cmb.SelectedIndex = i
+        Exit Sub
+      End If
+    Next
+    cmb.SelectedIndex = -1
+  End Sub
+
+  Public Function GetComboId(ByVal cmb As ComboBox) As String
+    If cmb.SelectedItem Is Nothing Then Return ""
+    Return CStr(cmb.SelectedItem.Id & "")
+  End Function
+
+End Module
