@@ -525,6 +525,8 @@ DoError:
         ' gives 0 (black).
         iFade = 255 - (iFade * 2.55)
         Row.DefaultCellStyle.ForeColor = Color.FromArgb(iFade, iFade, iFade)
+        ' Mono does not repaint a row when its style changes, so each step asks for it.
+        Row.DataGridView.InvalidateRow(Row.Index)
 DoExit:
 
         Exit Sub

@@ -401,7 +401,6 @@ FuncFail:
 
 	Private Sub Chat_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
 		On Error GoTo FuncFail
-		Call MyBase.Dispose()
 		SyncLock m_ActiveThreads
 			' Replaces ",id," with "," so the list keeps its separators. For example, ",a,b,"
 			' without b becomes ",a,".

@@ -41,17 +41,22 @@ Public Module Common
 
   <STAThread()>
   Public Sub Main()
-    On Error GoTo eTrap
     Application.EnableVisualStyles()
     AddHandler Application.ThreadException, Sub(s, e) DealError(e.Exception.Message & "  @  " & e.Exception.TargetSite?.Name)
+    If Start() Then Application.Run()
+  End Sub
 
+  ''' <summary>Everything the start does before the message loop: settings, sign-in, device,
+  ''' tray. False when the sign-in was given up or the main device did not start.</summary>
+  Public Function Start() As Boolean
+    On Error GoTo eTrap
     LoadSettings()
     gAppDisplayName = GetSetting("Machine\ApplicationName", gAppName)
 
     ' Sign in with the local settings; a failed sign-in opens the settings until it works.
     gSession = New UCClient.Session
     Do Until SignIn()
-      If Not Configure(gAppDisplayName & " - " & QT("Sign in failed")) Then Exit Sub
+      If Not Configure(gAppDisplayName & " - " & QT("Sign in failed")) Then Return False
     Loop
     gTranslate = gSession.GetTranslation(My.Application.Info.ProductName)
     CombineSettings()
@@ -67,10 +72,11 @@ Public Module Common
     If UCase(sDevice) = "DEVUC.DEVICE" Then
       oDevice = New UCClient.Device
     Else
-      oDevice = CreateNetObjectFrom(System.IO.Path.Combine(Application.StartupPath, Left(sDevice, InStrRev(sDevice, ".") - 1) & ".dll"), sDevice)
+      oDevice = CreateNetObjectFrom(System.IO.Path.Combine(My.Application.Info.DirectoryPath, Left(sDevice, InStrRev(sDevice, ".") - 1) & ".dll"), sDevice)
     End If
     Dim xResult As UCClient.dbResult = oDevice.Initialize(xDevice)
-    If Not xResult.Success Then DealError(QT("The device did not start") & ": " & xResult.Reason & " " & xResult.ErrorText & "  @  Common.Main")
+    Dim bStarted As Boolean = xResult.Success
+    If Not bStarted Then DealError(QT("The device did not start") & ": " & xResult.Reason & " " & xResult.ErrorText & "  @  Common.Start")
     gDevice = oDevice
     UCClient.AccountManagement.Register(gDevice)
     gAccounts.Add(gDevice)
@@ -90,15 +96,13 @@ Public Module Common
     hHandle = gTrayMenu.Handle
     AddHandler gTrayMenu.DoAction, AddressOf RunAction
     ApplySettings()
-    Dim xMenu As UCClient.dbPacket = UCClient.UCDatabase.StringToPacket(System.IO.File.ReadAllText(System.IO.Path.Combine(Application.StartupPath, "Menu.xml")))
+    Dim xMenu As UCClient.dbPacket = UCClient.UCDatabase.StringToPacket(System.IO.File.ReadAllText(System.IO.Path.Combine(My.Application.Info.DirectoryPath, "Menu.xml")))
     gTrayMenu.Initialize(gAppDisplayName, xMenu, gDevice)
-
-    Application.Run()
-    Exit Sub
+    Return bStarted
 eTrap:
-    DealError(Err.Description & "  @  Common.Main")
+    DealError(Err.Description & "  @  Common.Start")
     Resume Next
-  End Sub
+  End Function
 
   Private Function SignIn() As Boolean
     On Error GoTo eTrap
@@ -118,8 +122,8 @@ eTrap:
   Private Function DataFile() As String
     Dim sFile As String = GetSetting("Machine\DataFile", "")
     If Len(sFile) > 0 Then Return sFile
-    For Each sFile In New String() {System.IO.Path.Combine(Application.StartupPath, "SampleData.xml"),
-                                    System.IO.Path.Combine(Application.StartupPath, "..", "..", "..", "..", "stubs", "SampleData.xml")}
+    For Each sFile In New String() {System.IO.Path.Combine(My.Application.Info.DirectoryPath, "SampleData.xml"),
+                                    System.IO.Path.Combine(My.Application.Info.DirectoryPath, "..", "..", "..", "..", "stubs", "SampleData.xml")}
       If System.IO.File.Exists(sFile) Then Return System.IO.Path.GetFullPath(sFile)
     Next
     Return ""
@@ -194,6 +198,7 @@ eTrap:
           Dim fDigits As New frmDigits
           fDigits.Device = CType(gDevice, UCClient.Interfaces.IDeviceTelephony)
           fDigits.ConnectionId = GetParam(sAction, "ConnectionId")
+          If Len(fDigits.ConnectionId) = 0 Then fDigits.ConnectionId = sParam
           fDigits.Show()
           fDigits.Activate()
         Case "MULTIACTION"
@@ -555,14 +560,14 @@ eTrap:
   Public Function GetHtmlFile(ByVal sName As String) As String
     On Error GoTo eTrap
     If Not HtmlExist(sName) Then Return ""
-    Return System.IO.File.ReadAllText(System.IO.Path.Combine(Application.StartupPath, "Html", sName))
+    Return System.IO.File.ReadAllText(System.IO.Path.Combine(My.Application.Info.DirectoryPath, "Html", sName))
 eTrap:
     DealError(Err.Description & "  @  Common.GetHtmlFile")
     Return ""
   End Function
 
   Public Function HtmlExist(ByVal sName As String) As Boolean
-    Return Len(sName) > 0 AndAlso System.IO.File.Exists(System.IO.Path.Combine(Application.StartupPath, "Html", sName))
+    Return Len(sName) > 0 AndAlso System.IO.File.Exists(System.IO.Path.Combine(My.Application.Info.DirectoryPath, "Html", sName))
   End Function
 
   '--- pictures

@@ -388,6 +388,9 @@ Failed_Nav_Click:
             NavPage.Text = 1
             Exit Sub
         End If
+        ' Mono raises TextChanged twice when the text is set in code, first with the old text:
+        ' that page is the one already shown.
+        If Val(NavPage.Text) = m_Page Then Exit Sub
         m_Page = Val(NavPage.Text)
         ' Stops Initialize from writing NavPage.Text back to 1, which would raise this handler
         ' again.

@@ -164,7 +164,7 @@ StartProcedure:
 
         Loop
 
-        If InStr(m_Contents, "[$Db ", vbTextCompare) = 0 Then
+        If InStr(m_Contents, "[$Db ", vbTextCompare) = 0 And InStr(m_Contents, "[$PageVars ", vbTextCompare) = 0 Then
             Exit Sub
         End If
 
@@ -277,7 +277,7 @@ StartProcedure:
 
             Select Case UCase(Left(sBlock, InStr(sBlock & " ", " ") - 1))
                 Case "[$FOR"
-                    sColumn = Trim(Mid(sBlock, 7, InStr(1, sBlock & " ", " ", vbTextCompare) - 2))
+                    sColumn = Trim(Mid(sBlock, 7, InStr(7, sBlock & " ", " ", vbTextCompare) - 7))
                     lRowIndex = InStr(lPos, sHtml, "[$next " & sColumn, vbTextCompare)
                     lRowIndex = InStr(lRowIndex, sHtml, "]", vbTextCompare)
                     If lRowIndex = 0 Then
@@ -1099,7 +1099,7 @@ StartProcedure:
 
             Case "COUNT"
 
-                ResolveFunction = m_Packet.SubPacket(sExpr5, False).SubPackets.Count
+                ResolveFunction = m_Packet.SubPacket(sExpr2, False).SubPackets.Count
 
             Case "MODIFYURL"
                 sExpr2 = ResolveExpression(sExpr2)
@@ -1529,6 +1529,24 @@ StartProcedure:
     Private Function Aggregate(ByVal sType As String, ByVal xNode As dbPacket, ByVal sNode As String) As Double
 
         On Error GoTo ErrorHandler
+
+        Dim xItem As dbPacket
+        Dim dValue As Double
+        Dim lCount As Integer
+
+        For Each xItem In xNode.SubPackets
+            dValue = Val(xItem.Value(sNode, Nothing) & "")
+            lCount = lCount + 1
+            Select Case sType
+                Case "AGGREGATEMAX"
+                    If lCount = 1 Or dValue > Aggregate Then Aggregate = dValue
+                Case "AGGREGATEMIN"
+                    If lCount = 1 Or dValue < Aggregate Then Aggregate = dValue
+                Case Else
+                    Aggregate = Aggregate + dValue
+            End Select
+        Next
+        If sType = "AGGREGATEAVE" And lCount > 0 Then Aggregate = Aggregate / lCount
 
         Exit Function
 

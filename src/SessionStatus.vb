@@ -122,8 +122,10 @@ StartProc:
 
 		' Only the non-first-party path redraws here.
 		If m_FirstParty Then
-			m_Device.SetProperty("UserState", m_Settings.Value("UserState"))
+			' The text is sent first: the device may report the change at once, and the Redraw
+			' that follows refills txtMessage from the device.
 			m_Device.SetProperty("AbsenceText", txtMessage.Text)
+			m_Device.SetProperty("UserState", m_Settings.Value("UserState"))
 		Else
 			SetUserState(CType(m_Settings.Value("UserState"), String), txtMessage.Text, Nothing)
 			Redraw()

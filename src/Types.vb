@@ -12,7 +12,6 @@ End Enum
 ' Which side a Presence tile keeps its picture on (Presence.Alignment).
 Public Enum Alignments
   LeftAligned
-  RightAligned
 End Enum
 
 ' The kind of sound PlaySound is asked to play.

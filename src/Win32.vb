@@ -50,7 +50,6 @@ Public Class Win32
   Public Const SWP_NOMOVE As Integer = &H2
   Public Const SWP_NOACTIVATE As Integer = &H10
   Public Shared ReadOnly HWND_TOPMOST As IntPtr = New IntPtr(-1)
-  Public Shared ReadOnly HWND_NOTOPMOST As IntPtr = New IntPtr(-2)
 
   ' The sound card's wave-out volume (low word left, high word right): full on both channels.
   Private Shared m_WaveVolume As Integer = -1
@@ -59,6 +58,8 @@ Public Class Win32
   ' Device contexts handed out, with the object selected into each.
   Private Shared m_DCs As New Dictionary(Of IntPtr, IntPtr)
   Private Shared m_NextDC As Integer = 1
+  ' Windows shown without activation, which never become the foreground window.
+  Private Shared m_NoActivate As New List(Of IntPtr)
 
   Private Shared Function FromHandle(ByVal hWnd As IntPtr) As Control
     If hWnd = IntPtr.Zero Then Return Nothing
@@ -72,6 +73,7 @@ Public Class Win32
     Dim ctl As Control = FromHandle(hWnd)
     If ctl Is Nothing Then Return False
     Dim bWasVisible As Boolean = ctl.Visible
+    If nCmdShow = SW_SHOWNOACTIVATE AndAlso Not m_NoActivate.Contains(hWnd) Then m_NoActivate.Add(hWnd)
     ctl.Visible = (nCmdShow <> SW_HIDE)
     Return bWasVisible
   End Function
@@ -79,10 +81,7 @@ Public Class Win32
   Public Shared Function SetWindowPos(ByVal hWnd As IntPtr, ByVal hWndInsertAfter As IntPtr, ByVal X As Integer, ByVal Y As Integer, ByVal cx As Integer, ByVal cy As Integer, ByVal uFlags As Integer) As Boolean
     Dim ctl As Control = FromHandle(hWnd)
     If ctl Is Nothing Then Return False
-    If TypeOf ctl Is Form Then
-      If hWndInsertAfter = HWND_TOPMOST Then CType(ctl, Form).TopMost = True
-      If hWndInsertAfter = HWND_NOTOPMOST Then CType(ctl, Form).TopMost = False
-    End If
+    If TypeOf ctl Is Form AndAlso hWndInsertAfter = HWND_TOPMOST Then CType(ctl, Form).TopMost = True
     If (uFlags And SWP_NOMOVE) = 0 Then ctl.Location = New System.Drawing.Point(X, Y)
     If (uFlags And SWP_NOSIZE) = 0 Then ctl.Size = New System.Drawing.Size(cx, cy)
     Return True
@@ -131,7 +130,14 @@ Public Class Win32
   End Function
 
   Public Shared Function GetForegroundWindow() As IntPtr
+    ' The active form; with no window manager to activate forms (none is active), the form
+    ' opened last among the visible ones, leaving out those shown without activation.
     Dim f As Form = Form.ActiveForm
+    If f Is Nothing Then
+      For Each fOpen As Form In Application.OpenForms
+        If fOpen.Visible AndAlso Not m_NoActivate.Contains(fOpen.Handle) Then f = fOpen
+      Next
+    End If
     If f Is Nothing Then Return IntPtr.Zero
     Return f.Handle
   End Function

@@ -290,7 +290,10 @@ Partial Class frmConfig
         Me.logGrid = Grid("logGrid", pnlLog, 12, 150, 448, 222, DataGridViewImageColumn2, Column7, DataGridViewTextBoxColumn5, DataGridViewTextBoxColumn6)
         Me.logCopy = Btn("logCopy", pnlLog, "&Copy", 12, 380)
 
+        ' The rule grids follow their check boxes (setDialApp, setRecMute), which start unchecked.
         ' Edit, delete and export need a selected row; the grids' SelectionChanged keep them in step
+        grdDialing.Enabled = False
+        grdRecording.Enabled = False
         For Each b As Button In New Button() {setDialAppEdit, setDialAppDelete, setDialAppExport, setEventEdit, setEventDelete, setEventExport, setRecEdit, setRecDelete, setRecExport, setSocEdit, setSocDelete}
             b.Enabled = False
         Next

@@ -67,7 +67,7 @@ ErrorHandler:
         Close()
     End Sub
 
-    Private Sub optWindows_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles optWindows.CheckedChanged
+    Private Sub optWindows_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles optWindows.CheckedChanged, optInternet.CheckedChanged
         On Error GoTo ErrorHandler
 
         Dim bWin As Boolean = optWindows.Checked
@@ -93,6 +93,7 @@ ErrorHandler:
 
         lstPages.Items.Clear()
         For Each cIE As SHDocVw.InternetExplorer In New SHDocVw.ShellWindows
+            If cIE.Busy Then Continue For
             Dim doc As mshtml.HTMLDocument = TryCast(cIE.Document, mshtml.HTMLDocument)
             If doc Is Nothing Then Continue For
             Dim xItem As New UCClient.dbPacket("Item")

@@ -17,7 +17,7 @@ Public Class frmOuter
     Private picLT As Bitmap
     Private m_Moving As Boolean = False
     Private m_HasShown As Boolean = False
-    Friend m_Visible As Boolean = False
+    Friend m_Visible As Boolean = True
     Protected Overloads Overrides ReadOnly Property CreateParams() As System.Windows.Forms.CreateParams
         Get
             On Error GoTo ErrorHandler
@@ -120,6 +120,7 @@ ErrorHandler:
 
         ' add something so we can resize the form
         picGrip.AutoSize = False
+        picGrip.Image = GetBrandingImage(m_Name & "Grip")
         If Not picGrip.Image Is Nothing Then
             picGrip.Size = picGrip.Image.Size
             picGrip.Parent = _ChildForm

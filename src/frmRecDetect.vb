@@ -86,10 +86,9 @@ PROC_ERR:
                     btnNext.Enabled = False
                     Exit Sub
                 End If
-                ' The selected entry's Domain, Page and Title are copied into editable boxes for
-                ' the next page.
-                txtDomain.Text = CType(List.SelectedItem, dbPacket).Value("Domain")
-                txtPage.Text = CType(List.SelectedItem, dbPacket).Value("Page")
+                ' UpdateResult copies the selected entry's Domain and Page into editable boxes for
+                ' the next page (a page already known ends the wizard with it), then its Title.
+                UpdateResult(CType(List.SelectedItem, dbPacket))
                 txtTitle.Text = CType(List.SelectedItem, dbPacket).Value("Title")
 
             Case "INTERNETINPUT2"
@@ -101,7 +100,7 @@ PROC_ERR:
             Case "STANDARD3"
                 m_Page = "STANDARD4"
             Case "NONE"
-                m_Page = "NONE2"
+                Me.Close()
 
             Case "INTERNETINPUT3"
                 ' The Internet settings are saved under Add\Internet, and the Windows ones under

@@ -316,7 +316,7 @@ Namespace UCClient
             Return Run("MakeCall " & sDestination,
                 Function(xDev)
                     Dim sError As String = ""
-                    Dim xConn As dbPacket = m_Switch.Originate(xDev, sDestination, "", Nothing, sError)
+                    Dim xConn As dbPacket = m_Switch.Originate(xDev, sDestination, "", sError)
                     If xConn IsNot Nothing Then m_Switch.HoldOthers(xConn)
                     Return sError
                 End Function)
@@ -401,7 +401,7 @@ Namespace UCClient
                     Dim xConn As dbPacket = Need(sConnectionId, "CONNECTED", sError)
                     If xConn Is Nothing Then Return sError
                     m_Switch.Hold(xConn, "HELDXFER")
-                    If m_Switch.Originate(xDev, sDestination, xConn.Id, Nothing, sError) Is Nothing Then m_Switch.Unhold(m_Switch.Conn(xConn.Id))
+                    If m_Switch.Originate(xDev, sDestination, xConn.Id, sError) Is Nothing Then m_Switch.Unhold(m_Switch.Conn(xConn.Id))
                     Return sError
                 End Function)
         End Function

@@ -248,7 +248,7 @@ Namespace UCClient
         End Function
 
         ' A new call from extension xDev to sDest; returns the caller's connection.
-        Friend Function Originate(ByVal xDev As dbPacket, ByVal sDest As String, ByVal sHeldId As String, ByVal xCallerContact As dbPacket, ByRef sError As String) As dbPacket
+        Friend Function Originate(ByVal xDev As dbPacket, ByVal sDest As String, ByVal sHeldId As String, ByRef sError As String) As dbPacket
             Dim sTel As String = ""
             Dim xTarget As dbPacket = Route(sDest, sTel, sError)
             If Len(sError) > 0 Then Return Nothing
@@ -257,7 +257,7 @@ Namespace UCClient
                 Return Nothing
             End If
             Dim sCallId As String = Guid.NewGuid().ToString()
-            If xCallerContact Is Nothing Then xCallerContact = Contact(xDev.Value("ShortName"))
+            Dim xCallerContact As dbPacket = Contact(xDev.Value("ShortName"))
             Dim xCalled As dbPacket = Contact(sTel)
             Dim xMine As dbPacket = NewConn(xDev, "O", If(xTarget Is Nothing, "CONNECTED", "DIALING"), sCallId, xCallerContact, xCalled, sTel)
             If Len(sHeldId) > 0 Then
@@ -285,7 +285,7 @@ Namespace UCClient
         Friend Function Incoming(ByVal sFrom As String, ByVal sName As String, ByVal sTo As String, ByRef sError As String) As dbPacket
             Dim xFromDev As dbPacket = FindBy("DEVICE", "ShortName", sFrom)
             If xFromDev IsNot Nothing Then
-                Dim xMine As dbPacket = Originate(xFromDev, sTo, "", Nothing, sError)
+                Dim xMine As dbPacket = Originate(xFromDev, sTo, "", sError)
                 If xMine Is Nothing Then Return Nothing
                 Return Conn(xMine.Value("PeerConnectionId"))
             End If

@@ -1,0 +1,53 @@
+''' <summary>
+''' Signs the program in once per test run through its own start (Common.Start), on server data that
+''' the tests write: user anna (extension 201), ben (202) and carla (203, policy Basic), a few
+''' directory contacts, two finished calls and one message thread. The settings file lives under the
+''' XDG_CONFIG_HOME that tests/run points at a fresh folder.
+''' </summary>
+Public Module Fixture
+
+  Public ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "fenvilor-tests-" & Guid.NewGuid().ToString("N"))
+  Public ReadOnly DropFolder As String = IO.Path.Combine(Folder, "Drop")
+  Private m_Started As Boolean
+
+  Private Const Rows As String =
+    "<Server><Name>Test</Name><Language>en</Language><Policy>Basic</Policy><RecordingPath>Recordings</RecordingPath><FilenameFormat>%1T %2T - %3 - %4</FilenameFormat></Server>" &
+    "<POLICY><Id>1</Id><Name>Standard</Name><Control>1</Control><Pickup>1</Pickup><Messaging>1</Messaging><Forward>1</Forward><OtherHistory>1</OtherHistory><CustomPresence>1</CustomPresence></POLICY>" &
+    "<POLICY><Id>2</Id><Name>Basic</Name><Control>1</Control><Messaging>1</Messaging></POLICY>" &
+    "<USER><Id>1</Id><ShortName>anna</ShortName><Password>anna1</Password><Name>Anna Berg</Name><Department>Sales</Department><CurrentTel>201</CurrentTel><Policy>Standard</Policy><Language>en</Language><State>ONHOOK</State><UserState>AVAILABLE</UserState><DndState>OFF</DndState><ForwardState>OFF</ForwardState></USER>" &
+    "<USER><Id>2</Id><ShortName>ben</ShortName><Password>ben1</Password><Name>Ben Carter</Name><Department>Sales</Department><CurrentTel>202</CurrentTel><Policy>Standard</Policy><Language>en</Language><State>ONHOOK</State><UserState>AVAILABLE</UserState><DndState>OFF</DndState><ForwardState>OFF</ForwardState></USER>" &
+    "<USER><Id>3</Id><ShortName>carla</ShortName><Password>carla1</Password><Name>Carla Diaz</Name><Department></Department><CurrentTel>203</CurrentTel><Policy>Basic</Policy><Language>en</Language><State>ONHOOK</State><UserState>AWAY</UserState><DndState>OFF</DndState><ForwardState>OFF</ForwardState></USER>" &
+    "<DEVICE><Id>101</Id><ShortName>201</ShortName><Name>Anna Berg</Name><Department>Sales</Department><ClassType>DE</ClassType><CurrentTel>201</CurrentTel><UserId>1</UserId><State>ONHOOK</State><UserState>AVAILABLE</UserState><DndState>OFF</DndState><ForwardState>OFF</ForwardState></DEVICE>" &
+    "<DEVICE><Id>102</Id><ShortName>202</ShortName><Name>Ben Carter</Name><Department>Sales</Department><ClassType>DE</ClassType><CurrentTel>202</CurrentTel><UserId>2</UserId><State>ONHOOK</State><UserState>AVAILABLE</UserState><DndState>OFF</DndState><ForwardState>OFF</ForwardState></DEVICE>" &
+    "<DEVICE><Id>103</Id><ShortName>203</ShortName><Name>Carla Diaz</Name><Department></Department><ClassType>DE</ClassType><CurrentTel>203</CurrentTel><UserId>3</UserId><State>ONHOOK</State><UserState>AWAY</UserState><DndState>OFF</DndState><ForwardState>OFF</ForwardState></DEVICE>" &
+    "<COMPANY><Id>1</Id><DisplayName>Acme Tools Ltd</DisplayName><Telephone><Work>01632960001</Work></Telephone><Email>info@acme.example</Email></COMPANY>" &
+    "<COMPANY><Id>2</Id><DisplayName>Baker, Tom</DisplayName><Telephone><Work>01632960002</Work><Mobile>07700900302</Mobile></Telephone></COMPANY>" &
+    "<COMPANY><Id>3</Id><DisplayName>Blue Harbour Hotel</DisplayName><Telephone><Work>01632960003</Work></Telephone></COMPANY>" &
+    "<CONNECTIONHISTORY><Id>1</Id><CallHistoryId>1001</CallHistoryId><UserId>1</UserId><DeviceId>101</DeviceId><Start>2024-06-03 09:12:05</Start><Direction>I</Direction><DurationTotal>125</DurationTotal><ContactTel>201</ContactTel><Contact><Name>Anna Berg</Name><Tel>201</Tel></Contact><CallerContact><Name>Acme Tools Ltd</Name><Tel>01632960001</Tel></CallerContact><CalledContact><Name>Anna Berg</Name><Tel>201</Tel></CalledContact><CallHistory><Start>2024-06-03 09:12:05</Start><Direction>I</Direction><DurationTotal>125</DurationTotal><CallerTel>01632960001</CallerTel><CalledTel>201</CalledTel><Missed>0</Missed><External>1</External></CallHistory></CONNECTIONHISTORY>" &
+    "<CONNECTIONHISTORY><Id>2</Id><CallHistoryId>1002</CallHistoryId><UserId>1</UserId><DeviceId>101</DeviceId><Start>2024-06-04 11:40:30</Start><Direction>N</Direction><DurationTotal>60</DurationTotal><ContactTel>201</ContactTel><Contact><Name>Anna Berg</Name><Tel>201</Tel></Contact><CallerContact><Name>Anna Berg</Name><Tel>201</Tel></CallerContact><CalledContact><Name>Ben Carter</Name><Tel>202</Tel></CalledContact><CallHistory><Start>2024-06-04 11:40:30</Start><Direction>N</Direction><DurationTotal>60</DurationTotal><CallerTel>201</CallerTel><CalledTel>202</CalledTel><Missed>0</Missed><External>0</External></CallHistory></CONNECTIONHISTORY>" &
+    "<MESSAGE><Id>1</Id><ThreadMessageId>1</ThreadMessageId><Sent>2024-06-04 10:01:00</Sent><CreateUser><Id>2</Id><ShortName>ben</ShortName><Name>Ben Carter</Name></CreateUser><Destination>anna</Destination><Body>Can you take the Acme call?</Body><Unread>1</Unread></MESSAGE>"
+
+  ''' <summary>Writes the data and starts the program once (signed in as anna on extension 201).</summary>
+  Public Sub SignIn()
+    If m_Started Then Return
+    m_Started = True
+    IO.Directory.CreateDirectory(DropFolder)
+    Dim sData As String = IO.Path.Combine(Folder, "Data.xml")
+    IO.File.WriteAllText(sData, "<Data>" & Rows & "</Data>")
+    Common.SaveSetting("Machine\DataFile", sData)
+    Common.SaveSetting("User\Username", "anna")
+    Common.SaveSetting("User\Password", "anna1")
+    Common.SaveSetting("Machine\Devices\MainDevice\DropFolder", DropFolder)
+    Assert.True(Common.Start(), "the program did not start")
+  End Sub
+
+  ''' <summary>Lets the program's queued UI work (BeginInvoke, timers) run for a while.</summary>
+  Public Sub Pump(Optional ByVal nMilliseconds As Integer = 200)
+    Dim t As Date = Now.AddMilliseconds(nMilliseconds)
+    Do While Now < t
+      Application.DoEvents()
+      Threading.Thread.Sleep(10)
+    Loop
+  End Sub
+
+End Module
