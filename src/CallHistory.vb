@@ -526,7 +526,7 @@ DoError:
         iFade = 255 - (iFade * 2.55)
         Row.DefaultCellStyle.ForeColor = Color.FromArgb(iFade, iFade, iFade)
         ' Mono does not repaint a row when its style changes, so each step asks for it.
-        Row.DataGridView.InvalidateRow(Row.Index)
+        If Row.DataGridView IsNot Nothing Then Row.DataGridView.InvalidateRow(Row.Index)
 DoExit:
 
         Exit Sub

@@ -52,6 +52,8 @@ Public Module Common
     On Error GoTo eTrap
     LoadSettings()
     gAppDisplayName = GetSetting("Machine\ApplicationName", gAppName)
+    ' The web pages that the recording wizard can pick (the Internet Explorer stand-in lists them).
+    SHDocVw.ShellWindows.PagesFile = GetSetting("Machine\PagesFile", "")
 
     ' Sign in with the local settings; a failed sign-in opens the settings until it works.
     gSession = New UCClient.Session
@@ -80,6 +82,15 @@ Public Module Common
     gDevice = oDevice
     UCClient.AccountManagement.Register(gDevice)
     gAccounts.Add(gDevice)
+    ' The enabled CRM integrations of the settings, linked as address books.
+    For Each xCrm As UCClient.dbPacket In xCombinedSettings.SubPacket(gDeviceMode & "\Devices").SubPackets("CRM")
+      If IsTrue(xCrm.Value("Disabled")) Then Continue For
+      Dim oBook As Object = CreateNetObjectFrom(System.IO.Path.Combine(My.Application.Info.DirectoryPath, xCrm.Value("Filename")), xCrm.Value("ShortName"))
+      If Not TypeOf oBook Is UCClient.Interfaces.IDeviceContacts Then Continue For
+      oBook.SetProperty("Translation", gTranslate)
+      gAccounts.Add(oBook)
+      If oBook.Initialize(xCrm).Success AndAlso oBook.Load().Success Then UCClient.AccountManagement.Register(oBook)
+    Next
     devCommon = gSession.CommonDevice
     AccountManagementGlobal = New UCClient.AccountManagement("")
     RingTimer = New RingTimerClass

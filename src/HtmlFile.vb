@@ -912,7 +912,7 @@ StartProcedure:
                 Next
 
                 m_Packet.SubPacket(sVar, False) = Nothing
-                m_Packet.Value(sList, Nothing) = ""
+                If Len(sList) > 0 Then m_Packet.Value(sList, Nothing) = ""
 
                 ResolveDirective = sDirective
                 Return ResolveDirective

@@ -6,6 +6,9 @@ Partial Class Presence
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         Try
+            ' The shared ring timer and the device stop calling this control.
+            If RingTimer IsNot Nothing Then RemoveHandler RingTimer.Tick, AddressOf RingTimer_Tick
+            m_Device = Nothing : m_Peer = Nothing
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If

@@ -75,8 +75,9 @@ DealError:
 
         udp = New Net.Sockets.UdpClient()
         Dim xn() As Byte = System.Text.Encoding.Unicode.GetBytes("<packet><command>FindServer</command></packet>")
-        ' The request is sent as UTF-16 text to every host on the local segment.
-        udp.Send(xn, xn.Length, "255.255.255.255", 21059)
+        ' The request is sent as UTF-16 text to the address of setting Machine\DetectAddress, by
+        ' default every host on the local segment.
+        udp.Send(xn, xn.Length, xCombinedSettings.Value("Machine\DetectAddress", "255.255.255.255"), 21059)
 
         Threading.ThreadPool.QueueUserWorkItem(AddressOf Udp_Async, Nothing)
 
@@ -336,7 +337,7 @@ DealError:
                     ' gives "Foo"; the stored Filename is "addinFoo.dll", relative to the program
                     ' folder.
                     xn = Strings.Left(xn, InStr(xn & ".", ".") - 1)
-                    xp = New dbPacket("App", "Name=" & xn & ",Filename=" & Replace(xx, My.Application.Info.DirectoryPath & "\", ""))
+                    xp = New dbPacket("App", "Name=" & xn & ",Filename=" & Replace(xx, My.Application.Info.DirectoryPath & IO.Path.DirectorySeparatorChar, ""))
                     xp.Value("Description") = xn & " - not installed"
                     xg.Append(xp)
                 Else
@@ -355,7 +356,7 @@ DealError:
                                     If xd Is Nothing Then Continue For
                                     ' Name holds the full type name, which becomes the combo
                                     ' item's Id in the UI phase.
-                                    xp = New dbPacket("App", "Name=" & xc.FullName & ",Filename=" & Replace(xx, My.Application.Info.DirectoryPath & "\", ""))
+                                    xp = New dbPacket("App", "Name=" & xc.FullName & ",Filename=" & Replace(xx, My.Application.Info.DirectoryPath & IO.Path.DirectorySeparatorChar, ""))
                                     xn = CStr(DirectCast(xd, Interfaces.IComponent).GetProperty("Name"))
                                     ' Falls back to the class name when the add-in reports no
                                     ' name.
