@@ -107,7 +107,8 @@ Public Module Common
     hHandle = gTrayMenu.Handle
     AddHandler gTrayMenu.DoAction, AddressOf RunAction
     ApplySettings()
-    Dim xMenu As UCClient.dbPacket = UCClient.UCDatabase.StringToPacket(System.IO.File.ReadAllText(System.IO.Path.Combine(My.Application.Info.DirectoryPath, "Menu.xml")))
+    ' The program's folder (a test runner's shadow copy of the program lacks Menu.xml).
+    Dim xMenu As UCClient.dbPacket = UCClient.UCDatabase.StringToPacket(System.IO.File.ReadAllText(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Menu.xml")))
     gTrayMenu.Initialize(gAppDisplayName, xMenu, gDevice)
     Return bStarted
 eTrap:
@@ -766,10 +767,11 @@ eTrap:
 
   '--- combo boxes
 
-  ''' <summary>Selects the item (an IdName or a packet) whose Id is vId; none matching selects none.</summary>
+  ''' <summary>Selects the item (an IdName or a packet) whose Id is vId, "*" the first item; none
+  ''' matching selects none.</summary>
   Public Sub SetComboId(ByVal cmb As ComboBox, ByVal vId As Object)
     For i As Integer = 0 To cmb.Items.Count - 1
-      If String.Equals(CStr(cmb.Items(i).Id & ""), CStr(vId & ""), StringComparison.OrdinalIgnoreCase) Then
+      If CStr(vId & "") = "*" OrElse String.Equals(CStr(cmb.Items(i).Id & ""), CStr(vId & ""), StringComparison.OrdinalIgnoreCase) Then
         cmb.SelectedIndex = i
         Exit Sub
       End If

@@ -79,7 +79,8 @@ L1:
                     tsmItem.AutoSize = False
                     tsmItem.Width = 150
                     With CType(tsmItem, ToolStripTextBox)
-                        AddHandler .Click, AddressOf mnuMakeCall_Click
+                        AddHandler .TextBox.Click, AddressOf mnuMakeCall_Click
+                        AddHandler .Click, AddressOf mnuMakeCall_ItemClick
                         AddHandler .GotFocus, AddressOf mnuMakeCall_GotFocus
                         AddHandler .KeyPress, AddressOf mnuMakeCall_KeyPress
                         AddHandler .LostFocus, AddressOf mnuMakeCall_LostFocus
@@ -157,7 +158,12 @@ L0:
         Resume Next
 L1:
         ' Selecting all text lets typing replace the placeholder.
-        sender.TextBox.Select(0, Len(sender.TextBox.Text))
+        sender.Select(0, Len(sender.Text))
+    End Sub
+
+    Private Sub mnuMakeCall_ItemClick(ByVal sender As Object, ByVal e As System.EventArgs)
+        ' Under Mono the menu takes Enter from the box and raises the item's Click, not KeyPress.
+        If Not TypeOf e Is MouseEventArgs Then mnuMakeCall_KeyPress(sender, New KeyPressEventArgs(Chr(13)))
     End Sub
 
     Private Sub mnuMakeCall_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -280,7 +286,7 @@ L0:
         Resume Next
 L1:
 
-        If Not TrayIcon.Icon Is Nothing Then
+        If Not TrayIcon.Icon Is Nothing AndAlso ((m_State = "RINGING" AndAlso Quarter Mod 2 = 0) OrElse m_State = "HELD") Then
             Win32.DestroyIcon(TrayIcon.Icon.Handle)
         End If
 
@@ -308,7 +314,7 @@ L1:
         End If
     End Sub
 
-    Private Sub TrayIcon_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles TrayIcon.Click
+    Private Sub TrayIcon_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles TrayIcon.MouseClick
         'For use within QuickDial
         On Error GoTo L0
         GoTo L1
@@ -316,6 +322,8 @@ L0:
         DealError(Err.Description & "  @  TrayMenu.TrayIcon_Click")
         Resume Next
 L1:
+        ' The right button opens the menu, which is no click on the icon.
+        If CType(e, MouseEventArgs).Button <> MouseButtons.Left Then Exit Sub
 
         RaiseAction("Click", New dbPacket)
     End Sub
@@ -342,11 +350,10 @@ L0:
 L1:
 
         If Len(TrayIcon.Tag) > 0 Then
-            ' A tag starting with "Dial(" sends everything from its sixth character on to MakeCall
-            ' through gDevice. Any other tag is raised as an action. The tag is cleared
-            ' afterwards, so it is used once.
+            ' A tag "Dial(<n>)" sends <n> to MakeCall through gDevice. Any other tag is raised as
+            ' an action. The tag is cleared afterwards, so it is used once.
             If UCase(Microsoft.VisualBasic.Left(TrayIcon.Tag, 5)) = "DIAL(" Then
-                CType(gDevice, IDeviceTelephony).MakeCall(Mid(TrayIcon.Tag, 6))
+                CType(gDevice, IDeviceTelephony).MakeCall(Mid(TrayIcon.Tag, 6, Len(TrayIcon.Tag) - 6))
             Else
                 RaiseAction(TrayIcon.Tag, New dbPacket)
             End If
@@ -370,6 +377,8 @@ L1:
                 Common.SaveSetting("User\Hint\" & Mid(TrayIcon.Tag, 2), "1")
             End If
         End If
+        ' A balloon shown later without a tag must not dial or raise this one's.
+        TrayIcon.Tag = ""
     End Sub
 
     Private Sub m_Device_DeviceEvent(ByVal Packet As UCClient.dbPacket) Handles m_Device.DeviceEvent
@@ -852,7 +861,7 @@ L1:
                     Next
                     If nCount = 0 Then
                         tsmNew = cDropDown.Add(QT("(No items)"), Nothing, AddressOf TrayItem_Click)
-                        tsmNew.Tag = ""
+                        tsmNew.Tag = New dbPacket("Item")
                     End If
             End Select
 
@@ -870,8 +879,9 @@ L1:
         ' An empty hint name always shows. A named hint shows only while its stored setting is
         ' false. The "#" tag lets BalloonTipClosed record it.
         If Len(sHint) = 0 OrElse IsFalse(Common.GetSetting("User\Hint\" & sHint, "")) Then
-            TrayIcon.Tag = "#" & sHint
+            ' Showing closes the balloon before (BalloonTipClosed clears the tag), so the tag follows.
             TrayIcon.ShowBalloonTip(5000, m_Caption, sText, ToolTipIcon.Info)
+            TrayIcon.Tag = "#" & sHint
             ShowHint = True
             Exit Function
         End If
@@ -917,8 +927,9 @@ L1:
             Win32.waveOutGetVolume(0, nWaveVol)
             If nSavedVol <> -2 Then
                 Win32.waveOutSetVolume(0, nSavedVol)
-                gfrmDial.SendMute()
             End If
+            ' The mute toggle sent above is undone whatever volume was saved.
+            gfrmDial.SendMute()
         End If
     End Sub
 

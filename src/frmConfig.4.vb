@@ -284,7 +284,7 @@ Err_:
             Case "VERSIONS"
                 p = pnlVersions
                 Dim coll As ReadOnlyCollection(Of String)
-                Dim sDir As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase)
+                Dim sDir As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
                 lProduct.Text = gAppDisplayName
                 lVersion.Text = Resources.FileVersionInfo("").Value("Version", Nothing)
                 verUrl.Text = libBranding.GetBrandingText("ProductUrl", "")
@@ -292,8 +292,7 @@ Err_:
                 Dim sCopy As String = libBranding.GetBrandingText("Copyright", "Galnotec Ltd")
                 lCopyright.Text = QT("Copyright", False, "", "") & " © 2011" & IIf(Len(sCopy) > 0, " - ", "") & sCopy
 
-                ' CodeBase is a file URI, so the directory comes back with a "file:\" prefix that
-                ' must be removed before listing files.
+                ' Location is a plain path; a "file:\" prefix (of a CodeBase URI) would be removed here.
                 sDir = Replace(sDir, "file:\", "", , , vbTextCompare)
 
                 coll = My.Computer.FileSystem.GetFiles(sDir, FileIO.SearchOption.SearchTopLevelOnly, "*.dll", "*.exe")

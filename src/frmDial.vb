@@ -123,6 +123,10 @@ DealError:
         Dim r As Win32.Win32Rect
         Static m_timer As Integer
 
+        ' The clipboard viewer chain (SetClipboardViewer, WndProc) needs user32, which this runtime
+        ' lacks, so the clipboard is also polled here.
+        If ClipDialing Then ClipTimer_Tick_Old()
+
         lHwnd = WindowFromPoint(System.Windows.Forms.Cursor.Position)
 
         m_timer += 1
@@ -389,6 +393,8 @@ DealError:
         ' Add any initialization after the InitializeComponent() call.
 
         mNextClipBoardViewerHWnd = SetClipboardViewer(Me.Handle)
+        ' What is on the clipboard at the start is not offered (as WndProc swallows the first message).
+        gLastClipText = My.Computer.Clipboard.GetText()
 
 ExitSub:
         Exit Sub

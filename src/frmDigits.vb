@@ -17,7 +17,7 @@ errorHandler:
         ' tone: "Digit10" gives 10, picking "*" below; "Digit11" picks "#".
         Dim d As Integer = Val(Mid(sender.name, 6))
         Dim digit As String = Mid("0123456789*#", d + 1, 1)
-        Device.SendDTMF("*", digit)
+        Device.SendDTMF(ConnectionId, digit)
         Exit Sub
 errorHandler:
         DealError(Err.Description & "  @  frmDigits.Digit_Click")

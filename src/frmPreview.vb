@@ -243,7 +243,7 @@ L1:
                 If xActions.Valid Then
 
                     ' User applications with Id BUTTON fill remaining slots as icons whose Tag is
-                    ' Custom(name).
+                    ' Custom(name,ConnectionId=<this call>).
                     For Each xApplication In Common.xCombinedSettings.SubPacket("User\Events\Applications").SubPackets
                         Select Case UCase(xApplication.Value("Id"))
                             Case "BUTTON"
@@ -253,7 +253,7 @@ L1:
                                         .Text = ""
                                         .Width = 20
                                         .Image = Resources.GetPicture("CustomEvent16")
-                                        .Tag = "Custom(" & xApplication.Name & ")"
+                                        .Tag = "Custom(" & xApplication.Name & ",ConnectionId=" & xValues.Id & ")"
                                         .Visible = True
                                         .BringToFront()
                                     End With
@@ -281,9 +281,9 @@ L1:
                 Caption.Text = QT("Message") & ": " & xValues.Value("CreateUser\Name")
                 ' Two actions joined by ";". Message_Click raises them in order: mark the message
                 ' read, then open its thread.
-                Message.Tag = "setread(message,Id=" & xValues.Value("ThreadMessageId") & ");" & "message(ThreadMessageId=" & xValues.Value("ThreadMessageId") & ")"
+                Message.Tag = "setread(message,Id=" & xValues.Value("Id") & ");" & "message(ThreadMessageId=" & xValues.Value("ThreadMessageId") & ")"
                 ' btnClose_Click raises this Tag, so closing also marks the message read.
-                btnClose.Tag = "setread(message,Id=" & xValues.Value("ThreadMessageId") & ")"
+                btnClose.Tag = "setread(message,Id=" & xValues.Value("Id") & ")"
 
                 pnlMessage.Visible = True
                 pnlCall.Visible = False
@@ -315,7 +315,7 @@ L1:
         End Select
 
         ' Hides buttons left over from an earlier Render.
-        For i = iAction To 7
+        For i = iAction To 8
             btnActions(i).Visible = False
         Next
 
@@ -503,7 +503,7 @@ L1:
         If m_Type = "MESSAGE" Then oTrayMenu.RemovePreview(Me.Tag)
     End Sub
 
-    Private Sub calContactName_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles calContactName.Click, calContactTel.Click, pnlCall.Click
+    Private Sub calContactName_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles calContactName.Click, calContactTel.Click
         '------------------------------------------------------------
         'Description:   Clicked on a new item
         '------------------------------------------------------------

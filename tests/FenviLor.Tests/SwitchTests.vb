@@ -1,0 +1,82 @@
+''' <summary>The server and the phone switch seen through the program's windows: calls from the tray
+''' and from outside (the drop folder).</summary>
+Public Class SwitchTests
+
+  Private Shared Function Telephony() As UCClient.Interfaces.IDeviceTelephony
+    Return CType(gDevice, UCClient.Interfaces.IDeviceTelephony)
+  End Function
+
+  Private Shared Function Host(ByVal ctl As Control) As Form
+    Dim f As New Form
+    ctl.Dock = DockStyle.Fill
+    f.Controls.Add(ctl)
+    f.Show()
+    Return f
+  End Function
+
+  Private Shared Sub WaitFor(ByVal fDone As Func(Of Boolean))
+    Dim t As Date = Now.AddSeconds(5)
+    Do Until fDone() OrElse Now > t
+      Fixture.Pump(50)
+    Loop
+  End Sub
+
+  Private Shared Function GridText(ByVal ctl As Control) As String
+    Dim s As String = ""
+    For Each c As Control In ctl.Controls
+      If TypeOf c Is DataGridView Then
+        For Each r As DataGridViewRow In CType(c, DataGridView).Rows
+          For Each cell As DataGridViewCell In r.Cells
+            If TypeOf cell.Value Is String Then s &= cell.Value & "|"
+          Next
+        Next
+      End If
+      s &= GridText(c)
+    Next
+    Return s
+  End Function
+
+  <Fact>
+  Public Sub CallFromTheTrayRingsTheOtherExtensionInPresenceAndEndsInHistory()
+    Fixture.SignIn()
+    Dim v As New PresenceView
+    Dim f As Form = Host(v)
+    v.Initialize(CType(devCommon, UCClient.Interfaces.IDevice), "DEVICE", New dbFilter, "STATE")
+    Dim itm202 As ListViewItem = Nothing
+    For Each itm As ListViewItem In v.Items
+      If CStr(itm.Tag("ShortName")) = "202" Then itm202 = itm
+    Next
+    Assert.NotNull(itm202)
+
+    gTrayMenu.RaiseAction("Dial(Destination=202)", New dbPacket)
+    WaitFor(Function() CStr(itm202.Tag("State")) = "RINGING")
+    Assert.Equal("RINGING", CStr(itm202.Tag("State")))
+    Assert.Equal("OFFHOOK", gDevice.State)
+
+    gTrayMenu.RaiseAction("Hangup(ConnectionId=" & Telephony().GetConnectionId("*") & ")", New dbPacket)
+    WaitFor(Function() CStr(itm202.Tag("State")) = "ONHOOK")
+    Assert.Equal("ONHOOK", CStr(itm202.Tag("State")))
+    Assert.Equal("ONHOOK", gDevice.State)
+    f.Close()
+
+    Dim h As New CallHistory
+    f = Host(h)
+    h.Initialize(gDevice)
+    WaitFor(Function() GridText(h).Contains("202"))
+    Assert.Contains("202", GridText(h))
+    f.Close()
+  End Sub
+
+  <Fact>
+  Public Sub DroppedIncomingCallRingsThisPhone()
+    Fixture.SignIn()
+    IO.File.WriteAllText(IO.Path.Combine(Fixture.DropFolder, "call.xml"), "<Call><From>01632960099</From><Name>Jones</Name></Call>")
+    WaitFor(Function() gDevice.State = "RINGING")
+    Assert.Equal("RINGING", gDevice.State)
+    Assert.False(IO.File.Exists(IO.Path.Combine(Fixture.DropFolder, "call.xml")))
+    gTrayMenu.RaiseAction("Hangup(ConnectionId=" & Telephony().GetConnectionId("*") & ")", New dbPacket)
+    WaitFor(Function() gDevice.State = "ONHOOK")
+    Assert.Equal("ONHOOK", gDevice.State)
+  End Sub
+
+End Class
