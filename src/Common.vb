@@ -251,11 +251,13 @@ eTrap:
       Case "PRESENCE"
         Dim c As New PresenceList
         ShowInWindow(c, QT("Presence"), sName, 360, 520)
+        c.ExtendedSupport = True
         AddHandler c.DoAction, AddressOf RunAction
         c.Initialize(CType(gDevice, UCClient.Interfaces.IDeviceTelephony), "USER")
       Case "OPERATOR"
         Dim c As New PresenceView
         ShowInWindow(c, QT("Operator view"), sName, 640, 480)
+        c.ShowActions = True
         AddHandler c.DoAction, AddressOf RunAction
         c.Initialize(CType(devCommon, UCClient.Interfaces.IDevice), "USER", New UCClient.dbFilter, "OPERATOR")
       Case "CONTACTS"

@@ -100,7 +100,7 @@ eTrap:
 
     Else
       'just filename is given? calculate current path and try it
-      If InStr(sModule, "\") = 0 Then
+      If Not Path.IsPathRooted(sModule) Then
         sPath = Path.GetDirectoryName(Assembly.GetExecutingAssembly().GetName().CodeBase)
         sPath = Replace(sPath, "file:\", "", , , vbTextCompare) & "\"
       End If
