@@ -23,6 +23,7 @@ Public Class CallHistory
     ''' </summary>
     Private m_MonitorId As Object = "*"
     Private m_Busy As Boolean
+    Private m_Page As Integer
 
     Private WithEvents m_Grid As DataGridView = Nothing
     Private StyleGroup As DataGridViewCellStyle
@@ -604,6 +605,10 @@ DoError:
             NavPage.Text = 1
             Exit Sub
         End If
+        ' Mono raises TextChanged twice when the text is set in code, first with the old text:
+        ' that page is the one already asked for.
+        If sender IsNot Nothing AndAlso Val(NavPage.Text) = m_Page Then Exit Sub
+        m_Page = Val(NavPage.Text)
 
         m_Busy = True
 

@@ -535,8 +535,11 @@ eTrap:
       End If
     Next
     Dim nDigits As Integer = Len(DigitsOnly(sTel))
-    If nDigits < Val(xCombinedSettings.Value("User\Dialing\ValidMin", "3")) Then Return ""
-    If nDigits > Val(xCombinedSettings.Value("User\Dialing\ValidMax", "20")) Then Return ""
+    ' The settings dialog saves an empty box as "", which keeps the default.
+    Dim sMin As String = xCombinedSettings.Value("User\Dialing\ValidMin") & ""
+    Dim sMax As String = xCombinedSettings.Value("User\Dialing\ValidMax") & ""
+    If nDigits < Val(If(Len(sMin) = 0, "3", sMin)) Then Return ""
+    If nDigits > Val(If(Len(sMax) = 0, "20", sMax)) Then Return ""
     Dim sStart As String = xCombinedSettings.Value("User\Dialing\ValidStart")
     If Len(sStart) = 0 Then Return sTel
     For Each sPrefix As String In Split(sStart, ",")

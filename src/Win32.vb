@@ -159,6 +159,8 @@ Public Class Win32
           If child Is Nothing Then Exit Do
           ctl = child
         Loop
+        ' A control in the form's transparency key colour is see-through (frmDial's frame).
+        If f.TransparencyKey <> Color.Empty AndAlso ctl.BackColor = f.TransparencyKey Then Continue For
         Return ctl.Handle
       End If
     Next

@@ -288,14 +288,16 @@ ErrorHandler:
 
     ''' <summary>
     ''' Asks for the add-in (from the integration list setAppType holds once RenderSettingsCrm has
-    ''' run) and the name of a social network entry. Returns a new "Social" packet, or an edited
-    ''' copy of xSocial, or Nothing when cancelled. The entry needs the licence whose "-CRM" list
-    ''' names OSC (m_SocialLicense): the licence combo is switched to it, as SetCrmConfig does.
+    ''' run), the name and the add-in's own options of a social network entry. Returns the "Social"
+    ''' packet as SetCrmConfig builds a CRM entry (options, ShortName, Filename, Name, Id, Disabled),
+    ''' or Nothing when cancelled. The entry needs the licence whose "-CRM" list names OSC
+    ''' (m_SocialLicense): the licence combo is switched to it, as SetCrmConfig does.
     ''' </summary>
     Private Function EditSocial(ByVal sCaption As String, ByVal xSocial As UCClient.dbPacket) As UCClient.dbPacket
         On Error GoTo ErrorHandler
 
         Dim xfrm As New Form()
+        xfrm.Name = "frmSocial"
         xfrm.Text = sCaption
         xfrm.Font = Me.Font
         xfrm.FormBorderStyle = FormBorderStyle.FixedDialog
@@ -304,6 +306,7 @@ ErrorHandler:
         xfrm.ShowInTaskbar = False
         xfrm.StartPosition = FormStartPosition.CenterParent
         xfrm.ClientSize = New Size(380, 112)
+        xfrm.Tag = xSocial
         Lbl(xfrm, QT("Type") & ":", 12, 12, 80)
         Dim cmbType As ComboBox = Cmb("cmbType", xfrm, 100, 12, 268)
         For i As Integer = 1 To setAppType.Items.Count - 1
@@ -311,10 +314,14 @@ ErrorHandler:
         Next
         Lbl(xfrm, QT("Name") & ":", 12, 41, 80)
         Dim txtName As TextBox = Ctl(Of TextBox)("txtName", xfrm, "", 100, 41, 268, 23)
+        Dim pnlOptions As Panel = Ctl(Of Panel)("pnlOptions", xfrm, "", 0, 70, 380, 0)
         xfrm.AcceptButton = Btn("btnOK", xfrm, QT("OK"), 192, 76)
         xfrm.CancelButton = Btn("btnCancel", xfrm, QT("Cancel"), 283, 76)
         CType(xfrm.AcceptButton, Button).DialogResult = Windows.Forms.DialogResult.OK
         CType(xfrm.CancelButton, Button).DialogResult = Windows.Forms.DialogResult.Cancel
+        CType(xfrm.AcceptButton, Button).Anchor = AnchorStyles.Bottom Or AnchorStyles.Right
+        CType(xfrm.CancelButton, Button).Anchor = AnchorStyles.Bottom Or AnchorStyles.Right
+        AddHandler cmbType.SelectedIndexChanged, AddressOf cmbSocialType_SelectedIndexChanged
         If xSocial IsNot Nothing Then
             SetComboId(cmbType, xSocial.Value("ShortName"))
             cmbType.Enabled = False
@@ -324,13 +331,19 @@ ErrorHandler:
         If xfrm.ShowDialog(Me) <> Windows.Forms.DialogResult.OK OrElse cmbType.SelectedItem Is Nothing Then Return Nothing
 
         Dim xApp As UCClient.dbPacket = cmbType.SelectedItem
-        Dim xp As UCClient.dbPacket
+        Dim xp As New UCClient.dbPacket("Social")
+        ' The last child of each option panel is the add-in's control, as GetCrmConfig reads it.
+        For Each ctlPanel As Control In pnlOptions.Controls
+            For Each xOption As UCClient.dbPacket In CObj(ctlPanel.Controls(ctlPanel.Controls.Count - 1)).GetValues.SubPackets
+                xp.Append(xOption)
+            Next
+        Next
         If xSocial Is Nothing Then
-            xp = New UCClient.dbPacket("Social")
             xp.Value("Id") = UCase(GetGuid())
             xp.Value("Disabled") = "0"
         Else
-            xp = xSocial.Clone("")
+            xp.Value("Id") = xSocial.Value("Id")
+            xp.Value("Disabled") = xSocial.Value("Disabled", "0")
         End If
         xp.Value("Name") = IIf(Len(txtName.Text) > 0, txtName.Text, xApp.Value("Description"))
         xp.Value("ShortName") = xApp.Value("Name")
@@ -347,6 +360,46 @@ ErrorHandler:
         DealError(Err.Description & " @ frmConfig.EditSocial")
         Resume Next
     End Function
+
+    ''' <summary>
+    ''' Shows the chosen add-in's option panels in the social entry box, stacked as SetApp stacks
+    ''' them on the CRM page and filled from the entry being edited (the box's Tag); the box grows
+    ''' to hold them.
+    ''' </summary>
+    Private Sub cmbSocialType_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+        On Error GoTo ErrorHandler
+
+        Dim xfrm As Form = CType(sender, Control).FindForm()
+        Dim pnlOptions As Control = xfrm.Controls("pnlOptions")
+        Dim xApp As UCClient.dbPacket = CType(sender, ComboBox).SelectedItem
+        Dim xConfig As UCClient.dbPacket = xfrm.Tag
+        If xConfig Is Nothing Then xConfig = New UCClient.dbPacket("Configuration")
+        Dim nHeight As Integer = pnlOptions.Height
+        pnlOptions.Controls.Clear()
+        pnlOptions.Height = 0
+
+        Dim objCustom As UCClient.Interfaces.IDevice = CreateNetObjectFrom(My.Application.Info.DirectoryPath & "\" & xApp.Value("Filename"), xApp.Value("Name"))
+        If objCustom IsNot Nothing Then
+            objCustom.SetProperty("Translation", gTranslate)
+            For Each xTag As UCClient.dbPacket In objCustom.GetProperty("ConfigurationControls").SubPackets
+                Dim objControl As Control = Nothing
+                objControl = objCustom.GetProperty(xTag.Value("Id"))
+                If objControl Is Nothing Then Continue For
+                Dim objPanel As New ctlConfigPanel
+                objPanel.Parent = pnlOptions
+                objPanel.Location = New Point(0, pnlOptions.Height)
+                objPanel.Width = pnlOptions.Width
+                objPanel.SetConfigControl(QT(xTag.Value("Name")), objControl, xConfig)
+                pnlOptions.Height += objPanel.Height
+            Next
+        End If
+        xfrm.ClientSize = New Size(xfrm.ClientSize.Width, xfrm.ClientSize.Height - nHeight + pnlOptions.Height)
+
+        Exit Sub
+ErrorHandler:
+        DealError(Err.Description & " @ frmConfig.cmbSocialType_SelectedIndexChanged")
+        Resume Next
+    End Sub
 
     ''' <summary>
     ''' The one-time hints are marked shown under User\Hint; removing those marks shows them again

@@ -555,8 +555,10 @@ Namespace UCClient
             End Get
         End Property
 
+        ' The error text given, else the result packet's Description.
         Public ReadOnly Property ErrorText As String
             Get
+                If Len(m_ErrorText) = 0 AndAlso m_Packet IsNot Nothing Then Return CStr(m_Packet.Value("Description"))
                 Return m_ErrorText
             End Get
         End Property

@@ -363,6 +363,19 @@ Namespace UCClient
                     Return iResult
                 Case "CONDITION", "CONDITION.AND"
                     Return If(MatchAll(xRow, xCond, sPrefix), 1, 0)
+                Case "DAY"
+                    ' The call filter's day of the week of Start: 0 = Sunday .. 6 = Saturday,
+                    ' 7 = weekdays, 8 = weekends.
+                    Dim sDay As String = xCond.InnerText
+                    If Len(sDay) = 0 Then Return -1
+                    Dim d As Date
+                    If Not Date.TryParse(CStr(xRow.Value("Start")), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, d) Then Return 0
+                    Dim iDay As Integer = d.DayOfWeek
+                    Select Case sDay
+                        Case "7" : Return If(iDay >= 1 AndAlso iDay <= 5, 1, 0)
+                        Case "8" : Return If(iDay = 0 OrElse iDay = 6, 1, 0)
+                    End Select
+                    Return If(CStr(iDay) = sDay, 1, 0)
             End Select
             Dim sExpr As String = CStr(xCond.Attribute("Expression"))
             If Len(sExpr) = 0 AndAlso xCond.Count > 0 Then Return If(MatchAll(xRow, xCond, sPrefix & sName & "\"), 1, 0)

@@ -70,7 +70,8 @@ Public Class SwitchTests
   <Fact>
   Public Sub DroppedIncomingCallRingsThisPhone()
     Fixture.SignIn()
-    IO.File.WriteAllText(IO.Path.Combine(Fixture.DropFolder, "call.xml"), "<Call><From>01632960099</From><Name>Jones</Name></Call>")
+    IO.File.WriteAllText(IO.Path.Combine(Fixture.Folder, "call.xml"), "<Call><From>01632960099</From><Name>Jones</Name></Call>")
+    IO.File.Move(IO.Path.Combine(Fixture.Folder, "call.xml"), IO.Path.Combine(Fixture.DropFolder, "call.xml"))
     WaitFor(Function() gDevice.State = "RINGING")
     Assert.Equal("RINGING", gDevice.State)
     Assert.False(IO.File.Exists(IO.Path.Combine(Fixture.DropFolder, "call.xml")))
