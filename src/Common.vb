@@ -107,8 +107,8 @@ Public Module Common
     hHandle = gTrayMenu.Handle
     AddHandler gTrayMenu.DoAction, AddressOf RunAction
     ApplySettings()
-    ' The program's folder (a test runner's shadow copy of the program lacks Menu.xml).
-    Dim xMenu As UCClient.dbPacket = UCClient.UCDatabase.StringToPacket(System.IO.File.ReadAllText(System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Menu.xml")))
+    ' The program's own folder (CodeBase: a test runner's shadow copy of the program lacks Menu.xml).
+    Dim xMenu As UCClient.dbPacket = UCClient.UCDatabase.StringToPacket(System.IO.File.ReadAllText(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase).LocalPath), "Menu.xml")))
     gTrayMenu.Initialize(gAppDisplayName, xMenu, gDevice)
     Return bStarted
 eTrap:
@@ -262,12 +262,32 @@ eTrap:
         c.Initialize(CType(devCommon, UCClient.Interfaces.IDevice), "USER", New UCClient.dbFilter, "OPERATOR")
       Case "CONTACTS"
         Dim c As New Contacts
-        ShowInWindow(c, QT("Contacts"), sName, 560, 420)
+        f = ShowInWindow(c, QT("Contacts"), sName, 560, 420)
+        ' A search bar: the text (Enter searches) in the company directory or the linked address books.
+        Dim ts As New ToolStrip
+        ts.Tag = c
+        Dim txtSearch As New ToolStripTextBox("txtSearch")
+        ' Mono sizes a tool strip's text box by its text; its minimum size keeps it open.
+        txtSearch.TextBox.MinimumSize = New Size(200, 0)
+        Dim cmbSource As New ToolStripComboBox("cmbSource")
+        cmbSource.Size = New Size(160, 23)
+        cmbSource.DropDownStyle = ComboBoxStyle.DropDownList
+        cmbSource.Items.AddRange(New Object() {QT("Company directory"), QT("Address books")})
+        cmbSource.SelectedIndex = 0
+        ts.Items.AddRange(New ToolStripItem() {New ToolStripLabel(QT("Search")), txtSearch, cmbSource})
+        AddHandler txtSearch.KeyDown, AddressOf SearchContacts
+        AddHandler cmbSource.SelectedIndexChanged, AddressOf SearchContacts
+        f.Controls.Add(ts)
         c.Initialize(New UCClient.dbFilter)
       Case "CALLHISTORY"
+        ' The signed-in user's calls on the server by filter (the device's own log takes no filter).
         Dim c As New CallHistory
-        ShowInWindow(c, QT("Call history"), sName, 600, 400)
-        c.Initialize(gDevice)
+        f = ShowInWindow(c, QT("Call history"), sName, 600, 400)
+        Dim ts As New ToolStrip
+        ts.Tag = c
+        ts.Items.Add(QT("Filter") & "...", Nothing, AddressOf FilterCallHistory).Name = "tsFilter"
+        f.Controls.Add(ts)
+        c.Initialize("CONNECTION", New UCClient.dbFilter("UserId", gSession.User.Id))
       Case "MESSAGES"
         Dim c As New MessageHistory
         ShowInWindow(c, QT("Messages"), sName, 560, 420)
@@ -292,6 +312,45 @@ eTrap:
     f.Show()
     Return f
   End Function
+
+  ''' <summary>Enter in the Contacts window's search box, or another choice of where to search: the
+  ''' contacts whose name holds the text, in the company directory or the linked address books.</summary>
+  Private Sub SearchContacts(ByVal sender As Object, ByVal e As EventArgs)
+    On Error GoTo eTrap
+    If TypeOf e Is KeyEventArgs Then
+      If CType(e, KeyEventArgs).KeyCode <> Keys.Enter Then Exit Sub
+      CType(e, KeyEventArgs).SuppressKeyPress = True
+    End If
+    Dim ts As ToolStrip = CType(sender, ToolStripItem).Owner
+    Dim c As Contacts = ts.Tag
+    Dim xFilter As New UCClient.dbFilter
+    xFilter.Value("DisplayName") = Trim(ts.Items("txtSearch").Text)
+    xFilter.SubPacket("DisplayName").Attribute("Operator") = "Like"
+    If CType(ts.Items("cmbSource"), ToolStripComboBox).SelectedIndex = 1 Then
+      c.Initialize(CType(devCommon, UCClient.Interfaces.IDevice), xFilter)
+    Else
+      c.Initialize(xFilter)
+    End If
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.SearchContacts")
+    Resume Next
+  End Sub
+
+  ''' <summary>The Call history window's Filter button: the filter dialog on the window's calls.</summary>
+  Private Sub FilterCallHistory(ByVal sender As Object, ByVal e As EventArgs)
+    On Error GoTo eTrap
+    Dim c As CallHistory = CType(sender, ToolStripItem).Owner.Tag
+    If c.ConfigureFilter("", Nothing).Success Then
+      ' The dialog's filter replaces the whole filter: the window keeps to the user's own calls.
+      c.Filter.Value("UserId") = gSession.User.Id
+      c.Redraw()
+    End If
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.FilterCallHistory")
+    Resume Next
+  End Sub
 
   ''' <summary>Opens a chat: on a thread (ThreadMessageId=), to a destination (Destination=), on
   ''' the message it is given, or a new one.</summary>

@@ -50,6 +50,9 @@ Public Class ctlMessage3
         End Get
         Set(ByVal Value As String)
             rtb.Rtf = Value
+            ' Mono reads an Rtf of one empty paragraph (the composer's) as a line break, where
+            ' Windows reads it as no text.
+            If rtb.Text = vbLf Then rtb.Clear()
         End Set
     End Property
 

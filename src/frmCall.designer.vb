@@ -318,7 +318,7 @@ Partial Class frmCall
     Me.txtHeld.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
     Me.txtHeld.Location = New System.Drawing.Point(26, 11)
     Me.txtHeld.Name = "txtHeld"
-    Me.txtHeld.Size = New System.Drawing.Size(70, 13)
+    Me.txtHeld.Size = New System.Drawing.Size(70, 15)
     Me.txtHeld.TabIndex = 19
     Me.txtHeld.Text = "-"
     Me.txtHeld.TextAlign = System.Drawing.ContentAlignment.TopRight
@@ -356,7 +356,7 @@ Partial Class frmCall
     Me.txtOther.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
     Me.txtOther.Location = New System.Drawing.Point(26, 11)
     Me.txtOther.Name = "txtOther"
-    Me.txtOther.Size = New System.Drawing.Size(70, 13)
+    Me.txtOther.Size = New System.Drawing.Size(70, 15)
     Me.txtOther.TabIndex = 19
     Me.txtOther.Text = "-"
     Me.txtOther.TextAlign = System.Drawing.ContentAlignment.TopRight
@@ -394,7 +394,7 @@ Partial Class frmCall
     Me.txtRinging.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
     Me.txtRinging.Location = New System.Drawing.Point(26, 11)
     Me.txtRinging.Name = "txtRinging"
-    Me.txtRinging.Size = New System.Drawing.Size(70, 13)
+    Me.txtRinging.Size = New System.Drawing.Size(70, 15)
     Me.txtRinging.TabIndex = 19
     Me.txtRinging.Text = "-"
     Me.txtRinging.TextAlign = System.Drawing.ContentAlignment.TopRight
@@ -432,7 +432,7 @@ Partial Class frmCall
     Me.txtConnected.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
     Me.txtConnected.Location = New System.Drawing.Point(26, 11)
     Me.txtConnected.Name = "txtConnected"
-    Me.txtConnected.Size = New System.Drawing.Size(70, 13)
+    Me.txtConnected.Size = New System.Drawing.Size(70, 15)
     Me.txtConnected.TabIndex = 19
     Me.txtConnected.Text = "-"
     Me.txtConnected.TextAlign = System.Drawing.ContentAlignment.TopRight
@@ -470,7 +470,7 @@ Partial Class frmCall
     Me.txtDuration.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
     Me.txtDuration.Location = New System.Drawing.Point(26, 11)
     Me.txtDuration.Name = "txtDuration"
-    Me.txtDuration.Size = New System.Drawing.Size(70, 13)
+    Me.txtDuration.Size = New System.Drawing.Size(70, 15)
     Me.txtDuration.TabIndex = 19
     Me.txtDuration.Text = "-"
     Me.txtDuration.TextAlign = System.Drawing.ContentAlignment.TopRight
@@ -508,7 +508,7 @@ Partial Class frmCall
     Me.txtTrunk.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
     Me.txtTrunk.Location = New System.Drawing.Point(26, 11)
     Me.txtTrunk.Name = "txtTrunk"
-    Me.txtTrunk.Size = New System.Drawing.Size(70, 13)
+    Me.txtTrunk.Size = New System.Drawing.Size(70, 15)
     Me.txtTrunk.TabIndex = 19
     Me.txtTrunk.Text = "-"
     Me.txtTrunk.TextAlign = System.Drawing.ContentAlignment.TopRight
@@ -545,7 +545,7 @@ Partial Class frmCall
     Me.txtDir.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
     Me.txtDir.Location = New System.Drawing.Point(26, 11)
     Me.txtDir.Name = "txtDir"
-    Me.txtDir.Size = New System.Drawing.Size(70, 13)
+    Me.txtDir.Size = New System.Drawing.Size(70, 15)
     Me.txtDir.TabIndex = 19
     Me.txtDir.Text = "-"
     Me.txtDir.TextAlign = System.Drawing.ContentAlignment.TopRight
@@ -619,7 +619,7 @@ Partial Class frmCall
     Me.txtCalledName.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
     Me.txtCalledName.Location = New System.Drawing.Point(118, 11)
     Me.txtCalledName.Name = "txtCalledName"
-    Me.txtCalledName.Size = New System.Drawing.Size(198, 13)
+    Me.txtCalledName.Size = New System.Drawing.Size(198, 15)
     Me.txtCalledName.TabIndex = 25
     Me.txtCalledName.Text = "-"
     '
@@ -628,7 +628,7 @@ Partial Class frmCall
     Me.Label2.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
     Me.Label2.Location = New System.Drawing.Point(13, 55)
     Me.Label2.Name = "Label2"
-    Me.Label2.Size = New System.Drawing.Size(80, 13)
+    Me.Label2.Size = New System.Drawing.Size(80, 15)
     Me.Label2.TabIndex = 1
     Me.Label2.Text = "Called:"
     '
@@ -646,7 +646,7 @@ Partial Class frmCall
     Me.Label3.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
     Me.Label3.Location = New System.Drawing.Point(13, 87)
     Me.Label3.Name = "Label3"
-    Me.Label3.Size = New System.Drawing.Size(80, 13)
+    Me.Label3.Size = New System.Drawing.Size(80, 15)
     Me.Label3.TabIndex = 2
     Me.Label3.Text = "Start:"
     '
@@ -688,7 +688,7 @@ Partial Class frmCall
     Me.txtCallerName.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
     Me.txtCallerName.Location = New System.Drawing.Point(118, 11)
     Me.txtCallerName.Name = "txtCallerName"
-    Me.txtCallerName.Size = New System.Drawing.Size(198, 13)
+    Me.txtCallerName.Size = New System.Drawing.Size(198, 15)
     Me.txtCallerName.TabIndex = 25
     Me.txtCallerName.Text = "-"
     '
@@ -697,7 +697,7 @@ Partial Class frmCall
     Me.Label1.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
     Me.Label1.Location = New System.Drawing.Point(13, 24)
     Me.Label1.Name = "Label1"
-    Me.Label1.Size = New System.Drawing.Size(80, 13)
+    Me.Label1.Size = New System.Drawing.Size(80, 15)
     Me.Label1.TabIndex = 0
     Me.Label1.Text = "Caller:"
     '

@@ -592,12 +592,16 @@ Namespace UCClient
         End Function
 
         ' xMessage: Text (or Body) and ThreadMessageId (a new thread when empty).
+        ' The sender's own line is told of its send and of SetRead as MessageRemove, not
+        ' MessageUpdate: both reload MessageHistory, but Chat draws every MessageUpdate of its
+        ' thread as a new bubble (it draws its own sends itself) and TrayMenu previews it.
         Public Function SendMessage(ByVal sDestination As String, ByVal xMessage As dbPacket) As dbResult Implements Interfaces.IDeviceMessaging.SendMessage
             Dim xRow As dbPacket = Nothing
             Dim xResult As dbResult = Run("SendMessage to " & sDestination,
                 Function(xDev)
                     Dim sError As String = ""
                     xRow = m_Switch.PostMessage(LineUser(), sDestination, xMessage.Value("Text", xMessage.Value("Body")), xMessage.Value("ThreadMessageId"), sError)
+                    If xRow IsNot Nothing Then m_Switch.Queue(xDev.Id, "MessageRemove", xRow.Clone(""))
                     Return sError
                 End Function)
             If xResult.Success Then xResult.Packet = xRow.Clone("")
@@ -614,9 +618,13 @@ Namespace UCClient
                     If xUser Is Nothing OrElse Not DeviceSwitch.SameText(xMsg.Value("Destination"), xUser.Value("ShortName")) Then Continue For
                     Dim xValues As New dbPacket("Values")
                     xValues.Value("Unread") = If(bRead, "0", "1")
+                    If xMsg.Value("Unread") = xValues.Value("Unread") Then Continue For
                     m_Session.UpdateRow("MESSAGE", xMsg.Id, xValues)
+                    xMsg.Value("Unread") = xValues.Value("Unread")
+                    m_Switch.Queue(LineId(), "MessageRemove", xMsg)
                 Next
             End SyncLock
+            m_Switch.Flush()
             Return New dbResult("SUCCESS")
         End Function
 

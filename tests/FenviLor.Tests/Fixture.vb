@@ -39,6 +39,8 @@ Public Module Fixture
     Common.SaveSetting("User\Password", "anna1")
     Common.SaveSetting("Machine\Devices\MainDevice\DropFolder", DropFolder)
     Assert.True(Common.Start(), "the program did not start")
+    ' Mono's tray icon clean-up can hang the end of the run once a balloon was shown.
+    AddHandler AppDomain.CurrentDomain.DomainUnload, Sub(s, e) gTrayMenu.TrayIcon.Visible = False
   End Sub
 
   ''' <summary>Lets the program's queued UI work (BeginInvoke, timers) run for a while.</summary>

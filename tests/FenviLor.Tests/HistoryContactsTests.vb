@@ -196,6 +196,66 @@ Public Class HistoryContactsTests
     Assert.Equal("00:01:40", Mem(c, "txtDuration").Text)
   End Sub
 
+  <Fact>
+  Public Sub ContactsWindowSearchesTheDirectoryAndTheLinkedAddressBooksFromItsBox()
+    Dim sFile As String = IO.Path.Combine(Fixture.Folder, "H14Contacts.xml")
+    IO.File.WriteAllText(sFile, "<Contacts><Contact><Id>B1</Id><DisplayName>Zeta Books</DisplayName><Telephone><Work>01614960301</Work></Telephone></Contact><Contact><Id>B2</Id><DisplayName>Yew Garden</DisplayName></Contact></Contacts>")
+    Dim oBook As Object = Common.CreateNetObjectFrom(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Contacts).Assembly.Location), "addinContacts.dll"), "AddinContacts.ContactsFile")
+    oBook.Initialize(New dbPacket("Configuration", "Id=H14BOOK,Name=H14 book,ContactsFile=" & sFile))
+    oBook.Load()
+    UCClient.AccountManagement.Register(oBook)
+
+    Common.RunAction("Open(Contacts)", Nothing)
+    Dim c As Contacts = CType(WindowOf(GetType(Contacts)), Contacts)
+    Assert.True(WaitFor(Function() Names(c).Count = 25))
+    Dim ts As ToolStrip = Bar(c)
+    Dim txtSearch As ToolStripTextBox = CType(ts.Items("txtSearch"), ToolStripTextBox)
+    txtSearch.Text = "Zeta 2"
+    Invoke(txtSearch.TextBox, "OnKeyDown", New KeyEventArgs(Keys.Enter))
+    Assert.True(WaitFor(Function() String.Join(",", Names(c)) = "Zeta 20,Zeta 21,Zeta 22,Zeta 23,Zeta 24,Zeta 25,Zeta 26,Zeta 27,Zeta 28,Zeta 29"))
+
+    ' The address books: one group per linked book, searched by the same text.
+    txtSearch.Text = "Zeta"
+    CType(ts.Items("cmbSource"), ToolStripComboBox).SelectedIndex = 1
+    Assert.True(WaitFor(Function() Names(c).Contains("Zeta Books")))
+    Assert.DoesNotContain("Zeta 20", Names(c))
+    Assert.DoesNotContain("Yew Garden", Names(c))
+    Assert.NotNull(ContactRow(c, "Zeta Books"))
+    Assert.Equal("H14BOOK", ContactRow(c, "Zeta Books").Value("DeviceId"))
+  End Sub
+
+  <Fact>
+  Public Sub CallHistoryWindowFiltersTheUsersOwnCallsThroughItsFilterButton()
+    ' An inbound connection of ben's (user 2), which anna's window never shows.
+    Dim xValues As New dbPacket("Values", "CallHistoryId=H14CALL,UserId=2,DeviceId=102,Start=2024-06-06 09:00:00,Direction=I")
+    xValues.Value("CallHistory\Direction") = "I"
+    Assert.True(gSession.dbSet("CONNECTIONHISTORY", New dbFilter("Id=H14B"), xValues, New dbOptions("CanCreate")).Success)
+
+    Common.RunAction("Open(CallHistory)", Nothing)
+    Dim h As CallHistory = CType(WindowOf(GetType(CallHistory)), CallHistory)
+    Assert.True(WaitFor(Function() FindCall(h, "1002") >= 0))
+    Assert.True(FindCall(h, "H14CALL") < 0)
+
+    Dim tsFilter As ToolStripItem = Bar(h).Items("tsFilter")
+    RunModal("frmCallFilter", Sub(f)
+                                Dim cmbDirection As ComboBox = CType(f.Controls.Find("cmbDirection", True)(0), ComboBox)
+                                For i As Integer = 0 To cmbDirection.Items.Count - 1
+                                  If CType(cmbDirection.Items(i), dbPacket).Value("Id") = "I" Then cmbDirection.SelectedIndex = i
+                                Next
+                                CType(f.Controls.Find("OK", True)(0), Button).PerformClick()
+                              End Sub, Function()
+                                         tsFilter.PerformClick()
+                                         Return True
+                                       End Function)
+    Assert.True(WaitFor(Function() FindCall(h, "1001") >= 0 AndAlso FindCall(h, "1002") < 0))
+    Fixture.Pump(500)
+    Assert.True(FindCall(h, "H14CALL") < 0, "another user's call shown: the window must keep to the user's own calls")
+    For Each r As DataGridViewRow In h.Grid.Rows
+      Dim xRow As dbPacket = TryCast(r.Tag, dbPacket)
+      If xRow IsNot Nothing AndAlso Len(xRow.Value("CallId")) > 0 Then Assert.Equal("I", CStr(xRow.Value("Direction")))
+    Next
+  End Sub
+
   '--- faults the jobs rest on
 
   <Fact>
@@ -297,6 +357,27 @@ Public Class HistoryContactsTests
     For Each r As DataGridViewRow In CType(Mem(c, "grdResults"), DataGridView).Rows
       Dim xTag As dbPacket = TryCast(r.Tag, dbPacket)
       If xTag IsNot Nothing AndAlso xTag.Value("DisplayName") = sName Then Return xTag
+    Next
+    Return Nothing
+  End Function
+
+  ''' <summary>The control of that type in a window that the start opened (closed after the test).</summary>
+  Private Function WindowOf(ByVal t As Type) As Control
+    For Each f As Form In Application.OpenForms
+      For Each ctl As Control In f.Controls
+        If t.IsInstanceOfType(ctl) Then
+          m_Forms.Add(f)
+          Return ctl
+        End If
+      Next
+    Next
+    Return Nothing
+  End Function
+
+  ''' <summary>The tool bar of the window that holds the control.</summary>
+  Private Shared Function Bar(ByVal ctl As Control) As ToolStrip
+    For Each c As Control In ctl.Parent.Controls
+      If TypeOf c Is ToolStrip Then Return CType(c, ToolStrip)
     Next
     Return Nothing
   End Function

@@ -294,6 +294,38 @@ Public Class MessagesTests
   End Sub
 
   <Fact>
+  Public Sub MessageHistoryFollowsWhatAnOpenChatReadsAndSends()
+    Dim sThread As String = Guid.NewGuid().ToString()
+    Dim xFirst As dbPacket = Drop("ben", "Read me " & sThread, sThread)
+    Dim h As New MessageHistory
+    Dim fh As Form = OnForm(h)
+    h.Initialize(gDevice)
+    CType(Member(h, "tsMessages"), ToolStripMenuItem).PerformClick()
+    Assert.True(WaitFor(Function() RowOf(h, "Read me " & sThread) IsNot Nothing))
+    Assert.True(RowOf(h, "Read me " & sThread).DefaultCellStyle.Font.Italic)
+
+    Dim c As New Chat
+    Dim f As Form = OnForm(c)
+    c.Initialize(CType(gDevice, UCClient.Interfaces.IDeviceTelephony), xFirst)
+    Assert.True(WaitFor(Function()
+                          Dim r As DataGridViewRow = RowOf(h, "Read me " & sThread)
+                          Return r IsNot Nothing AndAlso (r.DefaultCellStyle.Font Is Nothing OrElse Not r.DefaultCellStyle.Font.Italic)
+                        End Function), "still unread in the list")
+
+    ' Typed into the new Chat's composer, so the text is exactly what was typed.
+    Dim rtb As RichTextBox = CType(Member(Member(c, "msgCreate"), "rtb"), RichTextBox)
+    rtb.SelectedText = "Reply " & sThread & vbLf
+    Fire(rtb, "OnKeyDown", New KeyEventArgs(Keys.Enter Or Keys.Control))
+    Fire(rtb, "OnKeyUp", New KeyEventArgs(Keys.Enter))
+    Assert.True(WaitFor(Function() RowOf(h, "Reply " & sThread) IsNot Nothing), "the sent message is not listed as typed")
+    Dim lBubbles As List(Of String) = Bubbles(c)
+    lBubbles.Sort()
+    Assert.Equal(New String() {"Read me " & sThread, "Reply " & sThread}, lBubbles.ToArray())
+    f.Close()
+    fh.Close()
+  End Sub
+
+  <Fact>
   Public Sub ChatInitializedBeforeItIsOnAFormShowsItsHistory()
     Dim sThread As String = Guid.NewGuid().ToString()
     Dim xFirst As dbPacket = Drop("ben", "Early " & sThread, sThread)

@@ -198,7 +198,7 @@ Public Class TrayTests
       Assert.Equal(New String() {"Probe(3)"}, Raised(Sub() mnu.Items(2).PerformClick()).ToArray())
       mnu.Close()
     Finally
-      gTrayMenu.Initialize("FenviLor", UCDatabase.StringToPacket(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Menu.xml"))), gDevice)
+      gTrayMenu.Initialize("FenviLor", UCDatabase.StringToPacket(IO.File.ReadAllText(IO.Path.Combine(IO.Path.GetDirectoryName(New Uri(GetType(TrayMenu).Assembly.CodeBase).LocalPath), "Menu.xml"))), gDevice)
     End Try
   End Sub
 
@@ -349,9 +349,12 @@ Public Class TrayTests
     xCombinedSettings.Value("User\Events\Applications\Event7\Application") = "/bin/sh"
     xCombinedSettings.Value("User\Events\Applications\Event7\Parameters") = "-c ""echo %Call\CallerContact\Tel% > " & sOut & """"
     Try
+      ' A call in progress, and a second one ringing whose preview has the button.
+      Phone.Answer(Ring("01632960117", "Talking").Id)
       Dim xCall As dbPacket = Ring("01632960108", "Custom")
       Button(Preview(xCall.Id), "Custom(Event7").PerformClick()
-      Assert.True(WaitFor(Function() IO.File.Exists(sOut) AndAlso IO.File.ReadAllText(sOut).Contains("01632960108")), "the program did not get the call's number")
+      Assert.True(WaitFor(Function() IO.File.Exists(sOut) AndAlso Len(IO.File.ReadAllText(sOut)) > 0), "the program did not run")
+      Assert.Equal("01632960108", Trim(IO.File.ReadAllText(sOut)).Replace(vbLf, ""))
     Finally
       xCombinedSettings.SubPacket("User\Events\Applications\Event7").RemoveFromParent()
       HangupAll()
@@ -467,6 +470,9 @@ Public Class TrayTests
   <Fact>
   Public Sub J7_ACopiedNumberOffersItselfAndAClickDialsIt()
     ClipDialing = True
+    ' The rules as the settings dialog saves them: no minimum or maximum, numbers starting with 0.
+    xCombinedSettings.Value("User\Dialing\ValidMin") = ""
+    xCombinedSettings.Value("User\Dialing\ValidMax") = ""
     xCombinedSettings.Value("User\Dialing\ValidStart") = "0"
     Try
       ' Not a number the rules allow: no offer.
