@@ -302,7 +302,7 @@ L1:
                     If xValues.HasValue("ThreadMessageId") Then
                         .Tag = "message(ThreadMessageId=" & xValues.Value("ThreadMessageId") & ")"
                     Else
-                        .Tag = "setread(Thread,Id=" & xValues.Value("ThreadMessageId") & ");" & "message(Destination=" & xValues.Value("CreateUser\ShortName") & ")"
+                        .Tag = "setread(Thread,Id=" & xValues.Value("Id") & ");" & "message(Destination=" & xValues.Value("CreateUser\ShortName") & ")"
                     End If
                     ToolTip.SetToolTip(btnActions(2), QT("Reply to message"))
                     .Image = Resources.GetPicture("Reply16")

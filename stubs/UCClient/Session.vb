@@ -708,6 +708,17 @@ Namespace UCClient
             For Each xRow As dbPacket In Table("CONNECTIONHISTORY")
                 If String.Equals(CStr(xRow.Value("CallHistoryId")), sCallId, StringComparison.OrdinalIgnoreCase) Then lRows.Add(xRow)
             Next
+            Dim sPath As String = ""
+            If lRows.Count = 0 Then
+                ' A call in progress, asked for by its Id or by one of its live connections (the
+                ' call preview): its CONNECTION rows, whose Call\ values describe the call.
+                Dim xLive As dbPacket = FindBy("CONNECTION", "Id", sCallId)
+                If xLive IsNot Nothing Then sCallId = CStr(xLive.Value("CallId"))
+                For Each xRow As dbPacket In Table("CONNECTION")
+                    If String.Equals(CStr(xRow.Value("CallId")), sCallId, StringComparison.OrdinalIgnoreCase) Then lRows.Add(xRow)
+                Next
+                sPath = "Call\"
+            End If
             If lRows.Count = 0 Then Return Nothing
             SortRows(lRows, New dbSorts("Start"))
             Dim xResult As New dbPacket("Result")
@@ -716,8 +727,14 @@ Namespace UCClient
             For Each xValue As dbPacket In lRows(0).SubPacket("CallHistory").SubPackets
                 xCall.Append(xValue)
             Next
-            xCall.SubPacket("CallerContact", True) = lRows(0).SubPacket("CallerContact")
-            xCall.SubPacket("CalledContact", True) = lRows(0).SubPacket("CalledContact")
+            xCall.SubPacket("CallerContact", True) = lRows(0).SubPacket(sPath & "CallerContact")
+            xCall.SubPacket("CalledContact", True) = lRows(0).SubPacket(sPath & "CalledContact")
+            If Len(sPath) > 0 Then
+                xCall.Value("Start") = lRows(0).Value("Start")
+                xCall.Value("Direction") = lRows(0).Value("Direction")
+                xCall.Value("CallerTel") = xCall.Value("CallerContact\Tel")
+                xCall.Value("CalledTel") = xCall.Value("CalledContact\Tel")
+            End If
             Dim xConnections As dbPacket = xCall.SubPacket("Connections", True)
             For Each xRow As dbPacket In lRows
                 xConnections.Append(xRow)

@@ -39,8 +39,9 @@ Public Module Fixture
     Common.SaveSetting("User\Password", "anna1")
     Common.SaveSetting("Machine\Devices\MainDevice\DropFolder", DropFolder)
     Assert.True(Common.Start(), "the program did not start")
-    ' Mono's tray icon clean-up can hang the end of the run once a balloon was shown.
-    AddHandler AppDomain.CurrentDomain.DomainUnload, Sub(s, e) gTrayMenu.TrayIcon.Visible = False
+    ' Mono's clean-up of the tray (its icon once a balloon was shown, the number box of its menu)
+    ' can hang or fail at the end of the run when left to the finalizers.
+    AddHandler AppDomain.CurrentDomain.DomainUnload, Sub(s, e) gTrayMenu.Dispose()
   End Sub
 
   ''' <summary>Lets the program's queued UI work (BeginInvoke, timers) run for a while.</summary>

@@ -68,6 +68,29 @@ Public Class SwitchTests
   End Sub
 
   <Fact>
+  Public Sub ShowCallOfALiveConnectionShowsTheCallInProgress()
+    Fixture.SignIn()
+    gTrayMenu.RaiseAction("Dial(Destination=203)", New dbPacket)
+    WaitFor(Function() gDevice.State = "OFFHOOK")
+    Dim sConnectionId As String = Telephony().GetConnectionId("*")
+    ' The call preview's panel raises ShowCall with the Id of the connection it shows.
+    Common.RunAction("ShowCall(" & sConnectionId & ")", New dbPacket)
+    Dim f As frmCall = Nothing
+    WaitFor(Function()
+              For Each fOpen As Form In Application.OpenForms
+                If TypeOf fOpen Is frmCall Then f = CType(fOpen, frmCall)
+              Next
+              Return f IsNot Nothing
+            End Function)
+    Assert.NotNull(f)
+    Assert.Equal("203", f.txtCalled.Text)
+    Assert.Equal("201", f.txtCaller.Text)
+    f.Close()
+    gTrayMenu.RaiseAction("Hangup(ConnectionId=" & sConnectionId & ")", New dbPacket)
+    WaitFor(Function() gDevice.State = "ONHOOK")
+  End Sub
+
+  <Fact>
   Public Sub DroppedIncomingCallRingsThisPhone()
     Fixture.SignIn()
     IO.File.WriteAllText(IO.Path.Combine(Fixture.Folder, "call.xml"), "<Call><From>01632960099</From><Name>Jones</Name></Call>")

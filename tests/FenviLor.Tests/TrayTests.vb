@@ -382,6 +382,14 @@ Public Class TrayTests
     Assert.Equal("0", CStr(Unread(xMessage.Id)))
   End Sub
 
+  Private Shared Function Message(ByVal sBody As String) As dbPacket
+    Dim xFound As dbPacket = Nothing
+    For Each x As dbPacket In CType(gDevice, UCClient.Interfaces.IDeviceMessaging).GetMessages(New dbFilter("Body", sBody), 10).Entities
+      xFound = x
+    Next
+    Return xFound
+  End Function
+
   Private Shared Function Unread(ByVal sId As String) As String
     Return CStr(gSession.dbGet("MESSAGE", New dbFilter("Id", sId)).FirstEntity.Value("Unread"))
   End Function
@@ -405,6 +413,29 @@ Public Class TrayTests
     Assert.True(WaitFor(Function() Unread(lMessages(1).Id) = "0"), "the closed message is still unread")
     Assert.Equal("1", Unread(lMessages(0).Id))
     Preview(lMessages(0).Id).Close()
+  End Sub
+
+  <Fact>
+  Public Sub J6_ReplyToAMessageWithoutAThreadMarksItsThreadRead()
+    Dim sBody As String = "Alone " & Guid.NewGuid().ToString()
+    Dim sOther As String = "Other " & Guid.NewGuid().ToString()
+    Drop("<Message><From>carla</From><Body>" & sOther & "</Body></Message>")
+    Drop("<Message><From>ben</From><Body>" & sBody & "</Body></Message>")
+    Dim xMessage As dbPacket = Nothing, xOther As dbPacket = Nothing
+    Assert.True(WaitFor(Function()
+                          xMessage = Message(sBody)
+                          xOther = Message(sOther)
+                          Return xMessage IsNot Nothing AndAlso xOther IsNot Nothing
+                        End Function))
+    ' A device that sends no ThreadMessageId: the message starts its own thread.
+    Dim xPacket As dbPacket = UCDatabase.StringToPacket("<Message><Id>" & xMessage.Id & "</Id><Body>" & sBody & "</Body>" &
+      "<CreateUser><ShortName>ben</ShortName><Name>Ben Carter</Name></CreateUser><Banner><Label>Message</Label></Banner></Message>")
+    gTrayMenu.UpdatePreview(xMessage.Id, "MESSAGE", xPacket)
+    Button(Preview(xMessage.Id), "setread(Thread").PerformClick()
+    Assert.True(WaitFor(Function() Unread(xMessage.Id) = "0"), "the thread is still unread")
+    Assert.Equal("1", Unread(xOther.Id))
+    CloseForms("Message")
+    Preview(xOther.Id).Close()
   End Sub
 
   ' A call packet as the device sends it, with n actions.
@@ -629,8 +660,9 @@ Public Class TrayTests
     Try
       Dim xHeld As dbPacket = Ring("01632960115", "Held")
       Phone.Answer(xHeld.Id)
+      ' A second call holds the first; the keypad is opened for the held one.
       Phone.MakeCall("01632960116")
-      Dim xOther As dbPacket = CallWith("01632960116")
+      Assert.True(CallWith("01632960116") IsNot Nothing)
       Assert.True(CallWith("01632960115", "HELD") IsNot Nothing)
       RunAction("SendDigits(ConnectionId=" & xHeld.Id & ")", Nothing)
       fKeys = Keypad()
