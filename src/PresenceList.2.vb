@@ -265,6 +265,7 @@ done:
                     For Each SubMesg In mesg.SubPackets
                         Call AddPeer(SubMesg.Id)
                     Next
+                    m_Peers = New Peers(m_Device, sView)
                     m_CustomIds = sCustomIds
 
                 Else

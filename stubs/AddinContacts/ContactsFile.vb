@@ -48,8 +48,9 @@ Namespace AddinContacts
 
         ' The contacts that meet every condition of Filter: Telephone by its number (digits only;
         ' "+" or "00" and the filter's CountryCallingCode read as the national "0"), any other
-        ' field by the text it contains. MaxRows limits the count; Origin, CountryCode,
-        ' LanguageCode and Blocking do not select. No match is a FAILURE (NOTFOUND).
+        ' field by the text it contains (DisplayName: the name shown, else FirstName LastName).
+        ' MaxRows limits the count; Origin, CountryCode, LanguageCode and Blocking do not select.
+        ' No match is a FAILURE (NOTFOUND).
         Public Function Search(ByVal sEntityType As String, ByVal Filter As UCClient.dbPacket) As UCClient.dbResult Implements UCClient.Interfaces.IDeviceContacts.Search
             If UCase(sEntityType) <> "CONTACT" Then Return New UCClient.dbResult("FAILURE", "NOTSUPPORTED", T("Only contacts can be searched."))
             If m_Contacts Is Nothing Then Return New UCClient.dbResult("FAILURE", "NOTLOADED", T("The address book is not loaded."))
@@ -79,6 +80,8 @@ Namespace AddinContacts
                             If Number(xTel.InnerText, sCode) = Number(sValue, sCode) Then bFound = True
                         Next
                         If Not bFound Then Return False
+                    Case "DISPLAYNAME"
+                        If InStr(CStr(xContact.Value("DisplayName", Trim(xContact.Value("FirstName") & " " & xContact.Value("LastName")))), sValue, CompareMethod.Text) = 0 Then Return False
                     Case Else
                         If InStr(CStr(xContact.Value(xCondition.Name)), sValue, CompareMethod.Text) = 0 Then Return False
                 End Select
@@ -108,19 +111,7 @@ Namespace AddinContacts
             End If
             If xContact Is Nothing Then Return New UCClient.dbResult("FAILURE", "NOTFOUND", T("No contact found."))
 
-            Dim fContact As New System.Windows.Forms.Form
-            fContact.Name = "ContactsFileContact"
-            fContact.Text = CStr(xContact.Value("DisplayName", Trim(xContact.Value("FirstName") & " " & xContact.Value("LastName"))))
-            fContact.ClientSize = New System.Drawing.Size(320, 200)
-            fContact.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
-            Dim txtDetails As New System.Windows.Forms.TextBox
-            txtDetails.Multiline = True
-            txtDetails.ReadOnly = True
-            txtDetails.ScrollBars = System.Windows.Forms.ScrollBars.Vertical
-            txtDetails.Dock = System.Windows.Forms.DockStyle.Fill
-            txtDetails.Text = xContact.DebugOutput("")
-            fContact.Controls.Add(txtDetails)
-            fContact.Show()
+            UCClient.Device.ShowContact(xContact, "ContactsFileContact")
             Log("Shown contact " & sId)
             Return New UCClient.dbResult("SUCCESS")
         End Function

@@ -2,11 +2,12 @@
 ' user's extension on the stand-in phone switch (DeviceSwitch.vb), with its calls, peers and
 ' messages, all kept in the server session's tables. Session.CommonDevice is a Device too
 ' ("UCCLIENT.COMMONDEVICE": the peers of the session; its call control acts on the user's line).
+' As an address book (IDeviceContacts) the device is the server's company directory (COMPANY).
 
 Namespace UCClient
 
     Public Class Device
-        Implements Interfaces.IDeviceTelephony, Interfaces.IDevicePeers, Interfaces.IDeviceMessaging
+        Implements Interfaces.IDeviceTelephony, Interfaces.IDevicePeers, Interfaces.IDeviceMessaging, Interfaces.IDeviceContacts
 
         Public Event DeviceEvent(ByVal Packet As dbPacket) Implements Interfaces.IDevice.DeviceEvent
         Public Event PendingEvent(ByVal Result As dbResult) Implements Interfaces.IDevicePeers.PendingEvent
@@ -34,7 +35,7 @@ Namespace UCClient
 
         ' xConfig: "Extension" (DEVICE ShortName; empty = the signed-in user's CurrentTel) and
         ' "DropFolder" (folder watched for outside events; empty = none).
-        Public Function Initialize(ByVal xConfig As dbPacket) As dbResult
+        Public Function Initialize(ByVal xConfig As dbPacket) As dbResult Implements Interfaces.IDeviceContacts.Initialize
             If xConfig Is Nothing Then xConfig = New dbPacket("Config")
             m_Session = Session.Current
             If m_Session Is Nothing Then Return New dbResult("FAILURE", "NOTCONNECTED", "No server session")
@@ -254,10 +255,52 @@ Namespace UCClient
             End Try
         End Function
 
-        ' "CreateContact": a directory (COMPANY) entry for the contact packet xValues.
-        Public Function DoAction(ByVal sAction As String, ByVal sId As String, Optional ByVal xValues As dbPacket = Nothing) As dbResult
+        ' The directory is the server's: nothing to read.
+        Public Function Load() As dbResult Implements Interfaces.IDeviceContacts.Load
+            Return New dbResult("SUCCESS")
+        End Function
+
+        ' The directory's contacts (COMPANY) that meet the filter's conditions, by DisplayName;
+        ' MaxRows limits the count, Origin and the Country values do not select.
+        Public Function Search(ByVal sEntityType As String, ByVal Filter As dbPacket) As dbResult Implements Interfaces.IDeviceContacts.Search
+            If m_Session Is Nothing Then Return New dbResult("FAILURE", "NOTINITIALIZED")
+            Dim xFilter As New dbFilter
+            If Filter IsNot Nothing Then xFilter.XmlElement = Filter.Clone("Filter").XmlElement
+            Dim sMaxRows As String = CStr(xFilter.Value("MaxRows"))
+            For Each sName As String In New String() {"MaxRows", "Origin", "CountryCallingCode", "CountryCode", "LanguageCode"}
+                xFilter.Remove(sName)
+            Next
+            Return m_Session.dbGet("COMPANY", xFilter, Nothing, New dbSorts("DisplayName"), New dbOptions("MaxRows=" & Val(sMaxRows)))
+        End Function
+
+        ' A window with a contact's details (named sName, titled with the contact's name).
+        Public Shared Sub ShowContact(ByVal xContact As dbPacket, ByVal sName As String)
+            Dim fContact As New System.Windows.Forms.Form
+            fContact.Name = sName
+            fContact.Text = CStr(xContact.Value("DisplayName", Trim(xContact.Value("FirstName") & " " & xContact.Value("LastName"))))
+            fContact.ClientSize = New System.Drawing.Size(320, 200)
+            fContact.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
+            Dim txtDetails As New System.Windows.Forms.TextBox
+            txtDetails.Multiline = True
+            txtDetails.ReadOnly = True
+            txtDetails.ScrollBars = System.Windows.Forms.ScrollBars.Vertical
+            txtDetails.Dock = System.Windows.Forms.DockStyle.Fill
+            txtDetails.Text = xContact.DebugOutput("")
+            fContact.Controls.Add(txtDetails)
+            fContact.Show()
+        End Sub
+
+        ' "CreateContact": a directory (COMPANY) entry for the contact packet xValues;
+        ' "ShowContact": a window with the directory contact sId.
+        Public Function DoAction(ByVal sAction As String, ByVal sId As String, Optional ByVal xValues As dbPacket = Nothing) As dbResult Implements Interfaces.IDeviceContacts.DoAction
             If m_Session Is Nothing Then Return New dbResult("FAILURE", "NOTINITIALIZED")
             Select Case UCase(sAction)
+                Case "SHOWCONTACT"
+                    Dim xContact As dbPacket = m_Session.FindRow("COMPANY", sId)
+                    If xContact Is Nothing Then Return New dbResult("FAILURE", "NOTFOUND", "No contact " & sId)
+                    ShowContact(xContact.Clone(""), "DeviceContact")
+                    Log("Shown contact " & sId)
+                    Return New dbResult("SUCCESS")
                 Case "CREATECONTACT"
                     If xValues Is Nothing Then xValues = New dbPacket("Contact")
                     Dim xRow As New dbPacket("COMPANY")

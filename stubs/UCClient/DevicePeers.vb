@@ -1,6 +1,6 @@
 ' Stands in for the peers and the device registry of the outside UCClient library: Peer (one
-' extension or user of the server session, followed live), Peers, AccountManagement (the loaded
-' devices) and Plugins.
+' extension or user of the server session, followed live), Peers (the peers of a type that appear
+' later), AccountManagement (the loaded devices) and Plugins.
 
 Namespace UCClient
 
@@ -119,13 +119,56 @@ Namespace UCClient
 
     End Class
 
-    ''' <summary>A live set of peers (declared by the program, never created by it).</summary>
+    ''' <summary>The peers of one type (as the device's GetPeers gives them) that appear after it
+    ''' is made: each is raised as Added (a live Peer) and then followed (Updated, Removed).</summary>
     Public Class Peers
         Public Event Added(ByVal sEntityId As String, ByVal EntityOrPeer As dbPacket)
         Public Event Updated(ByVal sEntityId As String, ByVal EntityOrPeer As dbPacket, ByVal sChanges As String)
         Public Event Removed(ByVal sEntityId As String)
 
+        Private m_Device As Interfaces.IDevicePeers
+        Private m_PeerType As String
+        Private m_Known As New Dictionary(Of String, Peer)(StringComparer.OrdinalIgnoreCase)
+        Private m_Rows As New List(Of Entities)
+
+        Public Sub New(ByVal Device As Interfaces.IDevicePeers, ByVal sPeerType As String)
+            m_Device = Device
+            m_PeerType = sPeerType
+            For Each xPeer As dbPacket In Device.GetPeers(New dbFilter("PeerType", sPeerType)).SubPackets
+                m_Known(xPeer.Id) = Nothing
+            Next
+            Dim oSession As Session = If(TypeOf Device Is Device AndAlso CType(Device, Device).Switch IsNot Nothing, CType(Device, Device).Switch.Session, Session.Current)
+            For Each sTable As String In New String() {"DEVICE", "USER"}
+                Dim oRows As Entities = oSession.dbGetEntities(sTable, New dbFilter, New dbFields("Id"), True)
+                AddHandler oRows.Added, AddressOf Row_Added
+                m_Rows.Add(oRows)
+            Next
+        End Sub
+
+        ' A row was added: the peers of the type not seen before.
+        Private Sub Row_Added(ByVal sEntityId As String, ByVal xRow As dbPacket)
+            Dim lNew As New List(Of Peer)
+            SyncLock m_Known
+                For Each xPeer As dbPacket In m_Device.GetPeers(New dbFilter("PeerType", m_PeerType)).SubPackets
+                    If m_Known.ContainsKey(xPeer.Id) Then Continue For
+                    Dim oPeer As New Peer(m_Device, xPeer.Id, True)
+                    m_Known(xPeer.Id) = oPeer
+                    AddHandler oPeer.Updated, Sub(sId, Packet, sChanges) RaiseEvent Updated(sId, Packet, sChanges)
+                    AddHandler oPeer.Removed, Sub(sId) RaiseEvent Removed(sId)
+                    lNew.Add(oPeer)
+                Next
+            End SyncLock
+            For Each oPeer As Peer In lNew
+                RaiseEvent Added(oPeer.Id, oPeer)
+            Next
+        End Sub
+
         Public Sub Dispose()
+            For Each oRows As Entities In m_Rows
+                RemoveHandler oRows.Added, AddressOf Row_Added
+                oRows.Dispose()
+            Next
+            m_Rows.Clear()
         End Sub
     End Class
 

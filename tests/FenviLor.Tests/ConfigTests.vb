@@ -494,12 +494,6 @@ Public Module ConfigDialog
     Return Nothing
   End Function
 
-  Public Function Find(ByVal f As Form, ByVal sName As String) As Control
-    Dim aFound() As Control = f.Controls.Find(sName, True)
-    Assert.True(aFound.Length > 0, "no control " & sName)
-    Return aFound(0)
-  End Function
-
   ''' <summary>Clicks a button as the user does: only a shown, enabled button.</summary>
   Public Sub Click(ByVal f As Form, ByVal sName As String)
     Dim btn As Button = CType(Find(f, sName), Button)
@@ -545,14 +539,6 @@ Public Module ConfigDialog
     Next
     Assert.True(cmbType.SelectedIndex > 0, "the add-in scan did not list the contacts add-in")
     Find(f, "txtFile").Text = sFile
-  End Sub
-
-  Public Sub WaitFor(ByVal fDone As Func(Of Boolean))
-    Dim t As Date = Now.AddSeconds(5)
-    Do While Now < t AndAlso Not fDone()
-      Application.DoEvents()
-      Threading.Thread.Sleep(10)
-    Loop
   End Sub
 
 End Module

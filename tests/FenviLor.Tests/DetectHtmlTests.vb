@@ -250,12 +250,6 @@ Public Class DetectHtmlTests
     Return oPage.GetText()
   End Function
 
-  Private Shared Function Find(ByVal f As Form, ByVal sName As String) As Control
-    Dim aFound() As Control = f.Controls.Find(sName, True)
-    Assert.True(aFound.Length > 0, "no control " & sName)
-    Return aFound(0)
-  End Function
-
   Private Shared Sub Click(ByVal f As Form, ByVal sName As String)
     CType(Find(f, sName), Button).PerformClick()
     Application.DoEvents()
@@ -268,14 +262,6 @@ Public Class DetectHtmlTests
   ''' <summary>Raises a mouse event on a control as a press, move or release of the button does.</summary>
   Private Shared Sub Raise(ByVal ctl As Control, ByVal sMethod As String, ByVal e As MouseEventArgs)
     GetType(Control).GetMethod(sMethod, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(ctl, New Object() {e})
-  End Sub
-
-  Private Shared Sub WaitFor(ByVal fDone As Func(Of Boolean))
-    Dim t As Date = Now.AddSeconds(5)
-    Do While Now < t AndAlso Not fDone()
-      Application.DoEvents()
-      Threading.Thread.Sleep(10)
-    Loop
   End Sub
 
 End Class

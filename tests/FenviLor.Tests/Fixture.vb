@@ -53,4 +53,48 @@ Public Module Fixture
     Loop
   End Sub
 
+  ''' <summary>Waits, running the UI work, until fDone holds (False when it still doesn't after the time).</summary>
+  Public Function WaitFor(ByVal fDone As Func(Of Boolean), Optional ByVal nMilliseconds As Integer = 5000) As Boolean
+    Dim t As Date = Now.AddMilliseconds(nMilliseconds)
+    Do Until fDone()
+      If Now > t Then Return False
+      Pump(50)
+    Loop
+    Return True
+  End Function
+
+  ''' <summary>The control of form f named sName (the test fails when there is none).</summary>
+  Public Function Find(ByVal f As Form, ByVal sName As String) As Control
+    Dim aFound() As Control = f.Controls.Find(sName, True)
+    Assert.True(aFound.Length > 0, "no control " & sName)
+    Return aFound(0)
+  End Function
+
+  Private Const Any As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.DeclaredOnly
+
+  ''' <summary>A member of an object by name (a designer field, a private field or property).</summary>
+  Public Function Mem(ByVal o As Object, ByVal sName As String) As Object
+    Dim t As Type = o.GetType()
+    Do While t IsNot Nothing
+      Dim p As Reflection.PropertyInfo = t.GetProperty(sName, Any)
+      If p IsNot Nothing AndAlso p.GetIndexParameters().Length = 0 Then Return p.GetValue(o, Nothing)
+      Dim fi As Reflection.FieldInfo = t.GetField(sName, Any)
+      If fi IsNot Nothing Then Return fi.GetValue(o)
+      t = t.BaseType
+    Loop
+    Throw New MissingMemberException(sName)
+  End Function
+
+  ''' <summary>Calls a method by name (handlers, protected On... methods).</summary>
+  Public Sub Invoke(ByVal o As Object, ByVal sName As String, ByVal ParamArray args() As Object)
+    Dim t As Type = o.GetType()
+    Do While t IsNot Nothing
+      For Each m As Reflection.MethodInfo In t.GetMethods(Any)
+        If m.Name = sName AndAlso m.GetParameters().Length = args.Length Then m.Invoke(o, args) : Return
+      Next
+      t = t.BaseType
+    Loop
+    Throw New MissingMethodException(sName)
+  End Sub
+
 End Module

@@ -218,10 +218,46 @@ Public Class HistoryContactsTests
     txtSearch.Text = "Zeta"
     CType(ts.Items("cmbSource"), ToolStripComboBox).SelectedIndex = 1
     Assert.True(WaitFor(Function() Names(c).Contains("Zeta Books")))
-    Assert.DoesNotContain("Zeta 20", Names(c))
     Assert.DoesNotContain("Yew Garden", Names(c))
     Assert.NotNull(ContactRow(c, "Zeta Books"))
     Assert.Equal("H14BOOK", ContactRow(c, "Zeta Books").Value("DeviceId"))
+  End Sub
+
+  <Fact>
+  Public Sub ContactsWindowAddressBooksShowTheDirectoryAsTheSharedBookAndBookContactsByTheirShownName()
+    Dim sFile As String = IO.Path.Combine(Fixture.Folder, "H15Contacts.xml")
+    IO.File.WriteAllText(sFile, "<Contacts><Contact><Id>F1</Id><FirstName>Yara</FirstName><LastName>Yewdale</LastName></Contact></Contacts>")
+    Dim oBook As Object = Common.CreateNetObjectFrom(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Contacts).Assembly.Location), "addinContacts.dll"), "AddinContacts.ContactsFile")
+    oBook.Initialize(New dbPacket("Configuration", "Id=H15BOOK,Name=H15 book,ContactsFile=" & sFile))
+    oBook.Load()
+    UCClient.AccountManagement.Register(oBook)
+    Dim wOld As IO.TextWriter = Console.Error
+    Dim wErrors As New IO.StringWriter
+    Console.SetError(wErrors)
+    Try
+      Common.RunAction("Open(Contacts)", Nothing)
+      Dim c As Contacts = CType(WindowOf(GetType(Contacts)), Contacts)
+      Dim ts As ToolStrip = Bar(c)
+      ' The directory is the device's shared address book; a book contact is found by the name it
+      ' shows (FirstName LastName).
+      ts.Items("txtSearch").Text = "Yew"
+      CType(ts.Items("cmbSource"), ToolStripComboBox).SelectedIndex = 1
+      Assert.True(WaitFor(Function() Names(c).Contains("Yew Tree Inn") AndAlso Names(c).Contains("Yara Yewdale")))
+      Dim sShared As String = ""
+      For Each r As DataGridViewRow In CType(Mem(c, "grdResults"), DataGridView).Rows
+        If r.Cells(2).Value = "Shared Address Book" Then sShared = CType(r.Tag, dbPacket).Id
+      Next
+      Assert.Equal(gDevice.Id, sShared)
+      Assert.Equal(gDevice.Id, ContactRow(c, "Yew Tree Inn").Value("DeviceId"))
+
+      Invoke(c, "ShowAction", ContactRow(c, "Yew Tree Inn"))
+      Dim fContact As Form = OpenForm("DeviceContact")
+      Assert.Equal("Yew Tree Inn", fContact.Text)
+      fContact.Close()
+    Finally
+      Console.SetError(wOld)
+    End Try
+    Assert.DoesNotContain("cast", wErrors.ToString())
   End Sub
 
   <Fact>
@@ -453,36 +489,5 @@ Public Class HistoryContactsTests
     Return f
   End Function
 
-  Private Shared Function WaitFor(ByVal fDone As Func(Of Boolean), Optional ByVal nMilliseconds As Integer = 5000) As Boolean
-    Dim t As Date = Now.AddMilliseconds(nMilliseconds)
-    Do
-      If fDone() Then Return True
-      Fixture.Pump(50)
-    Loop While Now < t
-    Return fDone()
-  End Function
-
-  Private Const Any As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic
-
-  ''' <summary>A designer field or private member of a control, by name.</summary>
-  Private Shared Function Mem(ByVal o As Object, ByVal sName As String) As Object
-    Dim t As Type = o.GetType()
-    Do While t IsNot Nothing
-      Dim p As Reflection.PropertyInfo = t.GetProperty(sName, Any Or Reflection.BindingFlags.DeclaredOnly)
-      If p IsNot Nothing AndAlso p.GetIndexParameters().Length = 0 Then Return p.GetValue(o, Nothing)
-      Dim fi As Reflection.FieldInfo = t.GetField(sName, Any Or Reflection.BindingFlags.DeclaredOnly)
-      If fi IsNot Nothing Then Return fi.GetValue(o)
-      t = t.BaseType
-    Loop
-    Throw New MissingMemberException(sName)
-  End Function
-
-  ''' <summary>Calls a private handler by name.</summary>
-  Private Shared Sub Invoke(ByVal o As Object, ByVal sName As String, ByVal ParamArray args() As Object)
-    For Each m As Reflection.MethodInfo In o.GetType().GetMethods(Any)
-      If m.Name = sName AndAlso m.GetParameters().Length = args.Length Then m.Invoke(o, args) : Return
-    Next
-    Throw New MissingMethodException(sName)
-  End Sub
 
 End Class

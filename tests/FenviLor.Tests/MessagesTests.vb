@@ -17,11 +17,6 @@ Public Class MessagesTests
     End Get
   End Property
 
-  ' A designer control or other Friend member of the program's classes.
-  Private Shared Function Member(ByVal o As Object, ByVal sName As String) As Object
-    Return o.GetType().GetProperty(sName, Flags).GetValue(o, Nothing)
-  End Function
-
   ' Raises a control's own event the way user input does (OnClick, OnKeyDown, ...).
   Private Shared Sub Fire(ByVal o As Object, ByVal sMethod As String, ByVal e As EventArgs)
     o.GetType().GetMethod(sMethod, Flags, Nothing, New Type() {e.GetType()}, Nothing).Invoke(o, New Object() {e})
@@ -34,15 +29,6 @@ Public Class MessagesTests
     f.Controls.Add(ctl)
     f.Show()
     Return f
-  End Function
-
-  Private Shared Function WaitFor(ByVal fDone As Func(Of Boolean), Optional ByVal nMilliseconds As Integer = 5000) As Boolean
-    Dim t As Date = Now.AddMilliseconds(nMilliseconds)
-    Do Until fDone()
-      If Now > t Then Return False
-      Fixture.Pump(50)
-    Loop
-    Return True
   End Function
 
   ' A message from another user to anna, played by the stand-in switch from the drop folder.
@@ -75,14 +61,14 @@ Public Class MessagesTests
   ' The texts of the bubbles a Chat shows.
   Private Shared Function Bubbles(ByVal c As Chat) As List(Of String)
     Dim lTexts As New List(Of String)
-    For Each ctl As Control In CType(Member(c, "pnlMessages"), Control).Controls
+    For Each ctl As Control In CType(Mem(c, "pnlMessages"), Control).Controls
       If TypeOf ctl Is ctlMessage3 Then lTexts.Add(ctl.Text)
     Next
     Return lTexts
   End Function
 
   Private Shared Function Grid(ByVal h As MessageHistory) As DataGridView
-    Return CType(Member(h, "grdDevice"), DataGridView)
+    Return CType(Mem(h, "grdDevice"), DataGridView)
   End Function
 
   Private Shared Function RowOf(ByVal h As MessageHistory, ByVal sBody As String) As DataGridViewRow
@@ -127,7 +113,7 @@ Public Class MessagesTests
     Dim rtbDestination As RichTextBox = c.rtbDestination
     Assert.True(WaitFor(Function() rtbDestination.Text = "ben; nobody; carla"))
 
-    Dim rtb As RichTextBox = CType(Member(Member(c, "msgCreate"), "rtb"), RichTextBox)
+    Dim rtb As RichTextBox = CType(Mem(Mem(c, "msgCreate"), "rtb"), RichTextBox)
     rtb.Text = sBody & vbLf
     rtb.SelectionStart = rtb.TextLength
     Fire(rtb, "OnKeyDown", New KeyEventArgs(Keys.Enter Or Keys.Control))
@@ -177,11 +163,11 @@ Public Class MessagesTests
     Dim h As New MessageHistory
     Dim f As Form = OnForm(h)
     h.Initialize(gDevice)
-    CType(Member(h, "tsMessages"), ToolStripMenuItem).PerformClick()
-    Dim tsSearch As ToolStripTextBox = CType(Member(h, "tsSearch"), ToolStripTextBox)
+    CType(Mem(h, "tsMessages"), ToolStripMenuItem).PerformClick()
+    Dim tsSearch As ToolStripTextBox = CType(Mem(h, "tsSearch"), ToolStripTextBox)
     tsSearch.Font = New Drawing.Font(tsSearch.Font, Drawing.FontStyle.Regular)
     tsSearch.Text = sThread
-    CType(Member(h, "ToolStripButton1"), ToolStripButton).PerformClick()
+    CType(Mem(h, "ToolStripButton1"), ToolStripButton).PerformClick()
 
     ' Only the two messages that hold the text are listed, each under its day.
     Assert.True(WaitFor(Function()
@@ -210,12 +196,12 @@ Public Class MessagesTests
     Dim r As DataGridViewRow = RowOf(h, sBody)
 
     Fire(Grid(h), "OnCellContentClick", New DataGridViewCellEventArgs(2, r.Index))
-    CType(Member(h, "tsNew"), ToolStripButton).PerformClick()
+    CType(Mem(h, "tsNew"), ToolStripButton).PerformClick()
     Assert.Equal(New String() {"Message:" & xMessage.Id, "NewMessage:"}, lActions.ToArray())
 
     Grid(h).ClearSelection()
     r.Selected = True
-    CType(Member(h, "tsDelete"), ToolStripButton).PerformClick()
+    CType(Mem(h, "tsDelete"), ToolStripButton).PerformClick()
     Assert.Null(Find(sBody))
     Assert.True(WaitFor(Function() RowOf(h, sBody) Is Nothing))
     f.Close()
@@ -232,9 +218,9 @@ Public Class MessagesTests
     Dim o As Object = c
     o.Render(xMessage)
 
-    Assert.Equal("Ben Carter", CType(Member(c, "From"), Label).Text)
-    Assert.Equal("To: anna" & vbCrLf & "See you at 3", CType(Member(c, "Body"), Label).Text)
-    Assert.NotNull(CType(Member(c, "picTl"), PictureBox).Image)
+    Assert.Equal("Ben Carter", CType(Mem(c, "From"), Label).Text)
+    Assert.Equal("To: anna" & vbCrLf & "See you at 3", CType(Mem(c, "Body"), Label).Text)
+    Assert.NotNull(CType(Mem(c, "picTl"), PictureBox).Image)
     Dim xValues As dbPacket = o.GetValues()
     Assert.Equal("anna", CStr(xValues.Value("Destination")))
     Assert.Equal("70", CStr(xValues.Value("ThreadMessageId")))
@@ -249,7 +235,7 @@ Public Class MessagesTests
     tClick.Interval = 200
     AddHandler tClick.Tick, Sub()
                               tClick.Stop()
-                              Fire(Member(f, sClick), "OnClick", EventArgs.Empty)
+                              Fire(Mem(f, sClick), "OnClick", EventArgs.Empty)
                             End Sub
     tClick.Start()
     Assert.Equal(":-(", f.ShowEmo(New Drawing.Point(10, 10)))
@@ -300,7 +286,7 @@ Public Class MessagesTests
     Dim h As New MessageHistory
     Dim fh As Form = OnForm(h)
     h.Initialize(gDevice)
-    CType(Member(h, "tsMessages"), ToolStripMenuItem).PerformClick()
+    CType(Mem(h, "tsMessages"), ToolStripMenuItem).PerformClick()
     Assert.True(WaitFor(Function() RowOf(h, "Read me " & sThread) IsNot Nothing))
     Assert.True(RowOf(h, "Read me " & sThread).DefaultCellStyle.Font.Italic)
 
@@ -313,7 +299,7 @@ Public Class MessagesTests
                         End Function), "still unread in the list")
 
     ' Typed into the new Chat's composer, so the text is exactly what was typed.
-    Dim rtb As RichTextBox = CType(Member(Member(c, "msgCreate"), "rtb"), RichTextBox)
+    Dim rtb As RichTextBox = CType(Mem(Mem(c, "msgCreate"), "rtb"), RichTextBox)
     rtb.SelectedText = "Reply " & sThread & vbLf
     Fire(rtb, "OnKeyDown", New KeyEventArgs(Keys.Enter Or Keys.Control))
     Fire(rtb, "OnKeyUp", New KeyEventArgs(Keys.Enter))
@@ -343,7 +329,7 @@ Public Class MessagesTests
     AddHandler m.EnterPressed, Sub() lEvents.Add("Enter")
     AddHandler m.CtrlEnterPressed, Sub() lEvents.Add("CtrlEnter")
     AddHandler m.EscapePressed, Sub() lEvents.Add("Escape")
-    Dim rtb As RichTextBox = CType(Member(m, "rtb"), RichTextBox)
+    Dim rtb As RichTextBox = CType(Mem(m, "rtb"), RichTextBox)
     Fire(rtb, "OnKeyDown", New KeyEventArgs(Keys.Enter))
     Fire(rtb, "OnKeyUp", New KeyEventArgs(Keys.Enter))
     Fire(rtb, "OnKeyDown", New KeyEventArgs(Keys.Enter Or Keys.Control))
@@ -360,7 +346,7 @@ Public Class MessagesTests
     Dim f As Form = OnForm(c)
     c.Initialize(CType(gDevice, UCClient.Interfaces.IDeviceTelephony), "ben")
     Assert.True(WaitFor(Function() c.rtbDestination.Text = "ben"))
-    Dim rtb As RichTextBox = CType(Member(Member(c, "msgCreate"), "rtb"), RichTextBox)
+    Dim rtb As RichTextBox = CType(Mem(Mem(c, "msgCreate"), "rtb"), RichTextBox)
     rtb.Text = sBody & vbLf
     rtb.SelectionStart = rtb.TextLength
     Fire(rtb, "OnKeyDown", New KeyEventArgs(Keys.Enter))

@@ -24,32 +24,6 @@ Public Class PresenceTests
 
   '--- helpers
 
-  Private Const Any As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.DeclaredOnly
-
-  ''' <summary>A member of a control by name (a designer field, a private field or property).</summary>
-  Private Shared Function Mem(ByVal o As Object, ByVal sName As String) As Object
-    Dim t As Type = o.GetType()
-    Do While t IsNot Nothing
-      Dim p As Reflection.PropertyInfo = t.GetProperty(sName, Any)
-      If p IsNot Nothing AndAlso p.GetIndexParameters().Length = 0 Then Return p.GetValue(o, Nothing)
-      Dim f As Reflection.FieldInfo = t.GetField(sName, Any)
-      If f IsNot Nothing Then Return f.GetValue(o)
-      t = t.BaseType
-    Loop
-    Throw New MissingMemberException(sName)
-  End Function
-
-  ''' <summary>Calls a method by name (handlers, protected On... methods).</summary>
-  Private Shared Sub Invoke(ByVal o As Object, ByVal sName As String, ByVal ParamArray args() As Object)
-    Dim t As Type = o.GetType()
-    Do While t IsNot Nothing
-      For Each m As Reflection.MethodInfo In t.GetMethods(Any)
-        If m.Name = sName AndAlso m.GetParameters().Length = args.Length Then m.Invoke(o, args) : Return
-      Next
-      t = t.BaseType
-    Loop
-    Throw New MissingMethodException(sName)
-  End Sub
 
   Private Function Host(ByVal ctl As Control, Optional ByVal nWidth As Integer = 520, Optional ByVal nHeight As Integer = 420) As Form
     Dim f As New Form
@@ -60,15 +34,6 @@ Public Class PresenceTests
     m_Forms.Add(f)
     Fixture.Pump(100)
     Return f
-  End Function
-
-  Private Shared Function WaitFor(ByVal f As Func(Of Boolean), Optional ByVal nMilliseconds As Integer = 5000) As Boolean
-    Dim t As Date = Now.AddMilliseconds(nMilliseconds)
-    Do
-      If f() Then Return True
-      Fixture.Pump(50)
-    Loop While Now < t
-    Return f()
   End Function
 
   ''' <summary>Plays an outside event into the switch, as a file in the drop folder.</summary>
@@ -594,6 +559,19 @@ Public Class PresenceTests
     pl.mnuViewUsers.PerformClick()
     Assert.True(GridOf(pl).RowCount >= 3)
     Assert.Equal("203,", CStr(UCDatabase.StringToPacket(IO.File.ReadAllText(sFile)).Value("Ids")))
+  End Sub
+
+  <Fact>
+  Public Sub FirstPartyListShowsAUserAddedLaterAndFollowsIt()
+    Dim pl As New PresenceList
+    Host(pl)
+    pl.Initialize(Telephony(gDevice), "USER")
+    Assert.NotNull(RowOf(pl, "202"))
+    gSession.dbSet("USER", New dbFilter("ShortName", "h15user"), New dbPacket("Values", "Name=Hana Ito,CurrentTel=215,State=ONHOOK,UserState=AVAILABLE"), New dbOptions("CanCreate"))
+    Assert.True(WaitFor(Function() RowOf(pl, "215") IsNot Nothing))
+    Assert.Equal("Hana Ito", CStr(RowOf(pl, "215").Cells("colName").Value))
+    gSession.dbSet("USER", New dbFilter("ShortName", "h15user"), New dbPacket("Values", "UserState=AWAY"))
+    Assert.True(WaitFor(Function() CStr(RowOf(pl, "215").Cells("colUserState").Value) = "Away"))
   End Sub
 
   <Fact>

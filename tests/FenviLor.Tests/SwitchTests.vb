@@ -14,13 +14,6 @@ Public Class SwitchTests
     Return f
   End Function
 
-  Private Shared Sub WaitFor(ByVal fDone As Func(Of Boolean))
-    Dim t As Date = Now.AddSeconds(5)
-    Do Until fDone() OrElse Now > t
-      Fixture.Pump(50)
-    Loop
-  End Sub
-
   Private Shared Function GridText(ByVal ctl As Control) As String
     Dim s As String = ""
     For Each c As Control In ctl.Controls

@@ -20,15 +20,6 @@ Public Class TrayTests
     End Get
   End Property
 
-  Private Shared Function WaitFor(ByVal fDone As Func(Of Boolean), Optional ByVal nMilliseconds As Integer = 5000) As Boolean
-    Dim t As Date = Now.AddMilliseconds(nMilliseconds)
-    Do Until fDone()
-      If Now > t Then Return False
-      Fixture.Pump(50)
-    Loop
-    Return True
-  End Function
-
   ' An outside event played by the stand-in switch.
   Private Shared Sub Drop(ByVal sXml As String)
     Dim sFile As String = IO.Path.Combine(Fixture.DropFolder, Guid.NewGuid().ToString("N"))
