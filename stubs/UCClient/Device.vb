@@ -340,18 +340,10 @@ Namespace UCClient
                     If xUser IsNot Nothing Then sUser = xUser.Value("ShortName")
                 End SyncLock
             End If
-            If Len(sTel) > 0 Then AddAction(xActions, "Call " & sTel, "Dial(Destination=" & sTel & ")", "MakeCall16")
-            If Len(sUser) > 0 Then AddAction(xActions, "Send message", "Message(,Destination=" & sUser & ")", "Message16")
+            If Len(sTel) > 0 Then DeviceSwitch.AddAction(xActions, "Call " & sTel, "Dial(Destination=" & sTel & ")", "MakeCall16")
+            If Len(sUser) > 0 Then DeviceSwitch.AddAction(xActions, "Send message", "Message(,Destination=" & sUser & ")", "Message16")
             Return xActions
         End Function
-
-        Private Shared Sub AddAction(ByVal xActions As dbPacket, ByVal sText As String, ByVal sAction As String, ByVal sPicture As String)
-            Dim xAction As New dbPacket("Action")
-            xAction.Value("Text") = sText
-            xAction.Value("Action") = sAction
-            xAction.Value("Picture") = sPicture
-            xActions.Append(xAction)
-        End Sub
 
         ' ---- telephony ----
 

@@ -606,7 +606,7 @@ Namespace UCClient
             Return xPacket
         End Function
 
-        Private Shared Sub AddAction(ByVal xActions As dbPacket, ByVal sText As String, ByVal sAction As String, ByVal sPicture As String)
+        Friend Shared Sub AddAction(ByVal xActions As dbPacket, ByVal sText As String, ByVal sAction As String, ByVal sPicture As String)
             Dim xAction As New dbPacket("Action")
             xAction.Value("Text") = sText
             xAction.Value("Action") = sAction
