@@ -39,9 +39,13 @@ Public Module Fixture
     Common.SaveSetting("User\Password", "anna1")
     Common.SaveSetting("Machine\Devices\MainDevice\DropFolder", DropFolder)
     Assert.True(Common.Start(), "the program did not start")
-    ' Mono's clean-up of the tray (its icon once a balloon was shown, the number box of its menu)
-    ' can hang or fail at the end of the run when left to the finalizers.
-    AddHandler AppDomain.CurrentDomain.DomainUnload, Sub(s, e) gTrayMenu.Dispose()
+    ' Mono's clean-up of the tray (its icon once a balloon was shown) and of the menus' text boxes
+    ' can hang or fail at the end of the run when left to the finalizers of the unloading domain.
+    AddHandler AppDomain.CurrentDomain.DomainUnload, Sub(s, e)
+                                                       gTrayMenu.Dispose()
+                                                       GC.Collect()
+                                                       GC.WaitForPendingFinalizers()
+                                                     End Sub
   End Sub
 
   ''' <summary>Lets the program's queued UI work (BeginInvoke, timers) run for a while.</summary>
