@@ -246,8 +246,10 @@ eTrap:
     Select Case UCase(sName)
       Case "STATUS"
         Dim c As New SessionStatus
-        ShowInWindow(c, QT("Status"), sName, 320, 120)
+        f = ShowInWindow(c, QT("Status"), sName, 500, 240)
         c.Initialize(CType(gDevice, UCClient.Interfaces.IDeviceTelephony))
+        c.Dock = DockStyle.Top
+        StatusTiles(f)
       Case "PRESENCE"
         Dim c As New PresenceList
         ShowInWindow(c, QT("Presence"), sName, 360, 520)
@@ -297,6 +299,51 @@ eTrap:
     Exit Sub
 eTrap:
     DealError(Err.Description & "  @  Common.OpenWindow")
+    Resume Next
+  End Sub
+
+  ''' <summary>Below the line in the Status window: the user's own presence, then a tile per live
+  ''' call of the line (errors go to OpenWindow's handler).</summary>
+  Private Sub StatusTiles(ByVal f As Form)
+    Dim pnlTiles As New Panel With {.Name = "pnlTiles", .Dock = DockStyle.Fill, .AutoScroll = True}
+    f.Controls.Add(pnlTiles)
+    ' Docked last, the panel fills what the line (docked at the top) leaves.
+    pnlTiles.BringToFront()
+    Dim p As New Presence With {.Dock = DockStyle.Top}
+    pnlTiles.Controls.Add(p)
+    AddHandler p.DoAction, AddressOf RunAction
+    p.Initialize("USER", New UCClient.dbFilter("Id", gSession.User.Id))
+    For Each xConn As UCClient.dbPacket In CType(gDevice.GetProperty("Connections"), UCClient.dbPacket).SubPackets
+      CallTile(pnlTiles, "CONNECTIONUPDATE", xConn.Id)
+    Next
+    Dim hCalls As UCClient.Interfaces.IDevice.DeviceEventEventHandler = Sub(x) CallTile(pnlTiles, UCase(x.Value("Event")), x.Id)
+    AddHandler gDevice.DeviceEvent, hCalls
+    AddHandler f.FormClosed, Sub() RemoveHandler gDevice.DeviceEvent, hCalls
+  End Sub
+
+  ''' <summary>The Status window's call tiles: a CallItem added when a connection of the line
+  ''' appears, removed when the connection is removed.</summary>
+  Private Sub CallTile(ByVal pnl As Control, ByVal sEvent As String, ByVal sId As String)
+    On Error GoTo eTrap
+    If pnl.IsDisposed Then Exit Sub
+    If pnl.InvokeRequired Then
+      pnl.BeginInvoke(New Action(Of Control, String, String)(AddressOf CallTile), pnl, sEvent, sId)
+      Exit Sub
+    End If
+    Select Case sEvent
+      Case "CONNECTIONUPDATE"
+        If pnl.Controls.ContainsKey("Call" & sId) Then Exit Sub
+        Dim c As New CallItem With {.Name = "Call" & sId, .Dock = DockStyle.Top}
+        pnl.Controls.Add(c)
+        ' Docked in reverse order: the newest call goes last, below the others.
+        pnl.Controls.SetChildIndex(c, 0)
+        c.Initialize("CONNECTION", New UCClient.dbFilter("Id", sId))
+      Case "CONNECTIONREMOVE"
+        If pnl.Controls.ContainsKey("Call" & sId) Then pnl.Controls("Call" & sId).Dispose()
+    End Select
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.CallTile")
     Resume Next
   End Sub
 

@@ -485,6 +485,32 @@ Public Class PresenceTests
     Assert.Equal("pnlAgent=True;pnlGroup=True;pnlPassword=False;", sPanels)
   End Sub
 
+  <Fact>
+  Public Sub StatusWindowShowsTheUserAndATilePerLiveCall()
+    Common.RunAction("Open(Status)", Nothing)
+    Dim f As Form = Nothing
+    For Each fOpen As Form In Application.OpenForms
+      If fOpen.Text = "Status" Then f = fOpen
+    Next
+    Try
+      Dim pnl As Control = Find(f, "pnlTiles")
+      Dim p As Presence = CType(Find(f, "Presence"), Presence)
+      Assert.Equal("anna", CType(Mem(p, "txtShortName"), Label).Text)
+      SetUserState("AWAY")
+      Assert.True(WaitFor(Function() CType(Mem(p, "txtUserState"), Label).Text = "Away"))
+      Drop("<Call><From>01632960077</From><Name>Jones</Name></Call>")
+      Assert.True(WaitFor(Function() pnl.Controls.Count = 2))
+      Dim c As CallItem = CType(pnl.Controls(0), CallItem)
+      Assert.Equal("01632960077 Jones", CType(Mem(c, "txtCaller"), Label).Text)
+      Assert.Equal("Ringing", CType(Mem(c, "txtState"), Label).Text)
+      Drop("<Hangup/>")
+      Assert.True(WaitFor(Function() pnl.Controls.Count = 1))
+    Finally
+      SetUserState("AVAILABLE")
+      f.Close()
+    End Try
+  End Sub
+
   '--- the rules the jobs rest on
 
   <Fact>
