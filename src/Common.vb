@@ -357,6 +357,13 @@ eTrap:
     f.Controls.Add(ctl)
     If Len(sName) > 0 Then m_Windows(UCase(sName)) = f
     f.Show()
+    ' The default skin with a branding library that holds the border's images: the skinned border.
+    If UCase(xCombinedSettings.Value("User\Interface\Branding", "BRANDED")) = "BRANDED" AndAlso GetBrandingImage("SliderL") IsNot Nothing Then
+      Dim fOuter As New frmOuter
+      fOuter.Initialize(f, "Slider", True)
+      fOuter.Show()
+      f.BringToFront()
+    End If
     Return f
   End Function
 

@@ -186,6 +186,41 @@ Public Class DetectHtmlTests
   End Sub
 
   <Fact>
+  Public Sub WindowsTheProgramOpensGetTheBorderOfTheBranding()
+    Dim oBranding As UCClient.Interfaces.IBranding = libBranding.Branding
+    libBranding.Branding = New SliderBranding
+    Try
+      Common.RunAction("Open(Messages)", Nothing)
+    Finally
+      libBranding.Branding = oBranding
+    End Try
+    Dim fOuter As frmOuter = Nothing
+    For Each f As Form In Application.OpenForms
+      If TypeOf f Is frmOuter Then fOuter = f
+    Next
+    Assert.Equal("Messages", fOuter.ChildForm.Text)
+    fOuter.ChildForm.Close()
+    Assert.True(fOuter.IsDisposed)
+  End Sub
+
+  ''' <summary>A branding library that holds the border's images (Slider, SliderTL, ...).</summary>
+  Private Class SliderBranding
+    Implements UCClient.Interfaces.IBranding
+    Public Function GetText(ByVal sName As String, ByVal sDefault As String) As String Implements UCClient.Interfaces.IBranding.GetText
+      Return sDefault
+    End Function
+    Public Function GetImage(ByVal sName As String, ByVal vDefault As Object) As Object Implements UCClient.Interfaces.IBranding.GetImage
+      Return If(sName.StartsWith("Slider"), New Drawing.Bitmap(6, 6), vDefault)
+    End Function
+    Public Function GetInteger(ByVal sName As String, ByVal iDefault As Integer) As Integer Implements UCClient.Interfaces.IBranding.GetInteger
+      Return iDefault
+    End Function
+    Public Function GetColor(ByVal sName As String, ByVal cDefault As System.Drawing.Color) As System.Drawing.Color Implements UCClient.Interfaces.IBranding.GetColor
+      Return cDefault
+    End Function
+  End Class
+
+  <Fact>
   Public Sub InputShowsItsLabelAndValueAndRaisesChanged()
     Dim ctl As New ctlInput
     Dim nChanged As Integer
