@@ -1,7 +1,8 @@
 ' Stands in for the Windows API (user32, gdi32, winmm) that the forms call: this runtime has none
 ' of those libraries. Each member does its job with WinForms' own means over this program's own
 ' windows (a handle is a Control's Handle). Where WinForms has no means (the wave-out volume, the
-' system mute, the layered-window blit) the member keeps the state it was given and hands it back.
+' system mute) the member keeps the state it was given and hands it back; the layered-window blit
+' shows its bitmap as the window's background (without per-pixel alpha).
 Public Class Win32
 
   Public Structure Win32Rect
@@ -214,7 +215,8 @@ Public Class Win32
     Return 0
   End Function
 
-  '--- layered window: device contexts are handles kept here; the blit itself only places the window
+  '--- layered window: device contexts are handles kept here; the blit places the window and shows
+  '    the bitmap selected into the source context
 
   Public Shared Function GetDC(ByVal hWnd As IntPtr) As IntPtr
     Return CreateCompatibleDC(IntPtr.Zero)
@@ -256,6 +258,11 @@ Public Class Win32
     Dim ctl As Control = FromHandle(hWnd)
     If ctl Is Nothing Then Return False
     ctl.Bounds = New Rectangle(pptDst.x, pptDst.y, psize.cx, psize.cy)
+    Dim hBitmap As IntPtr = IntPtr.Zero
+    SyncLock m_DCs
+      m_DCs.TryGetValue(hdcSrc, hBitmap)
+    End SyncLock
+    If hBitmap <> IntPtr.Zero Then ctl.BackgroundImage = Image.FromHbitmap(hBitmap)
     Return True
   End Function
 
