@@ -60,7 +60,7 @@ Public Module Common
     Do Until SignIn()
       If Not Configure(gAppDisplayName & " - " & QT("Sign in failed")) Then Return False
     Loop
-    gTranslate = gSession.GetTranslation(My.Application.Info.ProductName)
+    gTranslate = gSession.GetTranslation(My.Application.Info.ProductName, xCombinedSettings.Value("User\Language"))
     CombineSettings()
 
     ' The main device: the built-in one, or the device library the settings name.
@@ -82,15 +82,7 @@ Public Module Common
     gDevice = oDevice
     UCClient.AccountManagement.Register(gDevice)
     gAccounts.Add(gDevice)
-    ' The enabled CRM integrations of the settings, linked as address books.
-    For Each xCrm As UCClient.dbPacket In xCombinedSettings.SubPacket(gDeviceMode & "\Devices").SubPackets("CRM")
-      If IsTrue(xCrm.Value("Disabled")) Then Continue For
-      Dim oBook As Object = CreateNetObjectFrom(System.IO.Path.Combine(My.Application.Info.DirectoryPath, xCrm.Value("Filename")), xCrm.Value("ShortName"))
-      If Not TypeOf oBook Is UCClient.Interfaces.IDeviceContacts Then Continue For
-      oBook.SetProperty("Translation", gTranslate)
-      gAccounts.Add(oBook)
-      If oBook.Initialize(xCrm).Success AndAlso oBook.Load().Success Then UCClient.AccountManagement.Register(oBook)
-    Next
+    LinkAddressBooks()
     devCommon = gSession.CommonDevice
     AccountManagementGlobal = New UCClient.AccountManagement("")
     RingTimer = New RingTimerClass
@@ -155,6 +147,25 @@ eTrap:
     Resume Next
   End Sub
 
+  ''' <summary>Links the enabled CRM integrations of the settings that are not yet address books.</summary>
+  Private Sub LinkAddressBooks()
+    On Error GoTo eTrap
+    ' The enabled CRM integrations of the settings, linked as address books.
+    For Each xCrm As UCClient.dbPacket In xCombinedSettings.SubPacket(gDeviceMode & "\Devices").SubPackets("CRM")
+      If IsTrue(xCrm.Value("Disabled")) Then Continue For
+      If New UCClient.AccountManagement("").GetDevice(CStr(xCrm.Value("Id"))) IsNot Nothing Then Continue For
+      Dim oBook As Object = CreateNetObjectFrom(System.IO.Path.Combine(My.Application.Info.DirectoryPath, xCrm.Value("Filename")), xCrm.Value("ShortName"))
+      If Not TypeOf oBook Is UCClient.Interfaces.IDeviceContacts Then Continue For
+      oBook.SetProperty("Translation", gTranslate)
+      gAccounts.Add(oBook)
+      If oBook.Initialize(xCrm).Success AndAlso oBook.Load().Success Then UCClient.AccountManagement.Register(oBook)
+    Next
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.LinkAddressBooks")
+    Resume Next
+  End Sub
+
   ''' <summary>Runs the settings dialog on the current settings and keeps what it returns.</summary>
   Private Function Configure(ByVal sCaption As String) As Boolean
     On Error GoTo eTrap
@@ -165,6 +176,8 @@ eTrap:
     SaveSettings()
     xCombinedSettings = m_Settings.Clone("")
     If gTrayMenu IsNot Nothing Then ApplySettings()
+    gTranslate = gSession.GetTranslation(My.Application.Info.ProductName, xCombinedSettings.Value("User\Language"))
+    If gTrayMenu IsNot Nothing Then LinkAddressBooks()
     Return True
 eTrap:
     DealError(Err.Description & "  @  Common.Configure")

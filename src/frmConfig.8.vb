@@ -416,7 +416,7 @@ ErrorHandler:
         Resume Next
     End Sub
 
-    Private Sub btnClearRecent_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClearRecent.Click
+    Private Sub btnClearRecent_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClearRecent.Click, btnClearHistory.Click
         On Error GoTo ErrorHandler
 
         gTrayMenu.ClearRecent()
@@ -424,6 +424,21 @@ ErrorHandler:
         Exit Sub
 ErrorHandler:
         DealError(Err.Description & " @ frmConfig.btnClearRecent_Click")
+        Resume Next
+    End Sub
+
+    ''' <summary>
+    ''' Clearing the box gives back at once the sound muted for a call in progress; checking it
+    ''' mutes from the next call.
+    ''' </summary>
+    Private Sub setSoundMute_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles setSoundMute.CheckedChanged
+        On Error GoTo ErrorHandler
+
+        If Not setSoundMute.Checked Then gTrayMenu.MuteSound(False)
+
+        Exit Sub
+ErrorHandler:
+        DealError(Err.Description & " @ frmConfig.setSoundMute_CheckedChanged")
         Resume Next
     End Sub
 
@@ -457,7 +472,7 @@ ErrorHandler:
     ''' For a new entry (setAppEnable.Tag "SET") the chosen add-in's option panels are shown and the
     ''' name defaults to its description.
     ''' </summary>
-    Private Sub setAppType_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles setAppType.SelectedIndexChanged
+    Private Sub setAppType_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles setAppType.SelectedIndexChanged, setAppType.Click
         On Error GoTo ErrorHandler
 
         If setAppEnable.Tag <> "SET" Or Not m_CrmReady Then Exit Sub

@@ -129,6 +129,14 @@ DealError:
 
         lHwnd = WindowFromPoint(System.Windows.Forms.Cursor.Position)
 
+        ' With application dialing on, a rule naming the program, class and text of the window under
+        ' the cursor (as frmDialRec records them) puts the buttons beside that window.
+        If Not m_Visible AndAlso IsTrue(xCombinedSettings.Value("User\Dialing\ApplicationOn")) Then
+            For Each xRule As UCClient.dbPacket In xCombinedSettings.SubPacket("User\Dialing\ApplicationTextboxes").SubPackets
+                If xRule.Value("Application") = Win32.GetApplication(lHwnd) AndAlso xRule.Value("Form") = Win32.GetClassName(lHwnd) AndAlso xRule.Value("Textbox") = Strings.Left(GetWindowText(lHwnd), 100) AndAlso GetWindowRect(lHwnd, r) Then MoveWindow(lHwnd, Rectangle.FromLTRB(r.Left, r.Top, r.Right, r.Bottom))
+            Next
+        End If
+
         m_timer += 1
         If m_timer >= 3 Then
             m_timer = 0

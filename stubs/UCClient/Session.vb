@@ -141,8 +141,9 @@ Namespace UCClient
             Return False
         End Function
 
-        Public Function GetTranslation(ByVal sProduct As String) As Translation
-            Return New Translation(Me, sProduct)
+        ' The words of sLanguage (when given) or of the session's language.
+        Public Function GetTranslation(ByVal sProduct As String, Optional ByVal sLanguage As String = "") As Translation
+            Return New Translation(Me, sProduct, sLanguage)
         End Function
 
         ' The words of the TRANSLATION table for one language (rows with no Product apply to all).

@@ -1,5 +1,6 @@
 ' Stand-in for UCClient.Translation of the outside UCClient library: the user's words, taken from
-' the server's TRANSLATION table (Language, Word, Text, optional Product) for the session's language.
+' the server's TRANSLATION table (Language, Word, Text, optional Product) for the language asked for,
+' else the session's.
 
 Namespace UCClient
 
@@ -12,9 +13,9 @@ Namespace UCClient
             Me.New(Session.Current, "")
         End Sub
 
-        Friend Sub New(ByVal oSession As Session, ByVal sProduct As String)
+        Friend Sub New(ByVal oSession As Session, ByVal sProduct As String, Optional ByVal sLanguage As String = "")
             If oSession Is Nothing OrElse Not oSession.Connected Then Exit Sub
-            m_Language = oSession.Language
+            m_Language = If(Len(sLanguage) > 0, sLanguage, oSession.Language)
             oSession.LoadWords(m_Language, sProduct, m_Words)
         End Sub
 

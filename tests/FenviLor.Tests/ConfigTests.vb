@@ -314,6 +314,79 @@ Public Class ConfigTests
     Assert.Equal("1", CStr(xSaved.Value("Machine\Logging\Enabled")))
   End Sub
 
+  <Fact>
+  Public Sub TheLanguageChosenOnTheInterfacePageIsUsedOnceSaved()
+    Try
+      RunSettings(Sub(f)
+                    f.ItemClick("Interface", Nothing)
+                    SelectId(Find(f, "cmbLanguage"), "de")
+                    Click(f, "btnSave")
+                  End Sub)
+      Assert.StartsWith("Freitag", gTranslate.TranslateDateTime(#1/5/2024#, True))
+    Finally
+      RunSettings(Sub(f)
+                    f.ItemClick("Interface", Nothing)
+                    SelectId(Find(f, "cmbLanguage"), "")
+                    Click(f, "btnSave")
+                  End Sub)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub ACrmIntegrationSavedInSettingsIsLinkedAsAnAddressBookOnce()
+    Dim sFile As String = IO.Path.Combine(Fixture.Folder, "Linked.xml")
+    IO.File.WriteAllText(sFile, "<Contacts />")
+    Dim sMode As String = ""
+    RunSettings(Sub(f)
+                  sMode = SelectedId(Find(f, "cmbMode"))
+                  SelectId(Find(f, "cmbMode"), "CRM")
+                  ChooseAddin(f, sFile)
+                  Click(f, "setAppEnable")
+                  Click(f, "btnSave")
+                End Sub)
+    Dim sId As String = CStr(xCombinedSettings.Value(gDeviceMode & "\Devices\CRM\Id"))
+    Try
+      RunSettings(Sub(f) Click(f, "btnSave"))
+      Assert.Single(gAccounts.FindAll(Function(o) o.Id = sId))
+      Assert.Contains(New UCClient.AccountManagement("IDeviceContacts"), Function(o) o.Id = sId)
+    Finally
+      RunSettings(Sub(f)
+                    SelectId(Find(f, "cmbMode"), sMode)
+                    f.ItemClick("CRM:" & sId, NavItem(f, "CRM:" & sId))
+                    WaitFor(Function() Find(f, "btnDelete").Visible)
+                    Click(f, "btnDelete")
+                    Click(f, "btnSave")
+                  End Sub)
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub ClearHistoryAClickOnTheAddinTypeAndAClearedSoundMuteAreJoined()
+    Dim sRecent As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), gAppName, "Recent.xml")
+    IO.File.WriteAllText(sRecent, "<Recent><Contact><Tel>299</Tel></Contact></Recent>")
+    xCombinedSettings.Value("User\Interface\SoundMute") = "1"
+    IO.File.WriteAllText(IO.Path.Combine(Fixture.Folder, "mute.tmp"), "<Call><From>01632960141</From><Name>Mute</Name></Call>")
+    IO.File.Move(IO.Path.Combine(Fixture.Folder, "mute.tmp"), IO.Path.Combine(Fixture.DropFolder, "mute.xml"))
+    Try
+      Assert.True(WaitFor(Function() Win32.SystemMuted), "not muted while ringing")
+      RunDialog(Sub(f)
+                  f.btnClearHistory = New Button
+                  Invoke(f.btnClearHistory, "OnClick", EventArgs.Empty)
+                  Assert.DoesNotContain("299", IO.File.ReadAllText(sRecent))
+                  ChooseAddin(f, IO.Path.Combine(Fixture.Folder, "Crm.xml"))
+                  Find(f, "setAppName").Text = ""
+                  Invoke(Find(f, "setAppType"), "OnClick", EventArgs.Empty)
+                  Assert.Equal("Contacts file", Find(f, "setAppName").Text)
+                  CType(Find(f, "setSoundMute"), CheckBox).Checked = False
+                  Assert.False(Win32.SystemMuted, "the sound stayed muted")
+                End Sub)
+    Finally
+      CType(gDevice, UCClient.Interfaces.IDeviceTelephony).Hangup("*")
+      WaitFor(Function() gDevice.State = "ONHOOK")
+      xCombinedSettings.Value("User\Interface\SoundMute") = ""
+    End Try
+  End Sub
+
   '--- faults mended
 
   <Fact>

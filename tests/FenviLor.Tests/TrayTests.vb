@@ -608,6 +608,27 @@ Public Class TrayTests
     End Try
   End Sub
 
+  <Fact>
+  Public Sub J9_ARuleNamingTheTextBoxUnderTheCursorShowsTheOverlayThere()
+    Dim fTarget As New Form With {.StartPosition = FormStartPosition.Manual, .Location = New Drawing.Point(200, 200)}
+    Dim tb As New TextBox With {.Text = "202", .Location = New Drawing.Point(30, 30)}
+    fTarget.Controls.Add(tb)
+    fTarget.Show()
+    xCombinedSettings.Value("User\Dialing\ApplicationOn") = "1"
+    xCombinedSettings.SubPacket("User\Dialing\ApplicationTextboxes", True).Append(New dbPacket("Textbox", "Type=Windows,Application=" & Win32.GetApplication(tb.Handle) & ",Form=" & GetType(TextBox).FullName & ",Textbox=202"))
+    Try
+      Dim r As Drawing.Rectangle = fTarget.RectangleToScreen(tb.Bounds)
+      Cursor.Position = New Drawing.Point(r.Left + 5, r.Top + r.Height \ 2)
+      Assert.True(WaitFor(Function() gfrmDial.Visible), "the overlay is not shown")
+      Assert.Equal(New Drawing.Point(r.Left - 2, r.Top - 2), gfrmDial.Location)
+    Finally
+      xCombinedSettings.Value("User\Dialing\ApplicationOn") = "0"
+      xCombinedSettings.Remove("User\Dialing\ApplicationTextboxes")
+      fTarget.Close()
+      gfrmDial.HideWindow()
+    End Try
+  End Sub
+
   '--- J10 the keypad
 
   Private Shared Function Keypad() As Form
