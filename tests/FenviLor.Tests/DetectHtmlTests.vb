@@ -156,6 +156,17 @@ Public Class DetectHtmlTests
     Assert.Equal("<ul><li>201</li><li>202</li><li>203</li></ul>3", Render(New HtmlFile("loop.htm", "", UCDatabase.StringToPacket(Calls))))
   End Sub
 
+  <Fact>
+  Public Sub ShippedCallsPageListsTheUsersCallsForTheServersRequest()
+    Fixture.SignIn()
+    Dim xForm As New dbPacket("Form")
+    xForm.Value("Host") = "127.0.0.1:8080"
+    Dim sPage As String = Render(New HtmlFile(gSession, "/CALLS.HTM", "?Note=Hi", xForm))
+    Assert.Contains("<h1>Anna Berg (201)</h1>", sPage)
+    Assert.Contains("Server: 127.0.0.1 - Hi", sPage)
+    Assert.Contains("<li>2024-06-04 11:40:30 Anna Berg - Ben Carter 60s</li>", sPage)
+  End Sub
+
   '--- skinned border, input, pictures
 
   <Fact>

@@ -261,6 +261,41 @@ Public Class MessagesTests
     f.Close()
   End Sub
 
+  <Fact>
+  Public Sub ComposerButtonsPutInAnEmoticonAndSendBoldAsTokens()
+    Dim sBody As String = "Bold " & Guid.NewGuid().ToString()
+    Dim c As New Chat
+    Dim f As Form = OnForm(c)
+    c.Initialize(CType(gDevice, UCClient.Interfaces.IDeviceTelephony), "ben")
+    Assert.True(WaitFor(Function() c.rtbDestination.Text = "ben"))
+    Dim m As Object = Mem(c, "msgCreate")
+    Dim rtb As RichTextBox = CType(Mem(m, "rtb"), RichTextBox)
+    rtb.Text = sBody
+    rtb.Select(0, 4)
+    Palette(CType(Mem(m, "btnFont"), Button), "lblBold")
+    rtb.Select(rtb.TextLength, 0)
+    Palette(CType(Mem(m, "btnEmo"), Button), "emo1")
+    rtb.SelectedText = vbLf
+    Fire(rtb, "OnKeyDown", New KeyEventArgs(Keys.Enter Or Keys.Control))
+    Fire(rtb, "OnKeyUp", New KeyEventArgs(Keys.Enter))
+    Dim sSent As String = "#BD1#Bold#BD0#" & Mid(sBody, 5) & ":-)"
+    Assert.NotNull(Find(sSent))
+    Assert.True(Bubbles(c).Contains(sSent))
+    f.Close()
+  End Sub
+
+  ' Clicks the button and, on the palette it opens, the label named sLabel.
+  Private Shared Sub Palette(ByVal btn As Button, ByVal sLabel As String)
+    Dim tmr As New Timer With {.Interval = 100}
+    AddHandler tmr.Tick, Sub()
+                           For Each fo As Form In Application.OpenForms
+                             If TypeOf fo Is frmMsgOptions AndAlso fo.Visible Then tmr.Stop() : Invoke(Fixture.Find(fo, sLabel), "OnClick", EventArgs.Empty) : Exit Sub
+                           Next
+                         End Sub
+    tmr.Start()
+    btn.PerformClick()
+  End Sub
+
   ' --- rules and branches the jobs rest on
 
   <Fact>

@@ -343,8 +343,8 @@ Public Class PresenceTests
     Reset()
 
     OnDialog("frmProfile", Sub(f As Form)
-                             Ctl(Of ComboBox)(f, "cmbState").SelectedIndex = 2
-                             Ctl(Of TextBox)(f, "txtMessage").Text = "Out until Monday"
+                             Ctl(Of ctlInput)(f, "inpState").cmbValue.SelectedIndex = 2
+                             Ctl(Of ctlInput)(f, "inpMessage").txtValue.Text = "Out until Monday"
                              Ctl(Of Button)(f, "btnOK").PerformClick()
                            End Sub)
     tsProfile.PerformClick()
