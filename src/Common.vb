@@ -80,6 +80,7 @@ Public Module Common
     Dim bStarted As Boolean = xResult.Success
     If Not bStarted Then DealError(QT("The device did not start") & ": " & xResult.Reason & " " & xResult.ErrorText & "  @  Common.Start")
     gDevice = oDevice
+    AddHandler gDevice.DeviceEvent, AddressOf Device_DeviceEvent
     UCClient.AccountManagement.Register(gDevice)
     gAccounts.Add(gDevice)
     ' The enabled CRM integrations of the settings, linked as address books.
@@ -184,6 +185,8 @@ eTrap:
       If Right(sParam, 1) = ")" Then sParam = Left(sParam, Len(sParam) - 1)
       sParam = Left(sParam, InStr(sParam & ",", ",") - 1)
       If InStr(sParam, "=") > 0 Then sParam = ""
+      ' A clicked hint balloon ("#<hint>") is recorded as shown, as closing it is.
+      If Left(sName, 1) = "#" Then SaveSetting("User\Hint\" & Mid(Trim(sAction), 2), "1")
 
       Select Case sName
         Case "DIAL"
@@ -776,6 +779,42 @@ eTrap:
     Resume Next
   End Sub
 
+  ''' <summary>The call-event rows each connection of the line has reached: Ringing or Connected.</summary>
+  Private m_CallEvents As New Dictionary(Of String, String)
+
+  ''' <summary>Handles the main device's events: runs the User\Events\Applications rows of a call's
+  ''' events (Ringing when an incoming call rings, Connected, and when it ends Completed if it was
+  ''' connected, else Missed) and plays the ringing, waiting and message sounds.</summary>
+  Private Sub Device_DeviceEvent(ByVal Packet As UCClient.dbPacket)
+    On Error GoTo eTrap
+    Dim sWas As String = ""
+    Dim sEvent As String = ""
+    m_CallEvents.TryGetValue(Packet.Id, sWas)
+    Select Case UCase(Packet.Value("Event"))
+      Case "CONNECTIONUPDATE"
+        If UCase(Packet.Value("State")) = "CONNECTED" AndAlso sWas <> "Connected" Then sEvent = "Connected"
+        If UCase(Packet.Value("State")) = "RINGING" AndAlso UCase(Left(Packet.Value("Direction"), 1)) = "I" AndAlso Len(sWas) = 0 Then
+          sEvent = "Ringing"
+          ' A call ringing while another is connected or held gets the waiting sound.
+          PlaySound(If(m_CallEvents.ContainsValue("Connected"), SoundType.Waiting, SoundType.Ringing), "")
+        End If
+        If Len(sEvent) > 0 Then m_CallEvents(Packet.Id) = sEvent
+      Case "CONNECTIONREMOVE"
+        sEvent = If(sWas = "Connected", "Completed", "Missed")
+        m_CallEvents.Remove(Packet.Id)
+      Case "MESSAGEUPDATE"
+        If Packet.Value("CreateUser\Id") <> gSession.User.Id Then PlaySound(SoundType.Message, "")
+    End Select
+    If Len(sEvent) = 0 Then Exit Sub
+    For Each xApp As UCClient.dbPacket In xCombinedSettings.SubPacket("User\Events\Applications").SubPackets
+      If String.Equals(xApp.Value("Id"), sEvent, StringComparison.OrdinalIgnoreCase) Then DoAppAction(xApp.Value("Text"), xApp, Packet)
+    Next
+    Exit Sub
+eTrap:
+    DealError(Err.Description & "  @  Common.Device_DeviceEvent")
+    Resume Next
+  End Sub
+
   ''' <summary>Opens the details of a call.</summary>
   Public Sub ShowCall(ByVal sParam As String, ByVal owner As Form)
     On Error GoTo eTrap
@@ -806,13 +845,20 @@ eTrap:
     End Using
   End Function
 
-  ''' <summary>Plays a sound file, or the sound the settings give for that kind of sound.</summary>
+  ''' <summary>The player of the last sound.</summary>
+  Private m_Player As System.Media.SoundPlayer
+
+  ''' <summary>Plays a sound file, or the sound the settings give for that kind of sound
+  ''' (User\Interface\RingingSound, WaitingSound or MessageSound); a trace line names the file.</summary>
   Public Sub PlaySound(ByVal eType As SoundType, ByVal sFile As String)
     On Error GoTo eTrap
-    If Len(sFile) = 0 Then sFile = xCombinedSettings.Value("User\Interface\" & If(eType = SoundType.Message, "MessageSound", "RingingSound"))
+    If Len(sFile) = 0 Then sFile = xCombinedSettings.Value("User\Interface\" & eType.ToString() & "Sound")
     If Not System.IO.File.Exists(sFile) Then Exit Sub
-    Dim oPlayer As New System.Media.SoundPlayer(sFile)
-    oPlayer.Play()
+    ' One sound at a time: a new one stops the last (without a sound device Mono's plays on).
+    If m_Player IsNot Nothing Then m_Player.Stop()
+    m_Player = New System.Media.SoundPlayer(sFile)
+    m_Player.Play()
+    System.Diagnostics.Trace.WriteLine("PlaySound " & m_Player.SoundLocation)
     Exit Sub
 eTrap:
     DealError(Err.Description & "  @  Common.PlaySound")

@@ -18,6 +18,7 @@ End Enum
 Public Enum SoundType
   Ringing
   Message
+  Waiting
 End Enum
 
 ' Marshals an entity monitor's Removed event onto the UI thread.

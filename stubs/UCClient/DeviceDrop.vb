@@ -165,13 +165,15 @@ Namespace UCClient
                                 Dim xDev As dbPacket = oSwitch.FindBy("DEVICE", "ShortName", x.Value("Extension"))
                                 If xDev Is Nothing Then Return "Unknown extension " & x.Value("Extension")
                                 oSession.UpdateRow("DEVICE", xDev.Id, xValues)
-                                If xDev.Id = xLine.Id Then m_Device.QueueAccount(xDev.Id)
                             End If
                             If x.HasValue("User") Then
                                 Dim xUser As dbPacket = oSwitch.FindBy("USER", "ShortName", x.Value("User"))
                                 If xUser Is Nothing Then Return "Unknown user " & x.Value("User")
                                 oSession.UpdateRow("USER", xUser.Id, xValues)
                             End If
+                            ' The line's account update goes out once its extension's or its user's row has changed.
+                            Dim xMe As dbPacket = m_Device.LineUser()
+                            If DeviceSwitch.SameText(x.Value("Extension"), xLine.Value("ShortName")) OrElse (xMe IsNot Nothing AndAlso DeviceSwitch.SameText(x.Value("User"), xMe.Value("ShortName"))) Then m_Device.QueueAccount(xLine.Id)
                         Case Else
                             Return "Unknown event " & x.Name
                     End Select

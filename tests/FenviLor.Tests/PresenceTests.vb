@@ -624,4 +624,15 @@ Public Class PresenceTests
     Assert.False(p.Entity.HasValue("Direction"))
   End Sub
 
+  <Fact>
+  Public Sub ADroppedUserStateOfThisUserReachesTheTraysAvailability()
+    Try
+      Drop("<Presence><User>anna</User><UserState>BUSY</UserState></Presence>")
+      Assert.True(WaitFor(Function() CType(Mem(gTrayMenu, "tsmBusy"), ToolStripMenuItem).Checked), "the tray's Meeting is not checked")
+    Finally
+      SetUserState("AVAILABLE")
+      WaitFor(Function() CType(Mem(gTrayMenu, "tsmAvail"), ToolStripMenuItem).Checked)
+    End Try
+  End Sub
+
 End Class

@@ -96,4 +96,25 @@ Public Class SwitchTests
     Assert.Equal("ONHOOK", gDevice.State)
   End Sub
 
+  <Fact>
+  Public Sub CallEventProgramsRunWhenACallRingsAndIsMissed()
+    Fixture.SignIn()
+    Dim sOut As String = IO.Path.Combine(Fixture.Folder, "events-" & Guid.NewGuid().ToString("N") & ".txt")
+    For Each sEvent As String In New String() {"Ringing", "Missed"}
+      xCombinedSettings.Value("User\Events\Applications\Test" & sEvent & "\Id") = sEvent
+      xCombinedSettings.Value("User\Events\Applications\Test" & sEvent & "\Application") = "/bin/sh"
+      xCombinedSettings.Value("User\Events\Applications\Test" & sEvent & "\Parameters") = "-c ""echo " & sEvent & " %RemoteTel% >> " & sOut & """"
+    Next
+    Try
+      IO.File.WriteAllText(IO.Path.Combine(Fixture.DropFolder, "ring.xml"), "<Call><From>01632960130</From><Name>Event</Name></Call>")
+      Assert.True(WaitFor(Function() IO.File.Exists(sOut) AndAlso IO.File.ReadAllText(sOut).Contains("Ringing 01632960130")), "no Ringing program")
+      IO.File.WriteAllText(IO.Path.Combine(Fixture.DropFolder, "hangup.xml"), "<Hangup/>")
+      Assert.True(WaitFor(Function() IO.File.ReadAllText(sOut).Contains("Missed 01632960130")), "no Missed program")
+    Finally
+      xCombinedSettings.SubPacket("User\Events\Applications\TestRinging").RemoveFromParent()
+      xCombinedSettings.SubPacket("User\Events\Applications\TestMissed").RemoveFromParent()
+      If Telephony().GetConnectionId("*") <> "" Then Telephony().Hangup("*")
+    End Try
+  End Sub
+
 End Class

@@ -490,6 +490,14 @@ Public Class TrayTests
   End Sub
 
   <Fact>
+  Public Sub J7_AClickedHintIsRecordedAsShown()
+    Dim sHint As String = "Test" & Guid.NewGuid().ToString("N")
+    Assert.True(gTrayMenu.ShowHint(sHint, "A hint"))
+    Fire(gTrayMenu.TrayIcon, "OnBalloonTipClicked", EventArgs.Empty)
+    Assert.Equal("1", Common.GetSetting("User\Hint\" & sHint, ""))
+  End Sub
+
+  <Fact>
   Public Sub J7_ACopiedNumberOffersItselfAndAClickDialsIt()
     ClipDialing = True
     ' The rules as the settings dialog saves them: no minimum or maximum, numbers starting with 0.
@@ -566,6 +574,37 @@ Public Class TrayTests
   Public Sub J8_TheMuteIsUndoneAlsoWhenTheVolumeWasZero()
     MutedCall("01632960113", 0)
     Assert.True(WaitFor(Function() Not SystemMuted), "still muted after the call")
+  End Sub
+
+  ' The file the sound player was last given.
+  Private Shared Function Played() As String
+    Dim oPlayer As Media.SoundPlayer = GetType(Common).GetField("m_Player", Flags).GetValue(Nothing)
+    Return If(oPlayer Is Nothing, "", oPlayer.SoundLocation)
+  End Function
+
+  <Fact>
+  Public Sub J8_RingingWaitingAndMessageSoundsReachThePlayer()
+    ' Empty files: the player takes them and ends at once (a real sound plays on without a device).
+    Dim aSounds() As String = {"RingingSound", "WaitingSound", "MessageSound"}
+    For Each sName As String In aSounds
+      IO.File.WriteAllText(IO.Path.Combine(Fixture.Folder, sName & ".wav"), "")
+      xCombinedSettings.Value("User\Interface\" & sName) = IO.Path.Combine(Fixture.Folder, sName & ".wav")
+    Next
+    Try
+      Phone.Answer(Ring("01632960131", "Sound").Id)
+      Assert.True(WaitFor(Function() Played().EndsWith("RingingSound.wav")), "no ringing sound")
+      Ring("01632960132", "Waiting")
+      Assert.True(WaitFor(Function() Played().EndsWith("WaitingSound.wav")), "no waiting sound")
+      Dim sBody As String = "Sound " & Guid.NewGuid().ToString("N")
+      Drop("<Message><From>ben</From><Body>" & sBody & "</Body></Message>")
+      Assert.True(WaitFor(Function() Played().EndsWith("MessageSound.wav")), "no message sound")
+      Preview(Message(sBody).Id).Close()
+    Finally
+      For Each sName As String In aSounds
+        xCombinedSettings.Value("User\Interface\" & sName) = ""
+      Next
+      HangupAll()
+    End Try
   End Sub
 
   '--- J9 the dial overlay
