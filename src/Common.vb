@@ -913,7 +913,7 @@ eTrap:
   End Function
 
   ''' <summary>The player of the last sound.</summary>
-  Private m_Player As System.Media.SoundPlayer
+  Private m_Player As AxWMPLib.AxWindowsMediaPlayer
 
   ''' <summary>Plays a sound file, or the sound the settings give for that kind of sound
   ''' (User\Interface\RingingSound, WaitingSound or MessageSound); a trace line names the file.</summary>
@@ -921,11 +921,11 @@ eTrap:
     On Error GoTo eTrap
     If Len(sFile) = 0 Then sFile = xCombinedSettings.Value("User\Interface\" & eType.ToString() & "Sound")
     If Not System.IO.File.Exists(sFile) Then Exit Sub
-    ' One sound at a time: a new one stops the last (without a sound device Mono's plays on).
-    If m_Player IsNot Nothing Then m_Player.Stop()
-    m_Player = New System.Media.SoundPlayer(sFile)
-    m_Player.Play()
-    System.Diagnostics.Trace.WriteLine("PlaySound " & m_Player.SoundLocation)
+    ' The media player, as the recordings have it (Mono's SoundPlayer spins on without a sound device).
+    If m_Player Is Nothing Then m_Player = New AxWMPLib.AxWindowsMediaPlayer
+    m_Player.URL = sFile
+    m_Player.Ctlcontrols.play()
+    System.Diagnostics.Trace.WriteLine("PlaySound " & m_Player.URL)
     Exit Sub
 eTrap:
     DealError(Err.Description & "  @  Common.PlaySound")

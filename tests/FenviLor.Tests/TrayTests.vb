@@ -578,13 +578,12 @@ Public Class TrayTests
 
   ' The file the sound player was last given.
   Private Shared Function Played() As String
-    Dim oPlayer As Media.SoundPlayer = GetType(Common).GetField("m_Player", Flags).GetValue(Nothing)
-    Return If(oPlayer Is Nothing, "", oPlayer.SoundLocation)
+    Dim oPlayer As AxWMPLib.AxWindowsMediaPlayer = GetType(Common).GetField("m_Player", Flags).GetValue(Nothing)
+    Return If(oPlayer Is Nothing, "", oPlayer.URL)
   End Function
 
   <Fact>
   Public Sub J8_RingingWaitingAndMessageSoundsReachThePlayer()
-    ' Empty files: the player takes them and ends at once (a real sound plays on without a device).
     Dim aSounds() As String = {"RingingSound", "WaitingSound", "MessageSound"}
     For Each sName As String In aSounds
       IO.File.WriteAllText(IO.Path.Combine(Fixture.Folder, sName & ".wav"), "")
