@@ -87,7 +87,7 @@ Public Class CallHistory
                 Dim Result As dbResult = gSession.dbMonitor("CONNECTIONHISTORY", m_MonitorId, m_Filter, , m_Fields, , , New Delegate_Event(AddressOf Connections_Update))
 
             Case Else
-                m_Fields = New dbFields("Start,Direction,DurationTotal,ContactTel,CallHistoryId,CallerContact\Id,CallerContact\Name,CalledContact\Id,CalledContact\Name,CallHistory\CallerTel,CallHistory\CalledTel,CallHistory\Missed,CallHistory\Recorded")
+                m_Fields = New dbFields("Start,Direction,DurationTotal,ContactTel,CallHistoryId,CallerContact\Id,CallerContact\Name,CallerContact\Tel,CalledContact\Id,CalledContact\Name,CallHistory\CallerTel,CallHistory\CalledTel,CallHistory\Missed,CallHistory\Recorded")
                 m_MonitorId = "*"
                 Dim Result As dbResult = gSession.dbMonitor("CONNECTIONHISTORY", m_MonitorId, m_Filter, , m_Fields, , , New Delegate_Event(AddressOf Connections_Update))
 

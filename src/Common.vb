@@ -204,7 +204,12 @@ eTrap:
             Next
           End If
           Dim cHistory As New CallHistory
-          ShowInWindow(cHistory, QT("Call history") & ": " & GetParam(sAction, "Name"), "", 600, 400)
+          Dim fHistory As Form = ShowInWindow(cHistory, QT("Call history") & ": " & GetParam(sAction, "Name"), "", 600, 400)
+          Dim ts As New ToolStrip
+          ts.Tag = cHistory
+          ts.Items.Add(QT("Filter") & "...", Nothing, AddressOf FilterCallHistory).Name = "tsFilter"
+          ts.Items("tsFilter").Tag = xFilter.Clone()
+          fHistory.Controls.Add(ts)
           cHistory.Initialize("CONNECTION", xFilter)
         Case "SENDDIGITS"
           Dim fDigits As New frmDigits
@@ -253,7 +258,7 @@ eTrap:
         ShowInWindow(c, QT("Presence"), sName, 360, 520)
         c.ExtendedSupport = True
         AddHandler c.DoAction, AddressOf RunAction
-        c.Initialize(CType(gDevice, UCClient.Interfaces.IDeviceTelephony), "USER")
+        c.Initialize(CType(gDevice, UCClient.Interfaces.IDeviceTelephony), "LAST")
       Case "OPERATOR"
         Dim c As New PresenceView
         ShowInWindow(c, QT("Operator view"), sName, 640, 480)
@@ -280,14 +285,10 @@ eTrap:
         f.Controls.Add(ts)
         c.Initialize(New UCClient.dbFilter)
       Case "CALLHISTORY"
-        ' The signed-in user's calls on the server by filter (the device's own log takes no filter).
+        ' The signed-in user's calls: the line's own log (dial, show call, play, contacts, live calls).
         Dim c As New CallHistory
         f = ShowInWindow(c, QT("Call history"), sName, 600, 400)
-        Dim ts As New ToolStrip
-        ts.Tag = c
-        ts.Items.Add(QT("Filter") & "...", Nothing, AddressOf FilterCallHistory).Name = "tsFilter"
-        f.Controls.Add(ts)
-        c.Initialize("CONNECTION", New UCClient.dbFilter("UserId", gSession.User.Id))
+        c.Initialize(gDevice)
       Case "MESSAGES"
         Dim c As New MessageHistory
         ShowInWindow(c, QT("Messages"), sName, 560, 420)
@@ -337,13 +338,15 @@ eTrap:
     Resume Next
   End Sub
 
-  ''' <summary>The Call history window's Filter button: the filter dialog on the window's calls.</summary>
+  ''' <summary>A peer's Call history window's Filter button: the filter dialog on the window's calls.</summary>
   Private Sub FilterCallHistory(ByVal sender As Object, ByVal e As EventArgs)
     On Error GoTo eTrap
     Dim c As CallHistory = CType(sender, ToolStripItem).Owner.Tag
     If c.ConfigureFilter("", Nothing).Success Then
-      ' The dialog's filter replaces the whole filter: the window keeps to the user's own calls.
-      c.Filter.Value("UserId") = gSession.User.Id
+      ' The dialog's filter replaces the whole filter: the window keeps to the peer's (the button's) fields.
+      For Each xField As UCClient.dbPacket In CType(sender, ToolStripItem).Tag.SubPackets
+        c.Filter.Value(xField.Name) = xField.Value("")
+      Next
       c.Redraw()
     End If
     Exit Sub

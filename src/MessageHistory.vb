@@ -626,7 +626,8 @@ PROC_ERR:
 
         On Error GoTo PROC_ERR
 
-        NavPage_TextChanged(Nothing, Nothing)
+        ' A new search starts at page 1 (writing "0" loads page 1 once, see NavPage_TextChanged).
+        NavPage.Text = 0
 
 PROC_EXIT:
         Exit Sub

@@ -12,6 +12,7 @@ Partial Public Class PresenceList
         End If
 
         Dim Row As DataGridViewRow
+        Dim bRegroup As Boolean
         For Each Row In Grid.Rows
             ' "*" applies the update to every row.
             If sEntityId = "*" OrElse Row.Tag.id = sEntityId Then
@@ -22,11 +23,13 @@ Partial Public Class PresenceList
                     Exit For
                 Else
                     If RedrawRow(Row) Then
-                        GroupAndSort("", "")
+                        bRegroup = True
                     End If
                 End If
             End If
         Next
+        ' Regrouped once after the loop: regrouping moves the rows it walks.
+        If bRegroup Then GroupAndSort("", "")
 
         Exit Sub
 

@@ -201,9 +201,10 @@ Namespace UCClient
             Return lResult
         End Function
 
+        ' "#" is the company directory's device id (its contacts' DeviceId): the UC device holds it.
         Public Function GetDevice(ByVal sDeviceId As String) As Interfaces.IDevice
             For Each oDevice As Interfaces.IDevice In Matching()
-                If String.Equals(oDevice.Id, sDeviceId, StringComparison.OrdinalIgnoreCase) Then Return oDevice
+                If String.Equals(oDevice.Id, sDeviceId, StringComparison.OrdinalIgnoreCase) OrElse (sDeviceId = "#" AndAlso TypeOf oDevice Is Device) Then Return oDevice
             Next
             Return Nothing
         End Function

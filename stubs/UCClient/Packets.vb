@@ -138,6 +138,8 @@ Namespace UCClient
 
         Default Public Property Value(ByVal sPath As String, Optional ByVal vDefault As Object = Nothing) As Object
             Get
+                ' A comma list of fields gives their values joined by commas.
+                If InStr(sPath, ",") > 0 Then Return String.Join(",", Array.ConvertAll(sPath.Split(","c), Function(sField) CStr(Value(sField))))
                 Dim xFound As XmlElement = FindElement(Resolve(), sPath, False)
                 If xFound Is Nothing Then
                     If vDefault Is Nothing Then Return ""

@@ -261,16 +261,21 @@ Public Class HistoryContactsTests
   End Sub
 
   <Fact>
-  Public Sub CallHistoryWindowFiltersTheUsersOwnCallsThroughItsFilterButton()
-    ' An inbound connection of ben's (user 2), which anna's window never shows.
+  Public Sub PeerCallHistoryShowsTheOtherPartyAndFiltersThePeersCallsThroughItsFilterButton()
+    ' Ben's (user 2) inbound call and his internal call to 203.
     Dim xValues As New dbPacket("Values", "CallHistoryId=H14CALL,UserId=2,DeviceId=102,Start=2024-06-06 09:00:00,Direction=I")
     xValues.Value("CallHistory\Direction") = "I"
     Assert.True(gSession.dbSet("CONNECTIONHISTORY", New dbFilter("Id=H14B"), xValues, New dbOptions("CanCreate")).Success)
+    xValues = New dbPacket("Values", "CallHistoryId=H14INT,UserId=2,DeviceId=102,Start=2024-06-06 10:00:00,Direction=N,ContactTel=202,CallerContact\Tel=202,CallHistory\CalledTel=203")
+    Assert.True(gSession.dbSet("CONNECTIONHISTORY", New dbFilter("Id=H14N"), xValues, New dbOptions("CanCreate")).Success)
 
-    Common.RunAction("Open(CallHistory)", Nothing)
+    ' The presence list's History action on ben's row.
+    Common.RunAction("OtherHistory(,Name=Ben Carter)", New dbPacket("Peer", "Filter\UserId=2"))
     Dim h As CallHistory = CType(WindowOf(GetType(CallHistory)), CallHistory)
-    Assert.True(WaitFor(Function() FindCall(h, "1002") >= 0))
-    Assert.True(FindCall(h, "H14CALL") < 0)
+    Assert.True(WaitFor(Function() FindCall(h, "H14INT") >= 0))
+    Assert.True(FindCall(h, "1001") < 0)
+    ' Ben called 203: the other party is the called one.
+    Assert.StartsWith("203 ", CStr(h.Grid.Rows(FindCall(h, "H14INT")).Cells(4).Value))
 
     Dim tsFilter As ToolStripItem = Bar(h).Items("tsFilter")
     RunModal("frmCallFilter", Sub(f)
@@ -283,13 +288,27 @@ Public Class HistoryContactsTests
                                          tsFilter.PerformClick()
                                          Return True
                                        End Function)
-    Assert.True(WaitFor(Function() FindCall(h, "1001") >= 0 AndAlso FindCall(h, "1002") < 0))
+    Assert.True(WaitFor(Function() FindCall(h, "H14CALL") >= 0 AndAlso FindCall(h, "H14INT") < 0))
     Fixture.Pump(500)
-    Assert.True(FindCall(h, "H14CALL") < 0, "another user's call shown: the window must keep to the user's own calls")
+    Assert.True(FindCall(h, "1001") < 0, "another user's call shown: the window must keep to the peer's calls")
     For Each r As DataGridViewRow In h.Grid.Rows
       Dim xRow As dbPacket = TryCast(r.Tag, dbPacket)
       If xRow IsNot Nothing AndAlso Len(xRow.Value("CallId")) > 0 Then Assert.Equal("I", CStr(xRow.Value("Direction")))
     Next
+  End Sub
+
+  <Fact>
+  Public Sub ContactsWindowShowsADirectoryContactFromItsMenu()
+    Common.RunAction("Open(Contacts)", Nothing)
+    Dim c As Contacts = CType(WindowOf(GetType(Contacts)), Contacts)
+    Assert.True(WaitFor(Function() ContactRow(c, "Acme Tools Ltd") IsNot Nothing))
+    ' The device the program asks for the row's DeviceId ("#"); with none it shows a modal "Could not show".
+    Assert.NotNull(AccountManagementGlobal.GetDevice(ContactRow(c, "Acme Tools Ltd").Value("DeviceId")))
+    CType(Mem(c, "mnuContext"), ContextMenuStrip).Tag = ContactRow(c, "Acme Tools Ltd")
+    Invoke(c, "ts_Click", Mem(c, "tsShowContact"), EventArgs.Empty)
+    Dim fContact As Form = OpenForm("DeviceContact")
+    Assert.Equal("Acme Tools Ltd", fContact?.Text)
+    fContact.Close()
   End Sub
 
   '--- faults the jobs rest on
@@ -311,11 +330,10 @@ Public Class HistoryContactsTests
   End Sub
 
   <Fact>
-  Public Sub InternalCallOfTheLineShowsTheOtherExtension()
+  Public Sub CallHistoryWindowShowsTheLinesInternalCallWithTheOtherExtensionToDial()
     ' Call 1002 is an internal call from this line (201) to 202.
-    Dim h As New CallHistory
-    Host(h)
-    h.Initialize(gDevice)
+    Common.RunAction("Open(CallHistory)", Nothing)
+    Dim h As CallHistory = CType(WindowOf(GetType(CallHistory)), CallHistory)
     Assert.True(WaitFor(Function() FindCall(h, "1002") >= 0))
     Dim r As DataGridViewRow = h.Grid.Rows(FindCall(h, "1002"))
     Assert.Equal("202", CStr(r.Cells(3).Value))

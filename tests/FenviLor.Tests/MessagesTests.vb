@@ -167,6 +167,8 @@ Public Class MessagesTests
     Dim tsSearch As ToolStripTextBox = CType(Mem(h, "tsSearch"), ToolStripTextBox)
     tsSearch.Font = New Drawing.Font(tsSearch.Font, Drawing.FontStyle.Regular)
     tsSearch.Text = sThread
+    ' A search from page 2 starts at page 1.
+    CType(Mem(h, "NavPage"), ToolStripTextBox).Text = "2"
     CType(Mem(h, "ToolStripButton1"), ToolStripButton).PerformClick()
 
     ' Only the two messages that hold the text are listed, each under its day.

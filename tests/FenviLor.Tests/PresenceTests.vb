@@ -125,6 +125,16 @@ Public Class PresenceTests
     Fixture.Pump(50)
   End Sub
 
+  ''' <summary>The control of that type in a window that the start opened (closed after the test).</summary>
+  Private Function WindowOf(Of T As Control)() As T
+    For Each f As Form In Application.OpenForms
+      For Each c As Control In f.Controls
+        If TypeOf c Is T Then m_Forms.Add(f) : Return CType(c, T)
+      Next
+    Next
+    Return Nothing
+  End Function
+
   Private Shared Function CustomRecord() As dbPacket
     Return gSession.dbGet("EXTRADATA", New dbFilter("EntityId=" & gSession.User.Id & ",EntityType=US,Type=CUSTOMPRESENCE")).FirstEntity
   End Function
@@ -297,6 +307,34 @@ Public Class PresenceTests
     Assert.True(WaitFor(Function() RowOf(pl, "202") IsNot Nothing))
   End Sub
 
+  <Fact>
+  Public Sub PresenceWindowOpensInTheViewChosenLast()
+    Common.RunAction("Open(Presence)", Nothing)
+    WindowOf(Of PresenceList)().mnuViewExts.PerformClick()
+    WindowOf(Of PresenceList)().FindForm().Close()
+    Common.RunAction("Open(Presence)", Nothing)
+    Dim pl As PresenceList = WindowOf(Of PresenceList)()
+    Assert.Equal("EXTENSION", pl.View)
+    pl.mnuViewUsers.PerformClick()
+  End Sub
+
+  <Fact>
+  Public Sub UpdateThatMovesARowToAnotherGroupRegroupsTheList()
+    Dim pl As PresenceList = UserList()
+    CType(Mem(pl, "mnuGroupUserState"), ToolStripMenuItem).PerformClick()
+    Dim wOld As IO.TextWriter = Console.Error
+    Dim wErrors As New IO.StringWriter
+    Console.SetError(wErrors)
+    Try
+      Drop("<Presence><User>ben</User><UserState>BUSY</UserState></Presence>")
+      Assert.True(WaitFor(Function() CStr(RowOf(pl, "202").Cells("colUserState").Value) = "Busy"))
+    Finally
+      Console.SetError(wOld)
+    End Try
+    Assert.DoesNotContain("Devices_Updated", wErrors.ToString())
+    CType(Mem(pl, "mnuGroupNone"), ToolStripMenuItem).PerformClick()
+  End Sub
+
   '--- PresenceView (V1, V2)
 
   <Fact>
@@ -350,6 +388,21 @@ Public Class PresenceTests
     tsProfile.PerformClick()
     Assert.True(WaitFor(Function() Row("USER", "2").Value("UserState") = "AWAY"))
     Assert.Equal("Out until Monday", CStr(Row("USER", "2").Value("AbsenceText")))
+  End Sub
+
+  <Fact>
+  Public Sub OperatorTileTimeRestartsWhenThePeerAnswers()
+    Common.RunAction("Open(Operator)", Nothing)
+    Dim pv As PresenceView = WindowOf(Of PresenceView)()
+    Dim xBen As dbPacket = Nothing
+    For Each i As ListViewItem In pv.Items
+      If CStr(CType(i.Tag, dbPacket).Value("ShortName")) = "ben" Then xBen = CType(i.Tag, dbPacket)
+    Next
+    Drop("<Presence><User>ben</User><State>RINGING</State></Presence>")
+    Dim sRang As String = CStr(xBen.Value("LastChange"))
+    Fixture.Pump(1100)
+    Drop("<Presence><User>ben</User><State>OFFHOOK</State></Presence>")
+    Assert.True(WaitFor(Function() Len(CStr(xBen.Value("LastChange"))) > 0 AndAlso CStr(xBen.Value("LastChange")) <> sRang))
   End Sub
 
   '--- Presence (R1, R2)
