@@ -83,9 +83,9 @@ Public Module Common
     AddHandler gDevice.DeviceEvent, AddressOf Device_DeviceEvent
     UCClient.AccountManagement.Register(gDevice)
     gAccounts.Add(gDevice)
+    AccountManagementGlobal = New UCClient.AccountManagement("")
     LinkAddressBooks()
     devCommon = gSession.CommonDevice
-    AccountManagementGlobal = New UCClient.AccountManagement("")
     RingTimer = New RingTimerClass
     LoadBranding()
     gfrmDial = New frmDial
@@ -154,7 +154,7 @@ eTrap:
     ' The enabled CRM integrations of the settings, linked as address books.
     For Each xCrm As UCClient.dbPacket In xCombinedSettings.SubPacket(gDeviceMode & "\Devices").SubPackets("CRM")
       If IsTrue(xCrm.Value("Disabled")) Then Continue For
-      If New UCClient.AccountManagement("").GetDevice(CStr(xCrm.Value("Id"))) IsNot Nothing Then Continue For
+      If AccountManagementGlobal.GetDevice(CStr(xCrm.Value("Id"))) IsNot Nothing Then Continue For
       Dim oBook As Object = CreateNetObjectFrom(System.IO.Path.Combine(My.Application.Info.DirectoryPath, xCrm.Value("Filename")), xCrm.Value("ShortName"))
       If Not TypeOf oBook Is UCClient.Interfaces.IDeviceContacts Then Continue For
       oBook.SetProperty("Translation", gTranslate)
@@ -176,9 +176,11 @@ eTrap:
     m_Settings = xResult.Packet.Clone("Settings")
     SaveSettings()
     xCombinedSettings = m_Settings.Clone("")
-    If gTrayMenu IsNot Nothing Then ApplySettings()
     gTranslate = gSession.GetTranslation(My.Application.Info.ProductName, xCombinedSettings.Value("User\Language"))
-    If gTrayMenu IsNot Nothing Then LinkAddressBooks()
+    If gTrayMenu IsNot Nothing Then
+      ApplySettings()
+      LinkAddressBooks()
+    End If
     Return True
 eTrap:
     DealError(Err.Description & "  @  Common.Configure")

@@ -71,7 +71,7 @@ Public Class ctlMessage3
             m_Text = Value & ""
             ' Mono's box drops the formatting that it was given before it had a window: it gets one.
             Dim hWindow As IntPtr = rtb.Handle
-            rtb.Text = System.Text.RegularExpressions.Regex.Replace(m_Text, TokenPattern, "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+            rtb.Text = PlainText()
             ShowTokens()
         End Set
     End Property
@@ -100,8 +100,13 @@ Public Class ctlMessage3
     ' Mono sets the whole box in one font and colour when either changes: the bold and underline
     ' of the text last set are put back while the box holds that text.
     Private Sub rtb_Restyled(ByVal sender As Object, ByVal e As System.EventArgs) Handles rtb.FontChanged, rtb.ForeColorChanged
-        If rtb.Text = System.Text.RegularExpressions.Regex.Replace(m_Text, TokenPattern, "", System.Text.RegularExpressions.RegexOptions.IgnoreCase) Then ShowTokens()
+        If rtb.Text = PlainText() Then ShowTokens()
     End Sub
+
+    ' The text last set, without its tokens.
+    Private Function PlainText() As String
+        Return System.Text.RegularExpressions.Regex.Replace(m_Text, TokenPattern, "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+    End Function
 
     ' The tokens that turn bold and underline from eFrom to eTo.
     Private Shared Function Tokens(ByVal eFrom As FontStyle, ByVal eTo As FontStyle) As String
