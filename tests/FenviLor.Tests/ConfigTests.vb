@@ -420,7 +420,9 @@ Public Class ConfigTests
     Dim xSettings As dbPacket = xCombinedSettings.Clone("")
     xSettings.Value("Machine\DeviceMode") = "USER"
     Dim oBranding As UCClient.Interfaces.IBranding = libBranding.Branding
-    libBranding.Branding = New DeviceBranding
+    Dim oDeviceBranding As New TestBranding
+    oDeviceBranding.Texts("Device") = "devOther"
+    libBranding.Branding = oDeviceBranding
     Try
       Dim xSaved As dbPacket = RunDialog(Sub(f) Click(f, "btnSave"), xSettings).Packet
       Assert.False(xSaved.SubPacket("Devices").Valid, "the device's settings were looked up outside USER and MACHINE")
@@ -455,24 +457,6 @@ Public Class ConfigTests
   End Sub
 
   '--- helpers
-
-  ''' <summary>A branding that names a device library of its own (and gives every other key its
-  ''' default), as a Branding*.dll beside the program would.</summary>
-  Private Class DeviceBranding
-    Implements UCClient.Interfaces.IBranding
-    Public Function GetText(ByVal sName As String, ByVal sDefault As String) As String Implements UCClient.Interfaces.IBranding.GetText
-      Return If(sName = "Device", "devOther", sDefault)
-    End Function
-    Public Function GetImage(ByVal sName As String, ByVal vDefault As Object) As Object Implements UCClient.Interfaces.IBranding.GetImage
-      Return vDefault
-    End Function
-    Public Function GetInteger(ByVal sName As String, ByVal iDefault As Integer) As Integer Implements UCClient.Interfaces.IBranding.GetInteger
-      Return iDefault
-    End Function
-    Public Function GetColor(ByVal sName As String, ByVal cDefault As System.Drawing.Color) As System.Drawing.Color Implements UCClient.Interfaces.IBranding.GetColor
-      Return cDefault
-    End Function
-  End Class
 
   Private Shared Sub AddDialRule(ByVal f As frmConfig, ByVal sApp As String, ByVal sForm As String, ByVal sTextbox As String)
     WhenShown("frmDialRec", Sub(d)

@@ -199,7 +199,7 @@ Public Class DetectHtmlTests
   <Fact>
   Public Sub WindowsTheProgramOpensGetTheBorderOfTheBranding()
     Dim oBranding As UCClient.Interfaces.IBranding = libBranding.Branding
-    libBranding.Branding = New SliderBranding
+    libBranding.Branding = New TestBranding With {.ImagePrefix = "Slider"}
     Try
       Common.RunAction("Open(Messages)", Nothing)
     Finally
@@ -213,23 +213,6 @@ Public Class DetectHtmlTests
     fOuter.ChildForm.Close()
     Assert.True(fOuter.IsDisposed)
   End Sub
-
-  ''' <summary>A branding library that holds the border's images (Slider, SliderTL, ...).</summary>
-  Private Class SliderBranding
-    Implements UCClient.Interfaces.IBranding
-    Public Function GetText(ByVal sName As String, ByVal sDefault As String) As String Implements UCClient.Interfaces.IBranding.GetText
-      Return sDefault
-    End Function
-    Public Function GetImage(ByVal sName As String, ByVal vDefault As Object) As Object Implements UCClient.Interfaces.IBranding.GetImage
-      Return If(sName.StartsWith("Slider"), New Drawing.Bitmap(6, 6), vDefault)
-    End Function
-    Public Function GetInteger(ByVal sName As String, ByVal iDefault As Integer) As Integer Implements UCClient.Interfaces.IBranding.GetInteger
-      Return iDefault
-    End Function
-    Public Function GetColor(ByVal sName As String, ByVal cDefault As System.Drawing.Color) As System.Drawing.Color Implements UCClient.Interfaces.IBranding.GetColor
-      Return cDefault
-    End Function
-  End Class
 
   <Fact>
   Public Sub InputShowsItsLabelAndValueAndRaisesChanged()

@@ -89,6 +89,27 @@ Public Module Fixture
     Throw New MissingMemberException(sName)
   End Function
 
+  ''' <summary>The control of type T in a window that the start opened; its form joins lForms
+  ''' (closed after the test).</summary>
+  Public Function WindowOf(Of T As Control)(ByVal lForms As List(Of Form)) As T
+    For Each f As Form In Application.OpenForms
+      For Each c As Control In f.Controls
+        If TypeOf c Is T Then lForms.Add(f) : Return CType(c, T)
+      Next
+    Next
+    Return Nothing
+  End Function
+
+  ''' <summary>Plays an outside event into the switch, as a file in the drop folder, and waits until
+  ''' the switch has taken it.</summary>
+  Public Sub Drop(ByVal sXml As String)
+    Dim sFile As String = IO.Path.Combine(DropFolder, Now.ToString("HHmmssfff") & Guid.NewGuid().ToString("N") & ".xml")
+    IO.File.WriteAllText(sFile & ".tmp", sXml)
+    IO.File.Move(sFile & ".tmp", sFile)
+    WaitFor(Function() Not IO.File.Exists(sFile))
+    Pump(200)
+  End Sub
+
   ''' <summary>Calls a method by name (handlers, protected On... methods).</summary>
   Public Sub Invoke(ByVal o As Object, ByVal sName As String, ByVal ParamArray args() As Object)
     Dim t As Type = o.GetType()
@@ -102,3 +123,23 @@ Public Module Fixture
   End Sub
 
 End Module
+
+''' <summary>A branding library as a Branding*.dll beside the program would be: the texts it is given,
+''' a blank image for each name that starts with ImagePrefix, every other key its default.</summary>
+Public Class TestBranding
+  Implements UCClient.Interfaces.IBranding
+  Public Texts As New Dictionary(Of String, String)
+  Public ImagePrefix As String = Chr(0)
+  Public Function GetText(ByVal sName As String, ByVal sDefault As String) As String Implements UCClient.Interfaces.IBranding.GetText
+    Return If(Texts.ContainsKey(sName), Texts(sName), sDefault)
+  End Function
+  Public Function GetImage(ByVal sName As String, ByVal vDefault As Object) As Object Implements UCClient.Interfaces.IBranding.GetImage
+    Return If(sName.StartsWith(ImagePrefix), New Drawing.Bitmap(6, 6), vDefault)
+  End Function
+  Public Function GetInteger(ByVal sName As String, ByVal iDefault As Integer) As Integer Implements UCClient.Interfaces.IBranding.GetInteger
+    Return iDefault
+  End Function
+  Public Function GetColor(ByVal sName As String, ByVal cDefault As System.Drawing.Color) As System.Drawing.Color Implements UCClient.Interfaces.IBranding.GetColor
+    Return cDefault
+  End Function
+End Class

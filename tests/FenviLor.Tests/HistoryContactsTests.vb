@@ -206,7 +206,7 @@ Public Class HistoryContactsTests
     UCClient.AccountManagement.Register(oBook)
 
     Common.RunAction("Open(Contacts)", Nothing)
-    Dim c As Contacts = CType(WindowOf(GetType(Contacts)), Contacts)
+    Dim c As Contacts = WindowOf(Of Contacts)(m_Forms)
     Assert.True(WaitFor(Function() Names(c).Count = 25))
     Dim ts As ToolStrip = Bar(c)
     Dim txtSearch As ToolStripTextBox = CType(ts.Items("txtSearch"), ToolStripTextBox)
@@ -236,7 +236,7 @@ Public Class HistoryContactsTests
     Console.SetError(wErrors)
     Try
       Common.RunAction("Open(Contacts)", Nothing)
-      Dim c As Contacts = CType(WindowOf(GetType(Contacts)), Contacts)
+      Dim c As Contacts = WindowOf(Of Contacts)(m_Forms)
       Dim ts As ToolStrip = Bar(c)
       ' The directory is the device's shared address book; a book contact is found by the name it
       ' shows (FirstName LastName).
@@ -271,7 +271,7 @@ Public Class HistoryContactsTests
 
     ' The presence list's History action on ben's row.
     Common.RunAction("OtherHistory(,Name=Ben Carter)", New dbPacket("Peer", "Filter\UserId=2"))
-    Dim h As CallHistory = CType(WindowOf(GetType(CallHistory)), CallHistory)
+    Dim h As CallHistory = WindowOf(Of CallHistory)(m_Forms)
     Assert.True(WaitFor(Function() FindCall(h, "H14INT") >= 0))
     Assert.True(FindCall(h, "1001") < 0)
     ' Ben called 203: the other party is the called one.
@@ -300,7 +300,7 @@ Public Class HistoryContactsTests
   <Fact>
   Public Sub ContactsWindowShowsADirectoryContactFromItsMenu()
     Common.RunAction("Open(Contacts)", Nothing)
-    Dim c As Contacts = CType(WindowOf(GetType(Contacts)), Contacts)
+    Dim c As Contacts = WindowOf(Of Contacts)(m_Forms)
     Assert.True(WaitFor(Function() ContactRow(c, "Acme Tools Ltd") IsNot Nothing))
     ' The device the program asks for the row's DeviceId ("#"); with none it shows a modal "Could not show".
     Assert.NotNull(AccountManagementGlobal.GetDevice(ContactRow(c, "Acme Tools Ltd").Value("DeviceId")))
@@ -333,7 +333,7 @@ Public Class HistoryContactsTests
   Public Sub CallHistoryWindowShowsTheLinesInternalCallWithTheOtherExtensionToDial()
     ' Call 1002 is an internal call from this line (201) to 202.
     Common.RunAction("Open(CallHistory)", Nothing)
-    Dim h As CallHistory = CType(WindowOf(GetType(CallHistory)), CallHistory)
+    Dim h As CallHistory = WindowOf(Of CallHistory)(m_Forms)
     Assert.True(WaitFor(Function() FindCall(h, "1002") >= 0))
     Dim r As DataGridViewRow = h.Grid.Rows(FindCall(h, "1002"))
     Assert.Equal("202", CStr(r.Cells(3).Value))
@@ -415,19 +415,6 @@ Public Class HistoryContactsTests
     Return Nothing
   End Function
 
-  ''' <summary>The control of that type in a window that the start opened (closed after the test).</summary>
-  Private Function WindowOf(ByVal t As Type) As Control
-    For Each f As Form In Application.OpenForms
-      For Each ctl As Control In f.Controls
-        If t.IsInstanceOfType(ctl) Then
-          m_Forms.Add(f)
-          Return ctl
-        End If
-      Next
-    Next
-    Return Nothing
-  End Function
-
   ''' <summary>The tool bar of the window that holds the control.</summary>
   Private Shared Function Bar(ByVal ctl As Control) As ToolStrip
     For Each c As Control In ctl.Parent.Controls
@@ -458,13 +445,6 @@ Public Class HistoryContactsTests
       Telephony.Hangup("*")
       Fixture.Pump(100)
     Next
-  End Sub
-
-  Private Shared Sub Drop(ByVal sXml As String)
-    Dim sFile As String = IO.Path.Combine(Fixture.DropFolder, Now.ToString("HHmmssfff") & Guid.NewGuid().ToString("N") & ".xml")
-    IO.File.WriteAllText(sFile & ".tmp", sXml)
-    IO.File.Move(sFile & ".tmp", sFile)
-    WaitFor(Function() Not IO.File.Exists(sFile))
   End Sub
 
   Private Shared Function OpenForm(ByVal sName As String) As Form

@@ -36,15 +36,6 @@ Public Class PresenceTests
     Return f
   End Function
 
-  ''' <summary>Plays an outside event into the switch, as a file in the drop folder.</summary>
-  Private Shared Sub Drop(ByVal sXml As String)
-    Dim sFile As String = IO.Path.Combine(Fixture.DropFolder, Now.ToString("HHmmssfff") & Guid.NewGuid().ToString("N") & ".xml")
-    IO.File.WriteAllText(sFile & ".tmp", sXml)
-    IO.File.Move(sFile & ".tmp", sFile)
-    WaitFor(Function() Not IO.File.Exists(sFile))
-    Fixture.Pump(200)
-  End Sub
-
   ''' <summary>A row of the server's table as it is now.</summary>
   Private Shared Function Row(ByVal sTable As String, ByVal sId As String) As dbPacket
     Return gSession.dbGet(sTable, New dbFilter("Id", sId)).FirstEntity
@@ -124,16 +115,6 @@ Public Class PresenceTests
     r.Selected = True
     Fixture.Pump(50)
   End Sub
-
-  ''' <summary>The control of that type in a window that the start opened (closed after the test).</summary>
-  Private Function WindowOf(Of T As Control)() As T
-    For Each f As Form In Application.OpenForms
-      For Each c As Control In f.Controls
-        If TypeOf c Is T Then m_Forms.Add(f) : Return CType(c, T)
-      Next
-    Next
-    Return Nothing
-  End Function
 
   Private Shared Function CustomRecord() As dbPacket
     Return gSession.dbGet("EXTRADATA", New dbFilter("EntityId=" & gSession.User.Id & ",EntityType=US,Type=CUSTOMPRESENCE")).FirstEntity
@@ -310,10 +291,10 @@ Public Class PresenceTests
   <Fact>
   Public Sub PresenceWindowOpensInTheViewChosenLast()
     Common.RunAction("Open(Presence)", Nothing)
-    WindowOf(Of PresenceList)().mnuViewExts.PerformClick()
-    WindowOf(Of PresenceList)().FindForm().Close()
+    WindowOf(Of PresenceList)(m_Forms).mnuViewExts.PerformClick()
+    WindowOf(Of PresenceList)(m_Forms).FindForm().Close()
     Common.RunAction("Open(Presence)", Nothing)
-    Dim pl As PresenceList = WindowOf(Of PresenceList)()
+    Dim pl As PresenceList = WindowOf(Of PresenceList)(m_Forms)
     Assert.Equal("EXTENSION", pl.View)
     pl.mnuViewUsers.PerformClick()
   End Sub
@@ -393,7 +374,7 @@ Public Class PresenceTests
   <Fact>
   Public Sub OperatorTileTimeRestartsWhenThePeerAnswers()
     Common.RunAction("Open(Operator)", Nothing)
-    Dim pv As PresenceView = WindowOf(Of PresenceView)()
+    Dim pv As PresenceView = WindowOf(Of PresenceView)(m_Forms)
     Dim xBen As dbPacket = Nothing
     For Each i As ListViewItem In pv.Items
       If CStr(CType(i.Tag, dbPacket).Value("ShortName")) = "ben" Then xBen = CType(i.Tag, dbPacket)
