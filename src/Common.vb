@@ -35,6 +35,8 @@ Public Module Common
   Private m_Settings As UCClient.dbPacket
   Private m_ContactCache As New Dictionary(Of String, UCClient.dbPacket)
   Private m_Host As Form
+  ''' <summary>The tray menu (Menu.xml), built at the start and again after a saved Settings.</summary>
+  Private m_Menu As UCClient.dbPacket
   Private m_Windows As New Dictionary(Of String, Form)
 
   '--- the start
@@ -101,8 +103,8 @@ Public Module Common
     AddHandler gTrayMenu.DoAction, AddressOf RunAction
     ApplySettings()
     ' The program's own folder (CodeBase: a test runner's shadow copy of the program lacks Menu.xml).
-    Dim xMenu As UCClient.dbPacket = UCClient.UCDatabase.StringToPacket(System.IO.File.ReadAllText(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase).LocalPath), "Menu.xml")))
-    gTrayMenu.Initialize(gAppDisplayName, xMenu, gDevice)
+    m_Menu = UCClient.UCDatabase.StringToPacket(System.IO.File.ReadAllText(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().CodeBase).LocalPath), "Menu.xml")))
+    gTrayMenu.Initialize(gAppDisplayName, m_Menu, gDevice)
     Return bStarted
 eTrap:
     DealError(Err.Description & "  @  Common.Start")
@@ -148,13 +150,18 @@ eTrap:
     Resume Next
   End Sub
 
-  ''' <summary>Links the enabled CRM integrations of the settings that are not yet address books.</summary>
+  ''' <summary>Links the enabled CRM integrations of the settings that are not yet among the accounts.</summary>
   Private Sub LinkAddressBooks()
     On Error GoTo eTrap
     ' The enabled CRM integrations of the settings, linked as address books.
     For Each xCrm As UCClient.dbPacket In xCombinedSettings.SubPacket(gDeviceMode & "\Devices").SubPackets("CRM")
       If IsTrue(xCrm.Value("Disabled")) Then Continue For
-      If AccountManagementGlobal.GetDevice(CStr(xCrm.Value("Id"))) IsNot Nothing Then Continue For
+      ' A book already among the accounts (linked, or failed to load) is not added again.
+      Dim bListed As Boolean = False
+      For Each oDevice As UCClient.Interfaces.IDevice In gAccounts
+        If String.Equals(oDevice.Id, CStr(xCrm.Value("Id")), StringComparison.OrdinalIgnoreCase) Then bListed = True
+      Next
+      If bListed Then Continue For
       Dim oBook As Object = CreateNetObjectFrom(System.IO.Path.Combine(My.Application.Info.DirectoryPath, xCrm.Value("Filename")), xCrm.Value("ShortName"))
       If Not TypeOf oBook Is UCClient.Interfaces.IDeviceContacts Then Continue For
       oBook.SetProperty("Translation", gTranslate)
@@ -179,6 +186,7 @@ eTrap:
     gTranslate = gSession.GetTranslation(My.Application.Info.ProductName, xCombinedSettings.Value("User\Language"))
     If gTrayMenu IsNot Nothing Then
       ApplySettings()
+      gTrayMenu.Initialize(gAppDisplayName, m_Menu, gDevice)
       LinkAddressBooks()
     End If
     Return True
@@ -438,13 +446,18 @@ eTrap:
     Dim sThread As String = GetParam(sAction, "ThreadMessageId")
     Dim sDestination As String = GetParam(sAction, "Destination")
     If Len(sThread) > 0 Then
-      ' The thread's latest message seeds the chat (its sender becomes the destination).
+      ' The thread's latest message from someone else seeds the chat (its sender becomes the
+      ' destination); a thread of the user's own messages only is addressed to their Destination.
       If xValues Is Nothing OrElse xValues.Value("ThreadMessageId") <> sThread Then
         xValues = New UCClient.dbPacket("Message", "ThreadMessageId=" & sThread)
         Dim xResult As UCClient.dbResult = CType(gDevice, UCClient.Interfaces.IDeviceMessaging).GetMessages(New UCClient.dbFilter("ThreadMessageId", sThread), 100)
         If xResult.Success Then
           For Each xMessage As UCClient.dbPacket In xResult.Entities
-            xValues = xMessage
+            If xMessage.Value("CreateUser\Id") <> gSession.User.Id Then
+              xValues = xMessage
+            ElseIf Len(xValues.Id) = 0 Then
+              xValues.Value("CreateUser\ShortName") = xMessage.Value("Destination")
+            End If
           Next
         End If
       End If
@@ -856,7 +869,7 @@ eTrap:
 
   ''' <summary>Handles the main device's events: runs the User\Events\Applications rows of a call's
   ''' events (Ringing when an incoming call rings, Connected, and when it ends Completed if it was
-  ''' connected, else Missed) and plays the ringing, waiting and message sounds.</summary>
+  ''' connected, Missed if it rang in unanswered) and plays the ringing, waiting and message sounds.</summary>
   Private Sub Device_DeviceEvent(ByVal Packet As UCClient.dbPacket)
     On Error GoTo eTrap
     Dim sWas As String = ""
@@ -872,7 +885,7 @@ eTrap:
         End If
         If Len(sEvent) > 0 Then m_CallEvents(Packet.Id) = sEvent
       Case "CONNECTIONREMOVE"
-        sEvent = If(sWas = "Connected", "Completed", "Missed")
+        sEvent = If(sWas = "Connected", "Completed", If(sWas = "Ringing", "Missed", ""))
         m_CallEvents.Remove(Packet.Id)
       Case "MESSAGEUPDATE"
         If Packet.Value("CreateUser\Id") <> gSession.User.Id Then PlaySound(SoundType.Message, "")

@@ -297,4 +297,14 @@ Public Module WindowFunctions
     Return IntPtr.Zero
   End Function
 
+  ' No window joins a clipboard viewer chain here (frmDial polls the clipboard instead): there is
+  ' no next viewer, and leaving the chain always succeeds.
+  Public Function SetClipboardViewer(ByVal hWnd As IntPtr) As IntPtr
+    Return IntPtr.Zero
+  End Function
+
+  Public Function ChangeClipboardChain(ByVal hWnd As IntPtr, ByVal hWndNext As IntPtr) As Boolean
+    Return True
+  End Function
+
 End Module

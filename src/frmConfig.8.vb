@@ -434,7 +434,7 @@ ErrorHandler:
     Private Sub setSoundMute_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles setSoundMute.CheckedChanged
         On Error GoTo ErrorHandler
 
-        If Not setSoundMute.Checked Then gTrayMenu.MuteSound(False)
+        If Not setSoundMute.Checked AndAlso gTrayMenu IsNot Nothing Then gTrayMenu.MuteSound(False)
 
         Exit Sub
 ErrorHandler:
@@ -470,7 +470,7 @@ ErrorHandler:
 
     ''' <summary>
     ''' For a new entry (setAppEnable.Tag "SET") the chosen add-in's option panels are shown and the
-    ''' name defaults to its description.
+    ''' name defaults to its description. A click that leaves the shown type chosen keeps its panels.
     ''' </summary>
     Private Sub setAppType_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles setAppType.SelectedIndexChanged, setAppType.Click
         On Error GoTo ErrorHandler
@@ -478,12 +478,14 @@ ErrorHandler:
         If setAppEnable.Tag <> "SET" Or Not m_CrmReady Then Exit Sub
 
         Dim xApp As UCClient.dbPacket = setAppType.SelectedItem
+        If pnlCRMOptions.Controls.Count > 0 AndAlso pnlCRMOptions.Tag Is xApp Then Exit Sub
         If setAppType.SelectedIndex > 0 And Len(setAppName.Text) = 0 Then setAppName.Text = xApp.Value("Description")
         pnlCRMOptions.Enabled = True
         pnlCRMTest.Enabled = True
         pnlCRMOptions.Controls.Clear()
         pnlCRMTest.Visible = False
         SetApp(xApp, CStr(pnlCRM.Tag))
+        pnlCRMOptions.Tag = xApp
 
         Exit Sub
 ErrorHandler:

@@ -129,11 +129,11 @@ DealError:
 
         lHwnd = WindowFromPoint(System.Windows.Forms.Cursor.Position)
 
-        ' With application dialing on, a rule naming the program, class and text of the window under
-        ' the cursor (as frmDialRec records them) puts the buttons beside that window.
+        ' With application dialing on, a rule naming the program and class of the window under the
+        ' cursor (as frmDialRec records them) puts the buttons beside that window.
         If Not m_Visible AndAlso IsTrue(xCombinedSettings.Value("User\Dialing\ApplicationOn")) Then
             For Each xRule As UCClient.dbPacket In xCombinedSettings.SubPacket("User\Dialing\ApplicationTextboxes").SubPackets
-                If xRule.Value("Application") = Win32.GetApplication(lHwnd) AndAlso xRule.Value("Form") = Win32.GetClassName(lHwnd) AndAlso xRule.Value("Textbox") = Strings.Left(GetWindowText(lHwnd), 100) AndAlso GetWindowRect(lHwnd, r) Then MoveWindow(lHwnd, Rectangle.FromLTRB(r.Left, r.Top, r.Right, r.Bottom))
+                If xRule.Value("Application") = Win32.GetApplication(lHwnd) AndAlso xRule.Value("Form") = Win32.GetClassName(lHwnd) AndAlso GetWindowRect(lHwnd, r) Then MoveWindow(lHwnd, Rectangle.FromLTRB(r.Left, r.Top, r.Right, r.Bottom))
             Next
         End If
 
@@ -194,10 +194,8 @@ DealError:
     Private Const WM_CHANGECBCHAIN = &H30D
 
     Private mNextClipBoardViewerHWnd As IntPtr
-    Public Declare Auto Function SetClipboardViewer Lib "user32" (ByVal HWnd As IntPtr) As IntPtr
     Public Declare Auto Function SendMessage Lib "User32" (ByVal HWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As Long
 
-    Public Declare Auto Function ChangeClipboardChain Lib "user32" (ByVal HWnd As IntPtr, ByVal HWndNext As IntPtr) As Boolean
 
 
     Public Delegate Sub Delegate_MoveWindow(ByVal hWnd As IntPtr, ByVal Rect As Rectangle)

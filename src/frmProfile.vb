@@ -37,8 +37,13 @@ Friend Class frmProfile
 
         FenviLor.Translate(Me)
         Me.Text = QT("Availability") & ": " & xUser.Value("Name", xUser.Value("ShortName"))
-        ' The project's input control: a COMBO of the states (the item ids) and a TEXTBOX.
+        ' The project's input control: a COMBO of the states (the item ids, shown by their translated
+        ' names) and a TEXTBOX.
         inpState.Initialize("Availability", "COMBO:" & Join(s_States, ","), xUser.Value("UserState"))
+        For i As Integer = 0 To inpState.cmbValue.Items.Count - 1
+            inpState.cmbValue.Items(i).Value("Text") = QT(Proper(s_States(i)))
+            inpState.cmbValue.Items(i) = inpState.cmbValue.Items(i)
+        Next
         If inpState.cmbValue.SelectedIndex < 0 Then inpState.cmbValue.SelectedIndex = 0
         inpMessage.Initialize("Message", "TEXTBOX", xUser.Value("AbsenceText"))
 

@@ -165,6 +165,9 @@ Namespace UCClient
                                 Dim xDev As dbPacket = oSwitch.FindBy("DEVICE", "ShortName", x.Value("Extension"))
                                 If xDev Is Nothing Then Return "Unknown extension " & x.Value("Extension")
                                 oSession.UpdateRow("DEVICE", xDev.Id, xValues)
+                                ' A UserState given by extension is the state of that extension's user.
+                                Dim xOwner As dbPacket = oSwitch.UserOfDevice(xDev)
+                                If xOwner IsNot Nothing AndAlso x.HasValue("UserState") Then oSession.UpdateRow("USER", xOwner.Id, New dbPacket("Values", "UserState=" & x.Value("UserState")))
                             End If
                             If x.HasValue("User") Then
                                 Dim xUser As dbPacket = oSwitch.FindBy("USER", "ShortName", x.Value("User"))

@@ -323,6 +323,8 @@ Public Class ConfigTests
                     Click(f, "btnSave")
                   End Sub)
       Assert.StartsWith("Freitag", gTranslate.TranslateDateTime(#1/5/2024#, True))
+      ' The tray menu is rebuilt in the new language (Recent is its second item).
+      Assert.Equal("Zuletzt", CType(Mem(gTrayMenu, "mnuTray"), ContextMenuStrip).Items(1).Text)
     Finally
       RunSettings(Sub(f)
                     f.ItemClick("Interface", Nothing)
@@ -333,9 +335,8 @@ Public Class ConfigTests
   End Sub
 
   <Fact>
-  Public Sub ACrmIntegrationSavedInSettingsIsLinkedAsAnAddressBookOnce()
-    Dim sFile As String = IO.Path.Combine(Fixture.Folder, "Linked.xml")
-    IO.File.WriteAllText(sFile, "<Contacts />")
+  Public Sub ACrmIntegrationSavedInSettingsIsLinkedOnceEvenWhenItsBookFailsToLoad()
+    Dim sFile As String = IO.Path.Combine(Fixture.Folder, "Missing.xml")
     Dim sMode As String = ""
     RunSettings(Sub(f)
                   sMode = SelectedId(Find(f, "cmbMode"))
@@ -347,8 +348,8 @@ Public Class ConfigTests
     Dim sId As String = CStr(xCombinedSettings.Value(gDeviceMode & "\Devices\CRM\Id"))
     Try
       RunSettings(Sub(f) Click(f, "btnSave"))
+      Assert.Equal("FAILED", gAccounts.Find(Function(o) o.Id = sId).State)
       Assert.Single(gAccounts.FindAll(Function(o) o.Id = sId))
-      Assert.Contains(New UCClient.AccountManagement("IDeviceContacts"), Function(o) o.Id = sId)
     Finally
       RunSettings(Sub(f)
                     SelectId(Find(f, "cmbMode"), sMode)
@@ -374,9 +375,8 @@ Public Class ConfigTests
                   Invoke(f.btnClearHistory, "OnClick", EventArgs.Empty)
                   Assert.DoesNotContain("299", IO.File.ReadAllText(sRecent))
                   ChooseAddin(f, IO.Path.Combine(Fixture.Folder, "Crm.xml"))
-                  Find(f, "setAppName").Text = ""
                   Invoke(Find(f, "setAppType"), "OnClick", EventArgs.Empty)
-                  Assert.Equal("Contacts file", Find(f, "setAppName").Text)
+                  Assert.Equal(IO.Path.Combine(Fixture.Folder, "Crm.xml"), Find(f, "txtFile").Text)
                   CType(Find(f, "setSoundMute"), CheckBox).Checked = False
                   Assert.False(Win32.SystemMuted, "the sound stayed muted")
                 End Sub)

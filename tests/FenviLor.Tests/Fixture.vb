@@ -20,6 +20,7 @@ Public Module Fixture
     "<DEVICE><Id>101</Id><ShortName>201</ShortName><Name>Anna Berg</Name><Department>Sales</Department><ClassType>DE</ClassType><CurrentTel>201</CurrentTel><UserId>1</UserId><State>ONHOOK</State><UserState>AVAILABLE</UserState><DndState>OFF</DndState><ForwardState>OFF</ForwardState></DEVICE>" &
     "<DEVICE><Id>102</Id><ShortName>202</ShortName><Name>Ben Carter</Name><Department>Sales</Department><ClassType>DE</ClassType><CurrentTel>202</CurrentTel><UserId>2</UserId><State>ONHOOK</State><UserState>AVAILABLE</UserState><DndState>OFF</DndState><ForwardState>OFF</ForwardState></DEVICE>" &
     "<DEVICE><Id>103</Id><ShortName>203</ShortName><Name>Carla Diaz</Name><Department></Department><ClassType>DE</ClassType><CurrentTel>203</CurrentTel><UserId>3</UserId><State>ONHOOK</State><UserState>AWAY</UserState><DndState>OFF</DndState><ForwardState>OFF</ForwardState></DEVICE>" &
+    "<TRANSLATION><Id>1</Id><Language>de</Language><Word>Recent</Word><Text>Zuletzt</Text></TRANSLATION>" &
     "<COMPANY><Id>1</Id><DisplayName>Acme Tools Ltd</DisplayName><Telephone><Work>01632960001</Work></Telephone><Email>info@acme.example</Email></COMPANY>" &
     "<COMPANY><Id>2</Id><DisplayName>Baker, Tom</DisplayName><Telephone><Work>01632960002</Work><Mobile>07700900302</Mobile></Telephone></COMPANY>" &
     "<COMPANY><Id>3</Id><DisplayName>Blue Harbour Hotel</DisplayName><Telephone><Work>01632960003</Work></Telephone></COMPANY>" &

@@ -349,6 +349,22 @@ Public Class MessagesTests
   End Sub
 
   <Fact>
+  Public Sub AChatOpenedOnAThreadIsAddressedToTheOtherSideOfIt()
+    Dim sThread As String = Guid.NewGuid().ToString(), sOwn As String = Guid.NewGuid().ToString()
+    Drop("ben", "Question " & sThread, sThread)
+    Device.SendMessage("ben", New dbPacket("Values", "Text=Answer,ThreadMessageId=" & sThread))
+    Device.SendMessage("carla", New dbPacket("Values", "Text=Hello,ThreadMessageId=" & sOwn))
+    For Each sCase As String() In {New String() {sThread, "ben"}, New String() {sOwn, "carla"}}
+      Dim lForms As New List(Of Form)
+      Common.RunAction("Message(ThreadMessageId=" & sCase(0) & ")", Nothing)
+      Dim c As Chat = WindowOf(Of Chat)(lForms)
+      WaitFor(Function() c.rtbDestination.Text <> "")
+      Assert.Equal(sCase(1), c.rtbDestination.Text)
+      lForms(0).Close()
+    Next
+  End Sub
+
+  <Fact>
   Public Sub ChatInitializedBeforeItIsOnAFormShowsItsHistory()
     Dim sThread As String = Guid.NewGuid().ToString()
     Dim xFirst As dbPacket = Drop("ben", "Early " & sThread, sThread)

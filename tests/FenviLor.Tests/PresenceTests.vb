@@ -307,7 +307,7 @@ Public Class PresenceTests
     Dim wErrors As New IO.StringWriter
     Console.SetError(wErrors)
     Try
-      Drop("<Presence><User>ben</User><UserState>BUSY</UserState></Presence>")
+      Drop("<Presence><Extension>202</Extension><UserState>BUSY</UserState></Presence>")
       Assert.True(WaitFor(Function() CStr(RowOf(pl, "202").Cells("colUserState").Value) = "Busy"))
     Finally
       Console.SetError(wOld)
@@ -361,12 +361,15 @@ Public Class PresenceTests
     Assert.True(WaitFor(Function() UCase(Row("DEVICE", "102").Value("State")) = "RINGING"))
     Reset()
 
+    Dim sShown As String = ""
     OnDialog("frmProfile", Sub(f As Form)
                              Ctl(Of ctlInput)(f, "inpState").cmbValue.SelectedIndex = 2
+                             sShown = Ctl(Of ctlInput)(f, "inpState").cmbValue.Text
                              Ctl(Of ctlInput)(f, "inpMessage").txtValue.Text = "Out until Monday"
                              Ctl(Of Button)(f, "btnOK").PerformClick()
                            End Sub)
     tsProfile.PerformClick()
+    Assert.Equal("Away", sShown)
     Assert.True(WaitFor(Function() Row("USER", "2").Value("UserState") = "AWAY"))
     Assert.Equal("Out until Monday", CStr(Row("USER", "2").Value("AbsenceText")))
   End Sub

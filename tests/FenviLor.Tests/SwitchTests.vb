@@ -97,7 +97,7 @@ Public Class SwitchTests
   End Sub
 
   <Fact>
-  Public Sub CallEventProgramsRunWhenACallRingsAndIsMissed()
+  Public Sub CallEventProgramsRunWhenACallRingsAndIsMissedButNotForAnUnansweredOutgoingCall()
     Fixture.SignIn()
     Dim sOut As String = IO.Path.Combine(Fixture.Folder, "events-" & Guid.NewGuid().ToString("N") & ".txt")
     For Each sEvent As String In New String() {"Ringing", "Missed"}
@@ -106,10 +106,14 @@ Public Class SwitchTests
       xCombinedSettings.Value("User\Events\Applications\Test" & sEvent & "\Parameters") = "-c ""echo " & sEvent & " %RemoteTel% >> " & sOut & """"
     Next
     Try
+      Telephony().MakeCall("202")
+      Telephony().Hangup("*")
+      Assert.True(WaitFor(Function() gDevice.State = "ONHOOK"))
       IO.File.WriteAllText(IO.Path.Combine(Fixture.DropFolder, "ring.xml"), "<Call><From>01632960130</From><Name>Event</Name></Call>")
       Assert.True(WaitFor(Function() IO.File.Exists(sOut) AndAlso IO.File.ReadAllText(sOut).Contains("Ringing 01632960130")), "no Ringing program")
       IO.File.WriteAllText(IO.Path.Combine(Fixture.DropFolder, "hangup.xml"), "<Hangup/>")
       Assert.True(WaitFor(Function() IO.File.ReadAllText(sOut).Contains("Missed 01632960130")), "no Missed program")
+      Assert.DoesNotContain("Missed 202", IO.File.ReadAllText(sOut))
     Finally
       xCombinedSettings.SubPacket("User\Events\Applications\TestRinging").RemoveFromParent()
       xCombinedSettings.SubPacket("User\Events\Applications\TestMissed").RemoveFromParent()

@@ -640,6 +640,8 @@ Public Class TrayTests
       ' The mouse leaves: the overlay hides.
       Cursor.Position = New Drawing.Point(700, 600)
       Assert.True(WaitFor(Function() Not gfrmDial.Visible), "the overlay stayed")
+      ' Exit closes the overlay: it leaves the clipboard chain without an error.
+      Call New frmDial().Dispose()
     Finally
       fTarget.Close()
       HangupAll()
@@ -653,7 +655,7 @@ Public Class TrayTests
     fTarget.Controls.Add(tb)
     fTarget.Show()
     xCombinedSettings.Value("User\Dialing\ApplicationOn") = "1"
-    xCombinedSettings.SubPacket("User\Dialing\ApplicationTextboxes", True).Append(New dbPacket("Textbox", "Type=Windows,Application=" & Win32.GetApplication(tb.Handle) & ",Form=" & GetType(TextBox).FullName & ",Textbox=202"))
+    xCombinedSettings.SubPacket("User\Dialing\ApplicationTextboxes", True).Append(New dbPacket("Textbox", "Type=Windows,Application=" & Win32.GetApplication(tb.Handle) & ",Form=" & GetType(TextBox).FullName & ",Textbox="))
     Try
       Dim r As Drawing.Rectangle = fTarget.RectangleToScreen(tb.Bounds)
       Cursor.Position = New Drawing.Point(r.Left + 5, r.Top + r.Height \ 2)
