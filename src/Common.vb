@@ -445,10 +445,12 @@ eTrap:
     AddHandler c.EscapePressed, AddressOf Chat_EscapePressed
     Dim sThread As String = GetParam(sAction, "ThreadMessageId")
     Dim sDestination As String = GetParam(sAction, "Destination")
+    ' A message of the user's own opens on its thread, as the chat goes to the other side of it.
+    If Len(sThread & sDestination) = 0 AndAlso xValues IsNot Nothing AndAlso xValues.Valid AndAlso xValues.Value("CreateUser\Id") = gSession.User.Id Then sThread = xValues.Value("ThreadMessageId")
     If Len(sThread) > 0 Then
       ' The thread's latest message from someone else seeds the chat (its sender becomes the
       ' destination); a thread of the user's own messages only is addressed to their Destination.
-      If xValues Is Nothing OrElse xValues.Value("ThreadMessageId") <> sThread Then
+      If xValues Is Nothing OrElse xValues.Value("ThreadMessageId") <> sThread OrElse xValues.Value("CreateUser\Id") = gSession.User.Id Then
         xValues = New UCClient.dbPacket("Message", "ThreadMessageId=" & sThread)
         Dim xResult As UCClient.dbResult = CType(gDevice, UCClient.Interfaces.IDeviceMessaging).GetMessages(New UCClient.dbFilter("ThreadMessageId", sThread), 100)
         If xResult.Success Then

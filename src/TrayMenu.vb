@@ -64,8 +64,14 @@ L1:
 
         mnuTray.RightToLeft = gTranslate.RightToLeft
 
-        ' Each call rebuilds the menu from xMenu.
+        ' Each call rebuilds the menu from xMenu. The old items are disposed here: left to Mono's
+        ' finalizer, the make-call box would lay out the live menu from the finalizer's thread.
+        Dim aOld(mnuTray.Items.Count - 1) As ToolStripItem
+        mnuTray.Items.CopyTo(aOld, 0)
         mnuTray.Items.Clear()
+        For Each tsmOld As ToolStripItem In aOld
+            tsmOld.Dispose()
+        Next
         For Each xItem In xMenu.SubPackets
             tsmRecent = Nothing
             Select Case UCase(xItem.Value("Type"))

@@ -7,7 +7,8 @@ Partial Class frmDial
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         Try
             If disposing AndAlso components IsNot Nothing Then
-                ChangeClipboardChain(Me.Handle, mNextClipBoardViewerHWnd)
+                ' Exit disposes the overlay once more after closing it, when its handle is gone.
+                If IsHandleCreated Then ChangeClipboardChain(Me.Handle, mNextClipBoardViewerHWnd)
 
                 components.Dispose()
             End If

@@ -352,11 +352,12 @@ Public Class MessagesTests
   Public Sub AChatOpenedOnAThreadIsAddressedToTheOtherSideOfIt()
     Dim sThread As String = Guid.NewGuid().ToString(), sOwn As String = Guid.NewGuid().ToString()
     Drop("ben", "Question " & sThread, sThread)
-    Device.SendMessage("ben", New dbPacket("Values", "Text=Answer,ThreadMessageId=" & sThread))
+    Dim xAnswer As dbPacket = Device.SendMessage("ben", New dbPacket("Values", "Text=Answer,ThreadMessageId=" & sThread)).Packet
     Device.SendMessage("carla", New dbPacket("Values", "Text=Hello,ThreadMessageId=" & sOwn))
-    For Each sCase As String() In {New String() {sThread, "ben"}, New String() {sOwn, "carla"}}
+    ' On the thread (a preview's Reply), on the user's own latest message (the Messages window).
+    For Each sCase As String() In {New String() {"Message(ThreadMessageId=" & sThread & ")", "ben"}, New String() {"Message", "ben"}, New String() {"Message(ThreadMessageId=" & sOwn & ")", "carla"}}
       Dim lForms As New List(Of Form)
-      Common.RunAction("Message(ThreadMessageId=" & sCase(0) & ")", Nothing)
+      Common.RunAction(sCase(0), If(sCase(0) = "Message", xAnswer, Nothing))
       Dim c As Chat = WindowOf(Of Chat)(lForms)
       WaitFor(Function() c.rtbDestination.Text <> "")
       Assert.Equal(sCase(1), c.rtbDestination.Text)

@@ -640,8 +640,11 @@ Public Class TrayTests
       ' The mouse leaves: the overlay hides.
       Cursor.Position = New Drawing.Point(700, 600)
       Assert.True(WaitFor(Function() Not gfrmDial.Visible), "the overlay stayed")
-      ' Exit closes the overlay: it leaves the clipboard chain without an error.
-      Call New frmDial().Dispose()
+      ' Exit closes the overlay, then disposes it: it leaves the clipboard chain without an error.
+      Dim fDial As New frmDial
+      fDial.Show()
+      fDial.Close()
+      fDial.Dispose()
     Finally
       fTarget.Close()
       HangupAll()
