@@ -197,7 +197,6 @@ DealError:
     Public Declare Auto Function SendMessage Lib "User32" (ByVal HWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As Long
 
 
-
     Public Delegate Sub Delegate_MoveWindow(ByVal hWnd As IntPtr, ByVal Rect As Rectangle)
     Public Delegate Sub Delegate_SendMute()
 
