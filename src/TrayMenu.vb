@@ -570,6 +570,8 @@ L1:
         RemoveHandler Microsoft.Win32.SystemEvents.PowerModeChanged, AddressOf DisplaySessionOrPowerChanged
         RemoveHandler Microsoft.Win32.SystemEvents.DisplaySettingsChanging, AddressOf DisplaySessionOrPowerChanged
         RemoveHandler Microsoft.Win32.SystemEvents.SessionSwitch, AddressOf DisplaySessionOrPowerChanged
+        ' The menu is no child control of the tray (nothing else disposes it) and goes with it.
+        mnuTray.Dispose()
     End Sub
 
     Public Sub UpdatePreview(ByVal sId As String, ByVal sEntityType As String, ByVal Packet As UCClient.dbPacket)
