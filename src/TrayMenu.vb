@@ -57,7 +57,10 @@ L1:
         Dim nLast As Integer = -1
 
         ' SystemEvents events are static and keep this control reachable until TrayMenu_Disposed
-        ' removes the handlers.
+        ' removes the handlers. A rebuild (a saved Settings) first drops those of the last call.
+        RemoveHandler Microsoft.Win32.SystemEvents.PowerModeChanged, AddressOf DisplaySessionOrPowerChanged
+        RemoveHandler Microsoft.Win32.SystemEvents.DisplaySettingsChanging, AddressOf DisplaySessionOrPowerChanged
+        RemoveHandler Microsoft.Win32.SystemEvents.SessionSwitch, AddressOf DisplaySessionOrPowerChanged
         AddHandler Microsoft.Win32.SystemEvents.PowerModeChanged, AddressOf DisplaySessionOrPowerChanged
         AddHandler Microsoft.Win32.SystemEvents.DisplaySettingsChanging, AddressOf DisplaySessionOrPowerChanged
         AddHandler Microsoft.Win32.SystemEvents.SessionSwitch, AddressOf DisplaySessionOrPowerChanged
