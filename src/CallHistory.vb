@@ -24,6 +24,7 @@ Public Class CallHistory
     Private m_MonitorId As Object = "*"
     Private m_Busy As Boolean
     Private m_Page As Integer
+    Private m_Loads As Integer
 
     Private WithEvents m_Grid As DataGridView = Nothing
     Private StyleGroup As DataGridViewCellStyle
@@ -41,7 +42,7 @@ Public Class CallHistory
     Public Event PageChanged()
 
     Private Delegate Sub Delegate_DeviceEvent(ByVal Packet As dbPacket)
-    Private Delegate Sub Delegate_GetCalls_Result(ByVal res As dbResult)
+    Private Delegate Sub Delegate_GetCalls_Result(ByVal res As dbResult, ByVal nLoad As Integer)
     Private Delegate Sub Delegate_RowFadeIn2(ByVal iFade As Integer, ByVal Row As DataGridViewRow)
 
 
@@ -616,9 +617,10 @@ DoError:
         ' result's error text.
         GetCalls_Result(New UCClient.dbResult("FAILURE", "", QT("Loading") & "..."))
 
-        ' The page number is read here on the UI thread and handed over as state. The worker
-        ' converts it back with CInt.
-        Threading.ThreadPool.QueueUserWorkItem(New Threading.WaitCallback(AddressOf GetCalls_Async), Val(NavPage.Text))
+        ' The page number is read here on the UI thread and handed over as state, with the load's
+        ' number: a result that a later load has overtaken is not shown.
+        m_Loads += 1
+        Threading.ThreadPool.QueueUserWorkItem(New Threading.WaitCallback(AddressOf GetCalls_Async), New Object() {Val(NavPage.Text), m_Loads})
 
 DoExit:
 
@@ -633,7 +635,7 @@ DoError:
     Private Sub GetCalls_Async(ByVal state As Object)
         On Error GoTo DoError
 
-        Dim Page As Integer = CInt(state)
+        Dim Page As Integer = CInt(state(0))
         Dim res As New dbResult
 
         ' Packet mode has no source to page through, so nothing is fetched and no result is
@@ -653,7 +655,7 @@ DoError:
         End Select
         ' BeginInvoke on a disposed control would fail, so the result is dropped once the control
         ' is gone.
-        If Me.IsDisposed = False Then Me.BeginInvoke(New Delegate_GetCalls_Result(AddressOf GetCalls_Result), New Object() {res})
+        If Me.IsDisposed = False Then Me.BeginInvoke(New Delegate_GetCalls_Result(AddressOf GetCalls_Result), New Object() {res, state(1)})
         m_Busy = False
 
 DoExit:
@@ -666,9 +668,10 @@ DoError:
         Resume Next
     End Sub
 
-    Private Sub GetCalls_Result(ByVal res As UCClient.dbResult)
+    Private Sub GetCalls_Result(ByVal res As UCClient.dbResult, Optional ByVal nLoad As Integer = 0)
         On Error GoTo DoError
 
+        If nLoad > 0 AndAlso nLoad <> m_Loads Then Exit Sub
         ' Success with entities redraws the grid. Success with no entities and failure both end in
         ' the single message row below.
         If res.Success Then

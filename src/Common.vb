@@ -45,7 +45,11 @@ Public Module Common
   Public Sub Main()
     Application.EnableVisualStyles()
     AddHandler Application.ThreadException, Sub(s, e) DealError(e.Exception.Message & "  @  " & e.Exception.TargetSite?.Name)
-    If Start() Then Application.Run()
+    If Start() Then
+      Application.Run()
+      ' The tray, with its menu, goes before the program ends: not to the finalizers.
+      m_Host.Dispose()
+    End If
   End Sub
 
   ''' <summary>Everything the start does before the message loop: settings, sign-in, device,

@@ -364,7 +364,7 @@ ErrorHandler:
     ''' <summary>
     ''' Shows the chosen add-in's option panels in the social entry box, stacked as SetApp stacks
     ''' them on the CRM page and filled from the entry being edited (the box's Tag); the box grows
-    ''' to hold them.
+    ''' to hold them. The type already shown keeps its panels.
     ''' </summary>
     Private Sub cmbSocialType_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs)
         On Error GoTo ErrorHandler
@@ -374,9 +374,11 @@ ErrorHandler:
         Dim xApp As UCClient.dbPacket = CType(sender, ComboBox).SelectedItem
         Dim xConfig As UCClient.dbPacket = xfrm.Tag
         If xConfig Is Nothing Then xConfig = New UCClient.dbPacket("Configuration")
+        If pnlOptions.Controls.Count > 0 AndAlso pnlOptions.Tag Is xApp Then Exit Sub
         Dim nHeight As Integer = pnlOptions.Height
         pnlOptions.Controls.Clear()
         pnlOptions.Height = 0
+        pnlOptions.Tag = xApp
 
         Dim objCustom As UCClient.Interfaces.IDevice = CreateNetObjectFrom(My.Application.Info.DirectoryPath & "\" & xApp.Value("Filename"), xApp.Value("Name"))
         If objCustom IsNot Nothing Then

@@ -161,22 +161,24 @@ Namespace UCClient
                             For Each xSub As dbPacket In x.SubPackets
                                 If Not DeviceSwitch.SameText(xSub.Name, "Extension") AndAlso Not DeviceSwitch.SameText(xSub.Name, "User") Then xValues.SubPacket(xSub.Name, True) = xSub
                             Next
+                            ' The values go to the extension's row and its user's row alike, whichever of the two the drop names.
+                            Dim xDev As dbPacket = Nothing
+                            Dim xUser As dbPacket = Nothing
                             If x.HasValue("Extension") Then
-                                Dim xDev As dbPacket = oSwitch.FindBy("DEVICE", "ShortName", x.Value("Extension"))
+                                xDev = oSwitch.FindBy("DEVICE", "ShortName", x.Value("Extension"))
                                 If xDev Is Nothing Then Return "Unknown extension " & x.Value("Extension")
-                                oSession.UpdateRow("DEVICE", xDev.Id, xValues)
-                                ' A UserState given by extension is the state of that extension's user.
-                                Dim xOwner As dbPacket = oSwitch.UserOfDevice(xDev)
-                                If xOwner IsNot Nothing AndAlso x.HasValue("UserState") Then oSession.UpdateRow("USER", xOwner.Id, New dbPacket("Values", "UserState=" & x.Value("UserState")))
                             End If
                             If x.HasValue("User") Then
-                                Dim xUser As dbPacket = oSwitch.FindBy("USER", "ShortName", x.Value("User"))
+                                xUser = oSwitch.FindBy("USER", "ShortName", x.Value("User"))
                                 If xUser Is Nothing Then Return "Unknown user " & x.Value("User")
-                                oSession.UpdateRow("USER", xUser.Id, xValues)
+                                If xDev Is Nothing Then xDev = oSwitch.FindBy("DEVICE", "ShortName", xUser.Value("CurrentTel"))
                             End If
+                            If xUser Is Nothing Then xUser = oSwitch.UserOfDevice(xDev)
+                            If xDev IsNot Nothing Then oSession.UpdateRow("DEVICE", xDev.Id, xValues)
+                            If xUser IsNot Nothing Then oSession.UpdateRow("USER", xUser.Id, xValues)
                             ' The line's account update goes out once its extension's or its user's row has changed.
                             Dim xMe As dbPacket = m_Device.LineUser()
-                            If DeviceSwitch.SameText(x.Value("Extension"), xLine.Value("ShortName")) OrElse (xMe IsNot Nothing AndAlso DeviceSwitch.SameText(x.Value("User"), xMe.Value("ShortName"))) Then m_Device.QueueAccount(xLine.Id)
+                            If (xDev IsNot Nothing AndAlso xDev.Id = xLine.Id) OrElse (xUser IsNot Nothing AndAlso xMe IsNot Nothing AndAlso xUser.Id = xMe.Id) Then m_Device.QueueAccount(xLine.Id)
                         Case Else
                             Return "Unknown event " & x.Name
                     End Select

@@ -550,8 +550,10 @@ Namespace UCClient
             If Not m_Connected Then Return NotConnected()
             Dim lPending As New List(Of Pending)
             Dim res As dbResult
+            Dim bLineUser As Boolean
             SyncLock m_Lock
                 Dim lRows As List(Of dbPacket) = Query(sEntityType, Filter)
+                bLineUser = String.Equals(sEntityType, "USER", StringComparison.OrdinalIgnoreCase) AndAlso m_User IsNot Nothing AndAlso lRows.Exists(Function(r) r.Id = m_User.Id)
                 If lRows.Count = 0 Then
                     If Options Is Nothing OrElse Not Options.HasSubPacket("CanCreate") Then
                         Return New dbResult("FAILURE", "NOTFOUND", "No " & sEntityType & " matches the filter")
@@ -575,6 +577,20 @@ Namespace UCClient
                 res = MakeResult(lRows, Nothing, lRows.Count, 1, 0)
             End SyncLock
             Fire(lPending)
+            ' A server tells the line of its user the user's new state, whatever changed it: the
+            ' line's DEVICE row takes it too, and the line gets its account update.
+            Dim xState As New dbPacket("Values")
+            For Each sName As String In New String() {"UserState", "AbsenceText"}
+                If bLineUser AndAlso Values.HasSubPacket(sName) Then xState.Value(sName) = Values.Value(sName)
+            Next
+            If xState.Count > 0 Then
+                CommonDevice.Run("Account of " & m_User.Value("ShortName"),
+                    Function(xDev)
+                        UpdateRow("DEVICE", xDev.Id, xState)
+                        CommonDevice.QueueAccount(xDev.Id)
+                        Return ""
+                    End Function, False)
+            End If
             Return res
         End Function
 

@@ -227,6 +227,7 @@ Public Class ConfigTests
                                                                     If cmbType.Items(i).ToString() = "Contacts file" Then cmbType.SelectedIndex = i
                                                                   Next
                                                                   Find(d, "txtFile").Text = sFile
+                                                                  Invoke(cmbType, "OnSelectedIndexChanged", EventArgs.Empty)
                                                                   Find(d, "txtName").Text = "Friends"
                                                                   Click(d, "btnOK")
                                                                 End Sub)

@@ -278,6 +278,9 @@ Public Class HistoryContactsTests
     Assert.StartsWith("203 ", CStr(h.Grid.Rows(FindCall(h, "H14INT")).Cells(4).Value))
 
     Dim tsFilter As ToolStripItem = Bar(h).Items("tsFilter")
+    ' Every row drawn from here on: the filter's load without the peer's fields must not be drawn.
+    Dim lDrawn As New List(Of DataGridViewRow)
+    AddHandler h.Grid.RowsAdded, Sub(s, e) lDrawn.Add(h.Grid.Rows(e.RowIndex))
     RunModal("frmCallFilter", Sub(f)
                                 Dim cmbDirection As ComboBox = CType(f.Controls.Find("cmbDirection", True)(0), ComboBox)
                                 For i As Integer = 0 To cmbDirection.Items.Count - 1
@@ -290,7 +293,7 @@ Public Class HistoryContactsTests
                                        End Function)
     Assert.True(WaitFor(Function() FindCall(h, "H14CALL") >= 0 AndAlso FindCall(h, "H14INT") < 0))
     Fixture.Pump(500)
-    Assert.True(FindCall(h, "1001") < 0, "another user's call shown: the window must keep to the peer's calls")
+    Assert.DoesNotContain(lDrawn, Function(r) TypeOf r.Tag Is dbPacket AndAlso CStr(CType(r.Tag, dbPacket).Value("CallId")) = "1001")
     For Each r As DataGridViewRow In h.Grid.Rows
       Dim xRow As dbPacket = TryCast(r.Tag, dbPacket)
       If xRow IsNot Nothing AndAlso Len(xRow.Value("CallId")) > 0 Then Assert.Equal("I", CStr(xRow.Value("Direction")))

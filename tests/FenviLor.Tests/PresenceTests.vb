@@ -361,6 +361,12 @@ Public Class PresenceTests
     Assert.True(WaitFor(Function() UCase(Row("DEVICE", "102").Value("State")) = "RINGING"))
     Reset()
 
+    ' The signed-in user's availability set here reaches the tray and the line.
+    For Each i As ListViewItem In pv.Items
+      i.Selected = i.Text.StartsWith("anna ")
+    Next
+    Invoke(pv, "OnMouseUp", New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
+    CType(Mem(pv, "mnuContext"), ContextMenuStrip).Close()
     Dim sShown As String = ""
     OnDialog("frmProfile", Sub(f As Form)
                              Ctl(Of ctlInput)(f, "inpState").cmbValue.SelectedIndex = 2
@@ -368,10 +374,16 @@ Public Class PresenceTests
                              Ctl(Of ctlInput)(f, "inpMessage").txtValue.Text = "Out until Monday"
                              Ctl(Of Button)(f, "btnOK").PerformClick()
                            End Sub)
-    tsProfile.PerformClick()
-    Assert.Equal("Away", sShown)
-    Assert.True(WaitFor(Function() Row("USER", "2").Value("UserState") = "AWAY"))
-    Assert.Equal("Out until Monday", CStr(Row("USER", "2").Value("AbsenceText")))
+    Try
+      tsProfile.PerformClick()
+      Assert.Equal("Away", sShown)
+      Assert.True(WaitFor(Function() Row("USER", "1").Value("UserState") = "AWAY"))
+      Assert.True(WaitFor(Function() CType(Mem(gTrayMenu, "tsmAway"), ToolStripMenuItem).Checked), "the tray's Away is not checked")
+      Assert.Equal("Out until Monday", CStr(CType(gDevice.GetProperty("Data"), dbPacket).Value("AbsenceText")))
+    Finally
+      SetUserState("AVAILABLE")
+      WaitFor(Function() CType(Mem(gTrayMenu, "tsmAvail"), ToolStripMenuItem).Checked)
+    End Try
   End Sub
 
   <Fact>
@@ -398,7 +410,7 @@ Public Class PresenceTests
     Assert.True(p.Initialize("USER", New dbFilter("Id", "2")))
     Assert.Equal("ben", CType(Mem(p, "txtShortName"), Label).Text)
     Assert.Equal("Ben Carter", CType(Mem(p, "txtName"), Label).Text)
-    Drop("<Presence><User>ben</User><State>OFFHOOK</State><AbsenceText>Training</AbsenceText></Presence>")
+    Drop("<Presence><Extension>202</Extension><State>OFFHOOK</State><AbsenceText>Training</AbsenceText></Presence>")
     Assert.True(WaitFor(Function() p.State = "OFFHOOK"))
     Assert.Equal("Training", CType(Mem(p, "txtMessage"), Label).Text)
   End Sub
