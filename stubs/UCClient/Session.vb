@@ -577,20 +577,11 @@ Namespace UCClient
                 res = MakeResult(lRows, Nothing, lRows.Count, 1, 0)
             End SyncLock
             Fire(lPending)
-            ' A server tells the line of its user the user's new state, whatever changed it: the
-            ' line's DEVICE row takes it too, and the line gets its account update.
-            Dim xState As New dbPacket("Values")
+            ' A server tells the line of its user the user's new state, whatever changed it: set as
+            ' the line's property, it reaches the line's DEVICE row and its account update.
             For Each sName As String In New String() {"UserState", "AbsenceText"}
-                If bLineUser AndAlso Values.HasSubPacket(sName) Then xState.Value(sName) = Values.Value(sName)
+                If bLineUser AndAlso Values.HasSubPacket(sName) Then CommonDevice.SetProperty(sName, Values.Value(sName))
             Next
-            If xState.Count > 0 Then
-                CommonDevice.Run("Account of " & m_User.Value("ShortName"),
-                    Function(xDev)
-                        UpdateRow("DEVICE", xDev.Id, xState)
-                        CommonDevice.QueueAccount(xDev.Id)
-                        Return ""
-                    End Function, False)
-            End If
             Return res
         End Function
 
