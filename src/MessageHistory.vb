@@ -245,7 +245,9 @@ PROC_ERR:
         ' A non-success result makes GetMessages_Result clear the grid and show one text row. This
         ' gives immediate feedback while the worker runs.
         GetMessages_Result(New dbResult("FAILURE", "", QT("Loading", False, "", "") & "..."))
-		ThreadPool.QueueUserWorkItem(AddressOf GetMessages_Async, New Object() {Val(NavPage.Text), tsSearch.Text})
+		' Each load is numbered: a result that a later load has overtaken is not shown.
+		m_Loads += 1
+		ThreadPool.QueueUserWorkItem(AddressOf GetMessages_Async, New Object() {Val(NavPage.Text), tsSearch.Text, m_Loads})
 
 PROC_EXIT:
         Exit Sub
@@ -281,7 +283,7 @@ PROC_ERR:
 
         ' BeginInvoke needs a live control handle, so a result arriving after disposal is dropped.
         If Not IsDisposed Then
-            BeginInvoke(New Delegate_GetMessages_Result(AddressOf GetMessages_Result), res)
+            BeginInvoke(New Delegate_GetMessages_Result(AddressOf GetMessages_Result), res, state(2))
         End If
 
 PROC_EXIT:
@@ -293,11 +295,12 @@ PROC_ERR:
 
     End Sub
 
-    Private Delegate Sub Delegate_GetMessages_Result(ByVal res As dbResult)
-    Private Sub GetMessages_Result(ByVal res As dbResult)
+    Private Delegate Sub Delegate_GetMessages_Result(ByVal res As dbResult, ByVal nLoad As Integer)
+    Private Sub GetMessages_Result(ByVal res As dbResult, Optional ByVal nLoad As Integer = 0)
 
         On Error GoTo PROC_ERR
 
+        If nLoad > 0 AndAlso nLoad <> m_Loads Then Exit Sub
         Dim iRow As Integer
 
         If res.Success Then
@@ -759,6 +762,7 @@ PROC_ERR:
 	Private m_TopDate As Date = #1/1/1999#
 	Private m_Page As Integer = 0
 	Private m_Search As String = ""
+	Private m_Loads As Integer
 	''' <summary>
 	''' These defaults match the designer's checked Threads and Last message items.
 	''' </summary>
