@@ -1,6 +1,12 @@
 Partial Class PresenceView
     Inherits System.Windows.Forms.ListView
 
+    ' The menu's text box goes with the view: Mono's finalizer fails to lay out its drop-down.
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then tsForwardDest.Dispose()
+        MyBase.Dispose(disposing)
+    End Sub
+
     Private Sub InitializeComponent()
         Me.components = New System.ComponentModel.Container()
         Me.colTel = New System.Windows.Forms.ColumnHeader()

@@ -12,6 +12,8 @@ Partial Class SessionStatus
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
+            ' The menu's text box goes with the control: Mono's finalizer fails to lay out its drop-down.
+            If disposing Then tsForwardDest.Dispose()
         Finally
             MyBase.Dispose(disposing)
         End Try

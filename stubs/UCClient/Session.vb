@@ -551,9 +551,15 @@ Namespace UCClient
             Dim lPending As New List(Of Pending)
             Dim res As dbResult
             Dim bLineUser As Boolean
+            Dim bUser As Boolean = String.Equals(sEntityType, "USER", StringComparison.OrdinalIgnoreCase)
+            ' A user's new state reaches his extension's row as well.
+            Dim xState As New dbPacket("Values")
+            For Each sName As String In New String() {"UserState", "AbsenceText"}
+                If Values.HasSubPacket(sName) Then xState.Value(sName) = Values.Value(sName)
+            Next
             SyncLock m_Lock
                 Dim lRows As List(Of dbPacket) = Query(sEntityType, Filter)
-                bLineUser = String.Equals(sEntityType, "USER", StringComparison.OrdinalIgnoreCase) AndAlso m_User IsNot Nothing AndAlso lRows.Exists(Function(r) r.Id = m_User.Id)
+                bLineUser = bUser AndAlso m_User IsNot Nothing AndAlso lRows.Exists(Function(r) r.Id = m_User.Id)
                 If lRows.Count = 0 Then
                     If Options Is Nothing OrElse Not Options.HasSubPacket("CanCreate") Then
                         Return New dbResult("FAILURE", "NOTFOUND", "No " & sEntityType & " matches the filter")
@@ -572,6 +578,10 @@ Namespace UCClient
                 Else
                     For Each xRow As dbPacket In lRows
                         ChangeRow(sEntityType, xRow, Values, lPending)
+                        ' The signed-in user's goes through the line below.
+                        If Not bUser OrElse xState.Count = 0 OrElse (m_User IsNot Nothing AndAlso xRow.Id = m_User.Id) Then Continue For
+                        Dim xDev As dbPacket = FindBy("DEVICE", "ShortName", CStr(xRow.Value("CurrentTel")))
+                        If xDev IsNot Nothing Then ChangeRow("DEVICE", xDev, xState, lPending)
                     Next
                 End If
                 res = MakeResult(lRows, Nothing, lRows.Count, 1, 0)
@@ -579,8 +589,8 @@ Namespace UCClient
             Fire(lPending)
             ' A server tells the line of its user the user's new state, whatever changed it: set as
             ' the line's property, it reaches the line's DEVICE row and its account update.
-            For Each sName As String In New String() {"UserState", "AbsenceText"}
-                If bLineUser AndAlso Values.HasSubPacket(sName) Then CommonDevice.SetProperty(sName, Values.Value(sName))
+            For Each xSub As dbPacket In xState.SubPackets
+                If bLineUser Then CommonDevice.SetProperty(xSub.Name, xSub.InnerText)
             Next
             Return res
         End Function

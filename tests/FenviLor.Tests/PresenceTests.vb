@@ -361,21 +361,27 @@ Public Class PresenceTests
     Assert.True(WaitFor(Function() UCase(Row("DEVICE", "102").Value("State")) = "RINGING"))
     Reset()
 
-    ' The signed-in user's availability set here reaches the tray and the line.
-    For Each i As ListViewItem In pv.Items
-      i.Selected = i.Text.StartsWith("anna ")
-    Next
-    Invoke(pv, "OnMouseUp", New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
-    CType(Mem(pv, "mnuContext"), ContextMenuStrip).Close()
+    ' A user's availability set here reaches his extension; the signed-in user's the tray and the line too.
     Dim sShown As String = ""
-    OnDialog("frmProfile", Sub(f As Form)
-                             Ctl(Of ctlInput)(f, "inpState").cmbValue.SelectedIndex = 2
-                             sShown = Ctl(Of ctlInput)(f, "inpState").cmbValue.Text
-                             Ctl(Of ctlInput)(f, "inpMessage").txtValue.Text = "Out until Monday"
-                             Ctl(Of Button)(f, "btnOK").PerformClick()
-                           End Sub)
+    Dim SetAway As Action(Of String, String) = Sub(sUser As String, sText As String)
+                                                 For Each i As ListViewItem In pv.Items
+                                                   i.Selected = i.Text.StartsWith(sUser & " ")
+                                                 Next
+                                                 Invoke(pv, "OnMouseUp", New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
+                                                 CType(Mem(pv, "mnuContext"), ContextMenuStrip).Close()
+                                                 OnDialog("frmProfile", Sub(f As Form)
+                                                                          Ctl(Of ctlInput)(f, "inpState").cmbValue.SelectedIndex = 2
+                                                                          sShown = Ctl(Of ctlInput)(f, "inpState").cmbValue.Text
+                                                                          Ctl(Of ctlInput)(f, "inpMessage").txtValue.Text = sText
+                                                                          Ctl(Of Button)(f, "btnOK").PerformClick()
+                                                                        End Sub)
+                                                 tsProfile.PerformClick()
+                                               End Sub
     Try
-      tsProfile.PerformClick()
+      SetAway("ben", "Lunch till 1")
+      Assert.True(WaitFor(Function() Row("DEVICE", "102").Value("AbsenceText") = "Lunch till 1"), "ben's extension misses his availability")
+      Assert.Equal("AWAY", Row("DEVICE", "102").Value("UserState"))
+      SetAway("anna", "Out until Monday")
       Assert.Equal("Away", sShown)
       Assert.True(WaitFor(Function() Row("USER", "1").Value("UserState") = "AWAY"))
       Assert.True(WaitFor(Function() CType(Mem(gTrayMenu, "tsmAway"), ToolStripMenuItem).Checked), "the tray's Away is not checked")
@@ -383,6 +389,7 @@ Public Class PresenceTests
     Finally
       SetUserState("AVAILABLE")
       WaitFor(Function() CType(Mem(gTrayMenu, "tsmAvail"), ToolStripMenuItem).Checked)
+      Reset()
     End Try
   End Sub
 
