@@ -247,7 +247,7 @@ L1:
                     For Each xApplication In Common.xCombinedSettings.SubPacket("User\Events\Applications").SubPackets
                         Select Case UCase(xApplication.Value("Id"))
                             Case "BUTTON"
-                                If iAction < UBound(btnActions) Then
+                                If iAction <= UBound(btnActions) Then
                                     With btnActions(iAction)
                                         ToolTip.SetToolTip(btnActions(iAction), xApplication.Value("Text"))
                                         .Text = ""
