@@ -262,15 +262,15 @@ ErrorHandler:
             Win32.UpdateLayeredWindow(Handle, screenDC, topPos, sizeBitmap, _
                     memDC, pointSource, 0, bf, Win32.ULW_ALPHA)
 
-            Win32.ReleaseDC(IntPtr.Zero, screenDC)
             If hBitmap <> IntPtr.Zero Then
                 ' The old bitmap is selected back first, because a bitmap still selected into a DC
                 ' cannot be deleted.
                 Win32.SelectObject(memDC, hOldBitmap)
                 Win32.DeleteObject(hBitmap)
             End If
-            Win32.DeleteDC(memDC)
         End If
+        Win32.ReleaseDC(IntPtr.Zero, screenDC)
+        Win32.DeleteDC(memDC)
 
         bHere = False
         Exit Sub
@@ -315,22 +315,33 @@ ErrorHandler:
             grOuter.DrawImageUnscaledAndClipped(picLT, New Rectangle(0, picTL.Height, picLT.Width, picLT.Height))
             grOuter.DrawImageUnscaledAndClipped(picRT, New Rectangle(Me.Width - picRT.Width, picTR.Height, picRT.Width, picRT.Height))
             grOuter.DrawImageUnscaledAndClipped(picBL, New Rectangle(0, Me.Height - picBL.Height, picBL.Width, picBL.Height))
-            grOuter.FillRectangle(New TextureBrush(picT), picTL.Width, 0, Me.Width - picTR.Width - picTL.Width + 1, picT.Height)
-            grOuter.FillRectangle(New TextureBrush(picL), 0, picTL.Height + picLT.Height, picL.Width, Me.Height - picTL.Height - picLT.Height - picBL.Height + 1)
+            Dim brT As New TextureBrush(picT)
+            grOuter.FillRectangle(brT, picTL.Width, 0, Me.Width - picTR.Width - picTL.Width + 1, picT.Height)
+            Dim brL As New TextureBrush(picL)
+            grOuter.FillRectangle(brL, 0, picTL.Height + picLT.Height, picL.Width, Me.Height - picTL.Height - picLT.Height - picBL.Height + 1)
             grOuter.DrawImageUnscaledAndClipped(picBR, New Rectangle(Me.Width - picBR.Width, Me.Height - picBR.Height, picBR.Width, picBR.Height))
             ' Texture brushes tile from the coordinate origin. Translating first makes the B and R
             ' tiles start at their own edge.
             grOuter.TranslateTransform(picBL.Width, Me.Height - picB.Height)
-            grOuter.FillRectangle(New TextureBrush(picB), 0, 0, Me.Width - picBR.Width - picBL.Width, picB.Height)
+            Dim brB As New TextureBrush(picB)
+            grOuter.FillRectangle(brB, 0, 0, Me.Width - picBR.Width - picBL.Width, picB.Height)
             ' Undoes the previous translation, so the next one is measured from the bitmap's
             ' corner.
             grOuter.TranslateTransform(-picBL.Width, -(Me.Height - picB.Height))
             grOuter.TranslateTransform(Me.Width - picR.Width, picTR.Height + picRT.Height)
-            grOuter.FillRectangle(New TextureBrush(picR), 0, 0, picR.Width, Me.Height - picTR.Height - picRT.Height - picBR.Height)
+            Dim brR As New TextureBrush(picR)
+            grOuter.FillRectangle(brR, 0, 0, picR.Width, Me.Height - picTR.Height - picRT.Height - picBR.Height)
+            brT.Dispose()
+            brL.Dispose()
+            brB.Dispose()
+            brR.Dispose()
             ' The border can't shrink below its fixed pieces. For example, with TL and TR each 20
             ' wide, the minimum width is 40.
             Me.MinimumSize = New Size(picTL.Width + picTR.Width, picTL.Height + picLT.Height + picBL.Height)
         End If
+        grOuter.Dispose()
+        ' The bitmap of the last size goes: the window shows a copy of it (SetBitmap's blit).
+        If Not m_Bitmap Is Nothing Then m_Bitmap.Dispose()
         m_Bitmap = picOuter
         Exit Sub
 
@@ -409,7 +420,7 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         ' While the child is Normal, the border's visibility follows m_Visible. Setting Visible
         ' here raises this event again, which stops once the value no longer changes.
-        If Not Me.ChildForm Is Nothing And Me.ChildForm.WindowState = FormWindowState.Normal Then
+        If Not Me.ChildForm Is Nothing AndAlso Me.ChildForm.WindowState = FormWindowState.Normal Then
             ' Restore the visibility since all (?) the reasons I'm aware of were
             ' because of temporary minimisation.
             Me.Visible = Me.m_Visible
