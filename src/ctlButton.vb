@@ -91,13 +91,17 @@ ErrorHandler:
         Select Case m_Style
             Case ButtonStyles.Menu
                 Me.OnPaintBackground(e)
-                g.FillRectangle(New SolidBrush(Me.BackColor), New Rectangle(0, 0, Me.Width, Me.Height))
+                Dim brBack As New SolidBrush(Me.BackColor)
+                g.FillRectangle(brBack, New Rectangle(0, 0, Me.Width, Me.Height))
+                brBack.Dispose()
                 If Me.Image IsNot Nothing Then
                     g.DrawImage(Me.Image, 5, 10, 32, 32)
                 End If
                 g.DrawString(Me.Text, Me.Font, Brushes.Navy, 44, 10)
                 g.DrawLine(Pens.LightGray, 46, 30, Me.Width - 6, 30)
-                g.DrawString(Description, New Font(Me.Font.FontFamily, 7, FontStyle.Regular), Brushes.DimGray, New Rectangle(44, 34, Me.Width - 50, Me.Height - 34))
+                Dim fntDescription As New Font(Me.Font.FontFamily, 7, FontStyle.Regular)
+                g.DrawString(Description, fntDescription, Brushes.DimGray, New Rectangle(44, 34, Me.Width - 50, Me.Height - 34))
+                fntDescription.Dispose()
 
             Case ButtonStyles.BannerLeft, ButtonStyles.BannerCenter, ButtonStyles.BannerRight
                 MyBase.OnPaintBackground(e)
