@@ -59,13 +59,14 @@ L0:
         e.Graphics.DrawLine(p, 1, Quote.Height - 1, Quote.Width - 1, Quote.Height - 1)
         e.Graphics.DrawLine(p, Quote.Width - 1, 1, Quote.Width - 1, Quote.Height - 1)
         e.Graphics.DrawLine(p, 0, 1, 0, Quote.Height - 1)
+        p.Dispose()
 
         If txtDest.Visible Then
             p = New Pen(Color.FromArgb(-8675651))
             p.DashStyle = Drawing2D.DashStyle.Dot
             ' The dotted separator between recipients and body shows only in compose mode.
             e.Graphics.DrawLine(p, txtBody.Left, txtBody.Top - 3, txtBody.Right, txtBody.Top - 3)
-
+            p.Dispose()
         End If
         Exit Sub
 L0:
