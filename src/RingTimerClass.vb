@@ -9,21 +9,20 @@ Public Class RingTimerClass
 
   Public Event Tick(Quarter As Integer)
   Private RingTimer As Timer
-  Dim Working As Boolean
+  Dim Working As Integer
   Friend Quarter As Integer
 
   Private Sub RingTimer_Tick(state As Object)
     On Error GoTo eTrap
-    ' A tick arriving while handlers still run is skipped.
-    If Working Then Exit Sub
-    Working = True
+    ' A tick arriving while handlers still run is skipped; the check and the set are one step.
+    If Interlocked.CompareExchange(Working, 1, 0) = 1 Then Exit Sub
 
     Quarter += 1
     ' Quarter cycles 1, 2, 3, 0, once per second.
     If Quarter >= 4 Then Quarter = 0
 
     RaiseEvent Tick(Quarter)
-    Working = False
+    Working = 0
     Exit Sub
 eTrap:
     DealError(Err.Description & "  @  FenviLor.RingTimer_Tick")
