@@ -63,6 +63,10 @@ FuncFail:
 
 		'
 		'Get Thread reference
+		' The new GUID that the call above registered gives way to this thread's id.
+		SyncLock m_ActiveThreads
+			m_ActiveThreads = Replace(m_ActiveThreads, "," & Microsoft.VisualBasic.Right(m_ThreadId, 36) & ",", ",", 1, -1, CompareMethod.Text)
+		End SyncLock
 		m_ThreadId = CStr(xMessage.Value("ThreadMessageId", GetGuid(False)))
 		' m_ActiveThreads is a shared comma-separated list of open thread ids, matched on their
 		' last 36 characters; Chat_Disposed removes the entry.
@@ -188,11 +192,14 @@ FuncFail:
 		xMsg.Value("Destination") = rtbDestination.Text
 		xMsg.Value("ThreadMessageId") = m_ThreadId
 
-		For X = 0 To m_Destinations.Length - 1
+		' Read once: a validation on a pool thread may replace the array meanwhile.
+		Dim xDestinations() As MessageDestination = m_Destinations
+
+		For X = 0 To xDestinations.Length - 1
 			' Empty pieces, such as the one after a trailing ";", have an empty ShortName and
 			' receive nothing.
-			If Len(m_Destinations(X).ShortName) <> 0 Then
-				m_Device.SendMessage(m_Destinations(X).ShortName, xMsg)
+			If Len(xDestinations(X).ShortName) <> 0 Then
+				m_Device.SendMessage(xDestinations(X).ShortName, xMsg)
 			End If
 		Next
 		Exit Function
@@ -229,11 +236,10 @@ FuncFail:
         Dim lHead As Label
         Dim ForeColor As Color = Color.Black
 
-		' Only update events go on; a removed message is not drawn. MessageReceived is raised for
-		' every update, before the thread check.
+		' Only update events go on; a removed message is not drawn. MessageReceived is raised once,
+		' on the UI thread, for each message of this thread that is added.
 		Select Case UCase(Packet.Value("Event"))
 			Case "MESSAGEUPDATE"
-				RaiseEvent MessageReceived(Packet.Id, Packet)
 			Case Else
 				Exit Sub
 		End Select
@@ -247,6 +253,7 @@ FuncFail:
                 Me.BeginInvoke(New Delegate_Device_DeviceEvent(AddressOf m_Device_DeviceEvent), New Object() {Packet})
             End If
         Else
+            RaiseEvent MessageReceived(Packet.Id, Packet)
             dDate = CDate(Packet.Value("Sent", Now))
 
             ' "d" (short date) for messages from earlier days, "t" (short time) for today's.
@@ -337,25 +344,28 @@ FuncFail:
 		Dim X As Integer
 		Dim xValid As ValidationResult
 		Dim sName As String
+		Dim xDestinations() As MessageDestination
         Dim sToCache As String = CStr(state)
 
         sNames = sToCache.Split(";"c)
         sToCache = ""
         X = 0
         ' One slot per ";"-separated piece, kept in order. For example, "ann;bob;" gives 3
-        ' entries, the last empty.
-        ReDim m_Destinations(sNames.Length - 1)
+        ' entries, the last empty. They are filled in a new array, which then replaces
+        ' m_Destinations, so SendMessage never reads a half-filled one.
+        ReDim xDestinations(sNames.Length - 1)
         For Each sName In sNames
             sName = Trim(sName)
             xValid = m_Device.ValidateDestination(sName, False)
-            m_Destinations(X) = New MessageDestination
-            m_Destinations(X).ShortName = sName
+            xDestinations(X) = New MessageDestination
+            xDestinations(X).ShortName = sName
             X = X + 1
 
             ' This runs on a pool thread, so the text box is updated through BeginInvoke on the UI
             ' thread, one call per name in order.
             BeginInvoke(New delegate_rtbDestination_Update(AddressOf rtbDestination_Update), New Object() {sName, xValid > 0})
         Next
+        m_Destinations = xDestinations
 
 		Exit Sub
 FuncFail:
@@ -418,18 +428,17 @@ FuncFail:
 		Dim p As Pen
 
 		MyBase.OnPaint(e)
-		Using g As Graphics = e.Graphics
-			With g
-				.Clear(Color.White)
-				p = New Pen(Color.SlateBlue)
-				.DrawLine(p, 0, 0, pnlDestination.Width, 0)
-				p.Dispose()
-				p = New Pen(Color.FromArgb(CType(&HFF7B9EBD, Integer)))
-				p.DashStyle = System.Drawing.Drawing2D.DashStyle.Dot
-				.DrawLine(p, 2, pnlDestination.Height - 2, pnlDestination.Width - 2, pnlDestination.Height - 2)
-				p.Dispose()
-			End With
-		End Using
+		' The paint event's graphics belong to the framework, so they are not disposed here.
+		With e.Graphics
+			.Clear(Color.White)
+			p = New Pen(Color.SlateBlue)
+			.DrawLine(p, 0, 0, pnlDestination.Width, 0)
+			p.Dispose()
+			p = New Pen(Color.FromArgb(CType(&HFF7B9EBD, Integer)))
+			p.DashStyle = System.Drawing.Drawing2D.DashStyle.Dot
+			.DrawLine(p, 2, pnlDestination.Height - 2, pnlDestination.Width - 2, pnlDestination.Height - 2)
+			p.Dispose()
+		End With
 
 		Exit Sub
 FuncFail:

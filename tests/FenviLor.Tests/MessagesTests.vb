@@ -317,6 +317,45 @@ Public Class MessagesTests
   End Sub
 
   <Fact>
+  Public Sub ChatRaisesMessageReceivedOnceForAnUpdateFromAnotherThread()
+    Dim sThread As String = Guid.NewGuid().ToString()
+    Dim xFirst As dbPacket = Drop("ben", "Once " & sThread, sThread)
+    Dim c As New Chat
+    Dim f As Form = OnForm(c)
+    c.Initialize(CType(gDevice, UCClient.Interfaces.IDeviceTelephony), xFirst)
+    Fixture.Pump(300)
+    Dim lReceived As New List(Of String)
+    AddHandler c.MessageReceived, Sub(sId, xMessage)
+                                    SyncLock lReceived
+                                      lReceived.Add(sId)
+                                    End SyncLock
+                                  End Sub
+
+    ' The switch raises the update on a worker thread, as a server's device does.
+    Dim xUpdate As dbPacket = xFirst.Clone("")
+    xUpdate.Value("Event") = "MESSAGEUPDATE"
+    Dim t As New Threading.Thread(Sub() Invoke(gDevice, "Raise", xUpdate))
+    t.Start()
+    t.Join()
+    Fixture.Pump(300)
+    Assert.Equal(New String() {xFirst.Id}, lReceived.ToArray())
+    f.Close()
+  End Sub
+
+  <Fact>
+  Public Sub ChatDestinationPaintLeavesThePaintGraphicsToItsOwner()
+    Dim c As New Chat
+    Dim f As Form = OnForm(c)
+    Using bmp As New Drawing.Bitmap(100, 20), g As Drawing.Graphics = Drawing.Graphics.FromImage(bmp)
+      Fire(Mem(c, "pnlDestination"), "OnPaint", New PaintEventArgs(g, New Drawing.Rectangle(0, 0, 100, 20)))
+      ' The owner paints on after the handler.
+      g.DrawLine(Drawing.Pens.Black, 0, 10, 100, 10)
+      Assert.Equal(Drawing.Color.Black.ToArgb(), bmp.GetPixel(50, 10).ToArgb())
+    End Using
+    f.Close()
+  End Sub
+
+  <Fact>
   Public Sub MessageHistoryFollowsWhatAnOpenChatReadsAndSends()
     Dim sThread As String = Guid.NewGuid().ToString()
     Dim xFirst As dbPacket = Drop("ben", "Read me " & sThread, sThread)
