@@ -20,6 +20,10 @@ Public Class Contacts
     ''' back to 1.
     ''' </summary>
     Private m_Reset As Boolean = True
+    ''' <summary>
+    ''' Counts the searches started, so a result that a later search has overtaken is not shown.
+    ''' </summary>
+    Private m_Loads As Integer = 0
 
     Private StyleGroup As DataGridViewCellStyle
     Private Const ModeFilter As Integer = 1
@@ -67,8 +71,9 @@ Public Class Contacts
         Rix = grdResults.Rows.Add(My.Resources.Blank1, My.Resources.Blank1, QT("Searching") & "...")
         grdResults.Rows(Rix).Height = RowHeightLine
 
-        ' A Nothing state selects the company database query.
-        Call Threading.ThreadPool.QueueUserWorkItem(AddressOf SearchContacts_Async, Nothing)
+        ' A Nothing address book selects the company database query.
+        m_Loads += 1
+        Call Threading.ThreadPool.QueueUserWorkItem(AddressOf SearchContacts_Async, New Object() {Nothing, m_Loads})
 
 Escaping:
 
@@ -110,6 +115,7 @@ Failed_Initialize:
 
         m_Filter = New dbFilter
         m_Filter.XmlElement = Filter.XmlElement
+        m_Loads += 1
 
         ' The common device gives one group per linked address book. Each book is searched on its
         ' own worker, and results may arrive in any order.
@@ -133,7 +139,7 @@ Failed_Initialize:
                 Rix = grdResults.Rows.Add(My.Resources.Blank1, My.Resources.Blank1, QT("Searching") & "...")
                 grdResults.Rows(Rix).Height = RowHeightLine
 
-                Call Threading.ThreadPool.QueueUserWorkItem(AddressOf SearchContacts_Async, xAddressBook)
+                Call Threading.ThreadPool.QueueUserWorkItem(AddressOf SearchContacts_Async, New Object() {xAddressBook, m_Loads})
             Next xAddressBook
         Else
             Rix = grdResults.Rows.Add(My.Resources.TreeOpen, My.Resources.Blank1, QT("Search results"))
@@ -144,7 +150,7 @@ Failed_Initialize:
             Rix = grdResults.Rows.Add(My.Resources.Blank1, My.Resources.Blank1, QT("Searching") & "...")
             grdResults.Rows(Rix).Height = RowHeightLine
 
-            Call Threading.ThreadPool.QueueUserWorkItem(AddressOf SearchContacts_Async, m_Device)
+            Call Threading.ThreadPool.QueueUserWorkItem(AddressOf SearchContacts_Async, New Object() {m_Device, m_Loads})
         End If
 
 Escaping:
@@ -158,7 +164,7 @@ Failed_Initialize:
 
     End Sub
 
-    Private Delegate Sub Delegate_SearchContactsResults(sDeviceId As String, xResults As dbPacket)
+    Private Delegate Sub Delegate_SearchContactsResults(sDeviceId As String, xResults As dbPacket, nLoad As Integer)
     Private Sub SearchContacts_Async(State As Object)
 
         On Error GoTo Failed_SearchContacts_Async
@@ -168,7 +174,7 @@ Failed_Initialize:
         Dim xContact As dbPacket
         Dim sDeviceId As String = "#"
 
-        Dim xAddressBook As IDeviceContacts = State
+        Dim xAddressBook As IDeviceContacts = State(0)
         If m_Page <= 0 Then
             m_Page = 1
         End If
@@ -187,15 +193,17 @@ Failed_Initialize:
             End If
 
             ' Address books are asked for every row up to the end of the page, and the loop below
-            ' keeps only the last 25. Page 3 asks for 75 rows and keeps indexes 50 to 74.
-            m_Filter.Value("MaxRows") = m_Page * PageRows
-            m_Filter.Value("Origin") = "AB"
+            ' keeps only the last 25. Page 3 asks for 75 rows and keeps indexes 50 to 74. Each
+            ' worker sets these on its own copy, as several may run at once.
+            Dim xFilter As dbPacket = m_Filter.Clone
+            xFilter.Value("MaxRows") = m_Page * PageRows
+            xFilter.Value("Origin") = "AB"
             If (m_Location IsNot Nothing) Then
-                m_Filter.Value("CountryCallingCode") = m_Location.Value("Country\Code")
-                m_Filter.Value("CountryCode") = m_Location.Value("Country\CountryCode")
-                m_Filter.Value("LanguageCode") = m_Location.Value("Country\LanguageCode")
+                xFilter.Value("CountryCallingCode") = m_Location.Value("Country\Code")
+                xFilter.Value("CountryCode") = m_Location.Value("Country\CountryCode")
+                xFilter.Value("LanguageCode") = m_Location.Value("Country\LanguageCode")
             End If
-            xResult = xAddressBook.Search("Contact", m_Filter.Clone)
+            xResult = xAddressBook.Search("Contact", xFilter)
             ' A FAILURE result replaces a missing one, so the code below always has a result to
             ' read.
             If xResult Is Nothing Then
@@ -215,7 +223,7 @@ Failed_Initialize:
 
         ' The grid may only be changed on the UI thread, so the results are handed over with
         ' BeginInvoke.
-        Me.BeginInvoke(New Delegate_SearchContactsResults(AddressOf SearchContactsResults), sDeviceId, xResults)
+        Me.BeginInvoke(New Delegate_SearchContactsResults(AddressOf SearchContactsResults), sDeviceId, xResults, State(1))
 
 Escaping:
 
@@ -232,12 +240,13 @@ Failed_SearchContacts_Async:
     ''' Runs on the UI thread. It finds the header whose Id matches and puts the contacts in place
     ''' of that header's "Searching..." row.
     ''' </summary>
-    Private Sub SearchContactsResults(ByVal sDeviceId As String, ByVal xResults As dbPacket)
+    Private Sub SearchContactsResults(ByVal sDeviceId As String, ByVal xResults As dbPacket, ByVal nLoad As Integer)
         Dim i As Integer
         Dim Images As Image
 
         On Error GoTo Failed_SearchContactsResults
 
+        If nLoad <> m_Loads Then Exit Sub
         Images = Nothing
         If Images Is Nothing Then
             Images = My.Resources.Blank1
@@ -757,6 +766,10 @@ Failed_Load:
 
             Dim CellDisplay As Rectangle = grdResults.GetCellDisplayRectangle(e.ColumnIndex, e.RowIndex, True)
             xRow = grdResults.Rows(e.RowIndex).Tag
+            ' Placeholder, spacer and "not found" rows have no tag and no menu.
+            If xRow Is Nothing Then
+                GoTo Escaping
+            End If
 
             mnuContext.Tag = xRow
 

@@ -333,6 +333,45 @@ Public Class HistoryContactsTests
   End Sub
 
   <Fact>
+  Public Sub PagingWhileTheSearchRunsShowsOnlyTheNewPage()
+    Dim c As New Contacts
+    Host(c)
+    c.Initialize(New dbFilter("Group=H7"))
+    ' Page 2 is chosen before page 1's result has been shown.
+    CType(Mem(c, "NavRight"), ToolStripButton).PerformClick()
+    Assert.True(WaitFor(Function() Names(c).Contains("Zeta 30")))
+    Fixture.Pump(500)
+    Assert.Equal({"Zeta 26", "Zeta 27", "Zeta 28", "Zeta 29", "Zeta 30"}, Names(c).ToArray())
+  End Sub
+
+  <Fact>
+  Public Sub RightClickOnARowWithoutAContactOpensNoMenuAndReportsNoError()
+    Dim c As New Contacts
+    Host(c)
+    c.Initialize(New dbFilter("Group=H7NONE"))
+    Dim grd As DataGridView = CType(Mem(c, "grdResults"), DataGridView)
+    Dim iNotFound As Integer = -1
+    Assert.True(WaitFor(Function()
+                          For Each r As DataGridViewRow In grd.Rows
+                            If CStr(r.Cells(2).Value) = "(Not found)" Then iNotFound = r.Index
+                          Next
+                          Return iNotFound > 0
+                        End Function))
+    Dim mnuContext As ContextMenuStrip = CType(Mem(c, "mnuContext"), ContextMenuStrip)
+    Dim wOld As IO.TextWriter = Console.Error
+    Dim wErrors As New IO.StringWriter
+    Console.SetError(wErrors)
+    Try
+      Invoke(grd, "OnCellMouseClick", New DataGridViewCellMouseEventArgs(2, iNotFound, 5, 5, New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0)))
+      Assert.False(mnuContext.Visible)
+    Finally
+      Console.SetError(wOld)
+      mnuContext.Close()
+    End Try
+    Assert.Equal("", wErrors.ToString())
+  End Sub
+
+  <Fact>
   Public Sub CallHistoryWindowShowsTheLinesInternalCallWithTheOtherExtensionToDial()
     ' Call 1002 is an internal call from this line (201) to 202.
     Common.RunAction("Open(CallHistory)", Nothing)
