@@ -13,7 +13,7 @@ Friend Class frmSelectPeers
     Private Sub Search_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Search.Click
         On Error GoTo Error_Handler
 
-        Dim Filter As New dbPacket("Filter")
+        Dim Filter As dbPacket = m_Filter.Clone("Filter")
         Dim sPeerType As dbPacket
         Dim result As dbPacket
         Dim r As DataGridViewRow
@@ -28,7 +28,8 @@ Friend Class frmSelectPeers
         ' peer.
         Filter("Condition.Or\Name", True) = txtName.Text
         Filter.SubPacket("Condition.Or\Name").Attribute("Operator") = "Like"
-        Filter("PeerType") = cmbType.SelectedItem("ShortName")
+        ' "All" keeps the caller's peer type; a chosen type replaces it.
+        If cmbType.SelectedIndex > 0 Then Filter("PeerType") = cmbType.SelectedItem("ShortName")
 
         result = Device.GetPeers(Filter)
 

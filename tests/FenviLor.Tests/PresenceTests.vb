@@ -466,6 +466,23 @@ Public Class PresenceTests
     Assert.False(SelectPeers("", Nothing, True).Success)
   End Sub
 
+  <Fact>
+  Public Sub SelectPeersSearchesWithinTheCallersFilterAndPeerType()
+    OnDialog("frmSelectPeers", Sub(f As Form)
+                                 Ctl(Of TextBox)(f, "txtName").Text = "a"
+                                 Ctl(Of Button)(f, "Search").PerformClick()
+                                 For Each r As DataGridViewRow In Ctl(Of DataGridView)(f, "Grid").Rows
+                                   r.Selected = True
+                                 Next
+                                 Ctl(Of Button)(f, "OK").PerformClick()
+                               End Sub)
+    Dim sPeers As String = ""
+    For Each x As dbPacket In SelectPeers("USER", New dbFilter("CurrentTel", "202"), True).Entities
+      sPeers &= x.Value("Id") & ";"
+    Next
+    Assert.Equal("User:2;", sPeers)
+  End Sub
+
   '--- SessionStatus (T1, T2) and frmAgent (J14)
 
   Private Function Status() As SessionStatus
