@@ -420,11 +420,11 @@ ErrorHandler:
             ' Disabled while loading; enabled again once the search finishes.
             setAppTestSearch.Enabled = False
 
-            If devTest Is Nothing Then Exit Sub
+            If devTest Is Nothing Then setAppTestSearch.Enabled = True : Exit Sub
             lResult = devTest.Initialize(lConfig)
 
             setAppTestResult.Text = QT("Loading", False, "", "") & "..."
-            lResult = devTest.Load()
+            If lResult.Success Then lResult = devTest.Load()
         End If
 
         'search for contact
