@@ -323,6 +323,7 @@ DealError:
             ' Only the program folder itself is searched, not subfolders.
             For Each xx As String In My.Computer.FileSystem.GetFiles(My.Application.Info.DirectoryPath, FileIO.SearchOption.SearchTopLevelOnly, "addin*.dll", "devOutlook.dll")
 
+                xi = Nothing
                 xi = System.Reflection.Assembly.LoadFile(xx)
 
                 Dim xcls() As System.Type = Nothing
