@@ -41,6 +41,7 @@ Cleanup:
         ' The device reference is dropped before GC.Collect so that the collection can reclaim it
         ' if nothing else holds it.
         m_Device = Nothing
+        If udp IsNot Nothing Then udp.Close()
         GC.Collect()
 
         Exit Sub

@@ -73,6 +73,7 @@ DealError:
     Private Sub setServerDetect_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles setServerDetect.Click
         On Error GoTo DealError
 
+        If udp IsNot Nothing Then udp.Close()
         udp = New Net.Sockets.UdpClient()
         Dim xn() As Byte = System.Text.Encoding.Unicode.GetBytes("<packet><command>FindServer</command></packet>")
         ' The request is sent as UTF-16 text to the address of setting Machine\DetectAddress, by
