@@ -34,7 +34,8 @@ eTrap:
         On Error GoTo eTrap
 
         Dim nResult As System.Windows.Forms.DialogResult
-        Dim proResult As UCClient.dbResult
+        ' A login or logout call that raises an error leaves this failure to be returned.
+        Dim proResult As New UCClient.dbResult("FAILURE", "UNDERLYING")
         Dim sValue As String
         Dim dbPro As UCClient.dbPacket
 
@@ -89,9 +90,9 @@ eTrap:
         Translate(Me)
 
         If txtUser.Visible Then
-            txtUser.Focus()
+            Me.ActiveControl = txtUser
         ElseIf txtGroup.Visible Then
-            txtGroup.Focus()
+            Me.ActiveControl = txtGroup
         End If
 
         Exit Sub
