@@ -108,6 +108,7 @@ failed:
         If oDialog.ShowDialog = Windows.Forms.DialogResult.OK Then
             txtExe.Text = oDialog.FileName
         End If
+        oDialog.Dispose()
         Exit Sub
 failed:
         DealError(Err.Description & "  @  frmEvent.Load")
