@@ -439,7 +439,7 @@ Partial Class frmRecDetect
         Me.btnCancel.Name = "btnCancel"
         Me.btnCancel.Size = New System.Drawing.Size(72, 24)
         Me.btnCancel.TabIndex = 66
-        Me.btnCancel.Text = "&Back"
+        Me.btnCancel.Text = "Cancel"
         Me.btnCancel.TextImageRelation = System.Windows.Forms.TextImageRelation.ImageBeforeText
         Me.btnCancel.UseVisualStyleBackColor = True
         '
