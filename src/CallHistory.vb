@@ -440,7 +440,7 @@ DoError:
             sName = Values.Value(sDescription & "Contact\Name", Nothing)
             Values.Value("DialTel") = sTel
             Values.Value("DialName") = sName
-            m_Grid.Rows.Insert(1, GetPicture("Direction" & Action), If(bRecorded, My.Resources.Recording, My.Resources.Blank1), Common.NiceDateTime(D.TimeOfDay), Values.Value("CallHistory\CallerTel", Nothing) & "  " & Values.Value("CallerContact\Name", Nothing), Values.Value("CallHistory\CalledTel", Nothing) & "  " & Values.Value("CalledContact\Name", Nothing), CommandDisplay, gTranslate.TranslateDuration(Val(Values.Value("DurationTotal", Nothing))))
+            m_Grid.Rows.Insert(1, GetPicture("Direction" & Action), If(bRecorded, My.Resources.Recording, My.Resources.Blank1), Common.NiceDateTime(D.TimeOfDay), Values.Value("CallHistory\CallerTel", Nothing) & "  " & Values.Value("CallerContact\Name", Nothing), Values.Value("CallHistory\CalledTel", Nothing) & "  " & Values.Value("CalledContact\Name", Nothing), CommandDisplay, gTranslate.TranslateDuration(Val(Values.Value("CallHistory\DurationTotal", Values.Value("DurationTotal", Nothing)))))
         End If
 
         Values.Value("CallId") = Values.Value("CallHistoryId", Nothing)

@@ -106,6 +106,21 @@ Public Class HistoryContactsTests
   End Sub
 
   <Fact>
+  Public Sub CallListOfConnectionsShowsTheCallsDurationOfALiveCall()
+    ' This list's fields hold the call's duration (CallHistory\DurationTotal), not the connection's.
+    Dim h As New CallHistory
+    Host(h)
+    h.Initialize("CALLCONNECTION", New dbFilter)
+    Assert.True(WaitFor(Function() h.Grid.RowCount > 1 AndAlso h.Grid.Rows(0).Tag IsNot Nothing))
+
+    Dim xValues As New dbPacket("Values", "CallHistoryId=H3LIVE,DeviceId=999,Start=2024-06-07 11:00:00,Direction=I")
+    xValues.Value("CallHistory\DurationTotal") = "95"
+    Assert.True(gSession.dbSet("CONNECTIONHISTORY", New dbFilter("Id=H3L"), xValues, New dbOptions("CanCreate")).Success)
+    Assert.True(WaitFor(Function() FindCall(h, "H3LIVE") = 1))
+    Assert.Equal(gTranslate.TranslateDuration(95), CStr(h.Grid.Rows(1).Cells(6).Value))
+  End Sub
+
+  <Fact>
   Public Sub FilterDialogDayChoiceFiltersTheCalls()
     Dim h As New CallHistory
     Host(h)
