@@ -122,6 +122,7 @@ DoError:
         grdConnection.Rows.Clear()
 
         m_Grid = grdDevice
+        grdDevice.Rows.Clear()
         grdDevice.Visible = True
         LoadCustom()
 
@@ -764,7 +765,7 @@ DoError:
                     If Not Contact Is Nothing AndAlso Len(Contact.Value("ForeignId", Nothing)) > 0 Then
                         DeviceAction("DeviceAction(Action=ShowContact,DeviceId=" & Row.Value("AccountId", Nothing) & ",ContactId=" & Contact.Value("ForeignId", Nothing) & ")")
                     Else
-                        DeviceAction("DeviceAction(Action=CreateContact,Tel=" & Row.Value("DialTel", Nothing) & ",Town=" & Row.Value("DialName", Nothing) & ")")
+                        DeviceAction("DeviceAction(Action=CreateContact,Tel=" & Row.Value("DialTel", Nothing) & ",Name=" & Row.Value("DialName", Nothing) & ")")
                     End If
                 End If
             End If
@@ -839,6 +840,7 @@ DoError:
 
         Dim xContact As UCClient.dbPacket = xConn.SubPacket("Data", True)
         Dim cm As New ContextMenuStrip
+        AddHandler cm.Closed, Sub(s, e) CType(s, Control).BeginInvoke(New MethodInvoker(AddressOf CType(s, Control).Dispose))
         Dim Item As ToolStripMenuItem
 
         ' See if we have a number to dial
@@ -889,7 +891,7 @@ DoError:
                 Item.Tag = "DeviceAction(Action=ShowContact,DeviceId=" & xConn.Value("AccountId", Nothing) & ",ContactId=" & xParent.Value("ForeignId", Nothing) & ")"
             Else
                 Item = New ToolStripMenuItem(QT("&New contact", True), GetPicture("ContactNew16"), AddressOf ts_Click)
-                Item.Tag = "DeviceAction(Action=CreateContact,Tel=" & xConn.Value("DialTel", Nothing) & ",Town=" & xConn.Value("DialName", Nothing) & ")"
+                Item.Tag = "DeviceAction(Action=CreateContact,Tel=" & xConn.Value("DialTel", Nothing) & ",Name=" & xConn.Value("DialName", Nothing) & ")"
             End If
             cm.Items.Add(Item)
         End If
