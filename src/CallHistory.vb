@@ -25,6 +25,11 @@ Public Class CallHistory
     Private m_Busy As Boolean
     Private m_Page As Integer
     Private m_Loads As Integer
+    ''' <summary>
+    ''' The button of the last press on the grid. Mono raises CellContentClick for any button, so a
+    ''' right-click that opens the menu would also dial or create a contact.
+    ''' </summary>
+    Private m_Button As MouseButtons
 
     Private WithEvents m_Grid As DataGridView = Nothing
     Private StyleGroup As DataGridViewCellStyle
@@ -732,11 +737,15 @@ DoError:
         Resume Next
     End Sub
 
+    Private Sub Grid_CellMouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellMouseEventArgs) Handles m_Grid.CellMouseDown
+        m_Button = e.Button
+    End Sub
+
     Private Sub m_Grid_CellContentClick(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles m_Grid.CellContentClick
         ' Sub handles when a link has been clicked in the list of calls.
         On Error GoTo DoError
 
-        If e.RowIndex < 0 Then Exit Sub
+        If e.RowIndex < 0 OrElse m_Button = MouseButtons.Right Then Exit Sub
 
         Dim Row As dbPacket = m_Grid.Rows(e.RowIndex).Tag
 

@@ -121,6 +121,23 @@ Public Class HistoryContactsTests
   End Sub
 
   <Fact>
+  Public Sub CallHistoryDialsANumberOnALeftClickOnlyNotOnTheRightClickThatOpensTheMenu()
+    Dim h As New CallHistory
+    Host(h)
+    h.Initialize(gDevice)
+    Assert.True(WaitFor(Function() FindCall(h, "1002") >= 0))
+    Dim iRow As Integer = FindCall(h, "1002")
+    Dim sTel As String = CType(h.Grid.Rows(iRow).Tag, dbPacket).Value("DialTel")
+    ' A press on the number, then the content click that Mono raises for either button.
+    For Each b As MouseButtons In {MouseButtons.Right, MouseButtons.Left}
+      Invoke(h.Grid, "OnCellMouseDown", New DataGridViewCellMouseEventArgs(3, iRow, 4, 4, New MouseEventArgs(b, 1, 0, 0, 0)))
+      Invoke(h.Grid, "OnCellContentClick", New DataGridViewCellEventArgs(3, iRow))
+      Fixture.Pump(200)
+      Assert.Equal(b = MouseButtons.Left, Dialled(sTel))
+    Next
+  End Sub
+
+  <Fact>
   Public Sub FilterDialogDayChoiceFiltersTheCalls()
     Dim h As New CallHistory
     Host(h)
