@@ -61,7 +61,7 @@ Public Class ctlCallPlayer
 ErrorHandler:
 
         Call DealError(Err.Description + " @ ctlCallPlayer.Play")
-        Resume Next
+        Return New dbResult("FAILURE", "UNDERLYING", Err.Description)
     End Function
 
     Private Shared Function IsInsideFolder(ByVal sBase As String, ByVal sTarget As String) As Boolean
@@ -183,6 +183,9 @@ ErrorHandler:
             Return -98
         Catch ex As DirectoryNotFoundException
             Return -98
+        Finally
+            If bw IsNot Nothing Then bw.Close()
+            If br IsNot Nothing Then br.Close()
         End Try
 
         Return 0
