@@ -24,6 +24,11 @@ Public Class Contacts
     ''' Counts the searches started, so a result that a later search has overtaken is not shown.
     ''' </summary>
     Private m_Loads As Integer = 0
+    ''' <summary>
+    ''' The button of the last press on the grid. Mono raises CellContentClick for any button, so a
+    ''' right-click that opens the menu would also open the contact or write an email.
+    ''' </summary>
+    Private m_Button As MouseButtons
 
     Private StyleGroup As DataGridViewCellStyle
     Private Const ModeFilter As Integer = 1
@@ -808,6 +813,10 @@ Failed_Grid_CellMouseClick:
 
     End Sub
 
+    Private Sub grdResults_CellMouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellMouseEventArgs) Handles grdResults.CellMouseDown
+        m_Button = e.Button
+    End Sub
+
     Private Sub grdResults_CellContentClick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles grdResults.CellContentClick
 
         Dim xRow As dbPacket
@@ -815,7 +824,7 @@ Failed_Grid_CellMouseClick:
 
         On Error GoTo Failed_grdResults_CellContentClick
 
-        If e.RowIndex < 0 Then GoTo Escaping
+        If e.RowIndex < 0 OrElse m_Button = MouseButtons.Right Then GoTo Escaping
 
         xRow = grdResults.Rows(e.RowIndex).Tag
         If xRow Is Nothing Then

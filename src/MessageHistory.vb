@@ -531,13 +531,17 @@ PROC_ERR:
 
     End Sub
 
+    Private Sub grdDevice_CellMouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellMouseEventArgs) Handles grdDevice.CellMouseDown
+        m_Button = e.Button
+    End Sub
+
     Private Sub grdDevice_CellContentClick(ByVal sender As System.Object, ByVal e As System.Windows.Forms.DataGridViewCellEventArgs) Handles grdDevice.CellContentClick
 
         On Error GoTo PROC_ERR
 
 		Dim xMessage As dbPacket
 
-        If e.RowIndex < 0 Then
+        If e.RowIndex < 0 OrElse m_Button = MouseButtons.Right Then
             Exit Sub
         End If
 
@@ -763,6 +767,9 @@ PROC_ERR:
 	Private m_Page As Integer = 0
 	Private m_Search As String = ""
 	Private m_Loads As Integer
+	' The button of the last press on the grid. Mono raises CellContentClick for any button, so a
+	' right-click that selects a row would also open its message.
+	Private m_Button As MouseButtons
 	''' <summary>
 	''' These defaults match the designer's checked Threads and Last message items.
 	''' </summary>

@@ -339,6 +339,15 @@ Public Class HistoryContactsTests
     Assert.True(WaitFor(Function() ContactRow(c, "Acme Tools Ltd") IsNot Nothing))
     ' The device the program asks for the row's DeviceId ("#"); with none it shows a modal "Could not show".
     Assert.NotNull(AccountManagementGlobal.GetDevice(ContactRow(c, "Acme Tools Ltd").Value("DeviceId")))
+    ' A right press on the name opens no contact, though Mono raises the content click for it too.
+    Dim grd As DataGridView = CType(Mem(c, "grdResults"), DataGridView)
+    For Each r As DataGridViewRow In grd.Rows
+      If r.Tag Is ContactRow(c, "Acme Tools Ltd") Then
+        Invoke(grd, "OnCellMouseDown", New DataGridViewCellMouseEventArgs(2, r.Index, 4, 4, New MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0)))
+        Invoke(grd, "OnCellContentClick", New DataGridViewCellEventArgs(2, r.Index))
+      End If
+    Next
+    Assert.Null(OpenForm("DeviceContact"))
     CType(Mem(c, "mnuContext"), ContextMenuStrip).Tag = ContactRow(c, "Acme Tools Ltd")
     Invoke(c, "ts_Click", Mem(c, "tsShowContact"), EventArgs.Empty)
     Dim fContact As Form = OpenForm("DeviceContact")
