@@ -124,6 +124,7 @@ StartProcedure:
         Dim sName As String
         Dim sOptions As String
         Dim lPos As Integer
+        Dim lLength As Integer
         Dim dbRslt As dbResult
         Dim sReplacement As String
 
@@ -140,7 +141,7 @@ StartProcedure:
                 Exit Do
             End If
 
-            sBlock = GetBlock(Mid(m_Contents, lIndex, 200))
+            sBlock = GetBlock(Mid(m_Contents, lIndex, 200), lLength)
             sOptions = Trim(Mid(sBlock, InStr(sBlock & " ", " ") + 1))
             sName = GetBlock(sOptions, lPos)
             sOptions = Trim(Mid(sOptions, lPos + 1))
@@ -159,7 +160,7 @@ StartProcedure:
             sReplacement = FenviLor.GetHtmlFile(sName)
             sReplacement = Replace(sReplacement, "[%param1]", vFilter, , , vbTextCompare)
             sReplacement = Replace(sReplacement, "[%param2]", vFields, , , vbTextCompare)
-            m_Contents = Replace(m_Contents, "[" & sBlock & "]", sReplacement)
+            m_Contents = Left(m_Contents, lIndex - 1) & sReplacement & Mid(m_Contents, lIndex + lLength)
 
 
         Loop
@@ -181,7 +182,7 @@ StartProcedure:
             End If
 
             sBlock = Mid(m_Contents, lIndex, 8000)
-            sBlock = GetBlock(sBlock, lIndex)
+            sBlock = GetBlock(sBlock, lPos)
             sDbType = UCase(Left(sBlock, InStr(sBlock & " ", " ") - 1))
             sOptions = Trim(Mid(sBlock, InStr(sBlock & " ", " ") + 1))
 
@@ -197,12 +198,13 @@ StartProcedure:
 
             xDoc.LoadXml(vFilter)
 
+            dbRslt = Nothing
             dbRslt = m_Session.dbSynchCommand(xDoc.DocumentElement.InnerXml)
             If dbRslt.Success Then
                 m_Packet.SubPacket(sName, False) = dbRslt.Packet
             End If
 
-            m_Contents = Replace(m_Contents, "[" & sBlock & "]", "")
+            m_Contents = Left(m_Contents, lIndex - 1) & Mid(m_Contents, lIndex + lPos)
 
         Loop
 
@@ -831,12 +833,12 @@ StartProcedure:
                             sDirective = Trim(Mid(sDirective, InStr(sDirective & " ", " ") + 1))
                             ResolveDirective = Replace(sDirective, "#", "")
                         Else
-                            ResolveDirective = Format(CDate(sDirective), "hh:nn:ss")
+                            ResolveDirective = Format(CDate(sDirective), "HH:mm:ss")
                         End If
                     End If
                     Return ResolveDirective
                 Else
-                    ResolveDirective = Today.ToShortTimeString
+                    ResolveDirective = Now.ToShortTimeString
                     Return ResolveDirective
                 End If
 
@@ -1471,7 +1473,7 @@ StartProcedure:
                     Return "<Filter><Id>" & xResponse.Value("Id", Nothing) & "</Id></Filter>"
 
                 Else
-                    Return "<Filter><Id>" & xParam.Value(sExpr2, Nothing) & "</Id></Filter>"
+                    Return "<Filter><Id>" & System.Security.SecurityElement.Escape(xParam.Value(sExpr2, Nothing) & "") & "</Id></Filter>"
                 End If
 
             Case "HTMLCHECKBOX"
@@ -1482,7 +1484,7 @@ StartProcedure:
                 xParam = m_Packet.SubPacket("Params", False)
                 sExpr3 = ResolveExpression(sExpr3) & ""
                 Return "<nobr>" _
-                         & "<input type='hidden' id='Values_" & sExpr2 & "' name='Values_" & sExpr2 & "' value='" & sExpr3 & "'>" _
+                         & "<input type='hidden' id='Values_" & sExpr2 & "' name='Values_" & sExpr2 & "' value='" & System.Web.HttpUtility.HtmlEncode(sExpr3) & "'>" _
                          & "<a href='#' onClick=""chkToggle ('Values_" & sExpr2 & "');"">" _
                          & "<img id='imgValues_" & sExpr2 & "' name='imgValues_" & sExpr2 & "' border=0 style='margin-top: 2px' src='$Images/Check" & IIf(sExpr3 = "*", "MERGE", IIf(InStr(1, "OFF,FALSE,0,NO", sExpr3, vbTextCompare), "OFF", "ON")) & ".gif'>" _
                          & "</a>"

@@ -167,6 +167,37 @@ Public Class DetectHtmlTests
     Assert.Contains("<li>2024-06-04 11:40:30 Anna Berg - Ben Carter 60s</li>", sPage)
   End Sub
 
+  <Fact>
+  Public Sub RequestValuesStayTextInTheDbFilterAndTheCheckbox()
+    WriteTemplate("FORM.HTM", "[@XmlFilter ""Name""]|[@HtmlCheckBox ""Done"" %Params\Name]")
+    Dim sPage As String = Render(New HtmlFile("form.htm", "?Name=O%27Brien+%26+Sons", Nothing))
+    Dim xFilter As New Xml.XmlDocument
+    xFilter.LoadXml(Split(sPage, "|")(0))
+    Assert.Equal("O'Brien & Sons", xFilter.DocumentElement.InnerText)
+    Assert.Contains("value='O&#39;Brien &amp; Sons'", sPage)
+  End Sub
+
+  <Fact>
+  Public Sub TimeShowsTheTimeOfDayInTwentyFourHours()
+    WriteTemplate("TIME.HTM", "[$Time]|[$Time %Params\At]")
+    Dim sBefore As String = Now.ToShortTimeString
+    Dim asPage() As String = Split(Render(New HtmlFile("time.htm", "?At=2024-06-04+15:07:09", Nothing)), "|")
+    Assert.Contains(asPage(0), New String() {sBefore, Now.ToShortTimeString})
+    Assert.Equal("15:07:09", asPage(1))
+  End Sub
+
+  <Fact>
+  Public Sub DbBlockWithABracketFromTheQueryEndsAndKeepsThePageBeforeIt()
+    Fixture.SignIn()
+    WriteTemplate("FIND.HTM", "<p>Found</p>[$include ""FINDDB.HTM"" %Params\Q]")
+    WriteTemplate("FINDDB.HTM", "[$db Found <Packet><Entity>COMPANY</Entity><Command>Get</Command><Filter><DisplayName>[%param1]</DisplayName></Filter><Fields><All/></Fields></Packet>]")
+    Dim sPage As String = Nothing
+    Dim t As New Threading.Thread(Sub() sPage = Render(New HtmlFile(gSession, "find.htm", "?Q=Acme+%5BUK", Nothing))) With {.IsBackground = True}
+    t.Start()
+    Assert.True(t.Join(10000), "the page never ended")
+    Assert.Equal("<p>Found</p>", sPage)
+  End Sub
+
   '--- skinned border, input, pictures
 
   <Fact>
