@@ -62,6 +62,8 @@ exits:
             Return iDefault
         End If
         Return Branding.GetInteger(sName, iDefault)
+        ' Reached only when the plug-in throws: Resume Next carries on here.
+        Return iDefault
     End Function
 
     Public Function GetBrandingColor(ByVal sName As String, ByVal cDefault As System.Drawing.Color) As System.Drawing.Color
@@ -75,6 +77,8 @@ exits:
             Return cDefault
         End If
         Return Branding.GetColor(sName, cDefault)
+        ' Reached only when the plug-in throws: Resume Next carries on here.
+        Return cDefault
     End Function
 
     Public Function GetBrandingText(ByVal sName As String, ByVal sDefault As String) As String
