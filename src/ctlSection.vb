@@ -120,6 +120,10 @@ Public Class ctlSection
         '   Parameters: N/A
         '   Returns: N/A
         ' *******************************************************************
+        ' The removed items are disposed, which frees their window handles.
+        For Each ctl As Control In New ArrayList(ItemPanel.Controls)
+            ctl.Dispose()
+        Next
         ItemPanel.Controls.Clear()
         ' With no items the height drops to header + 7.
         RedrawSize()
@@ -172,7 +176,9 @@ Public Class ctlSection
         End If
 
         ' Assumes 23-pixel rows: 3 items give 4 * 23 + 16 = 108. With the 32-pixel header this
-        ' equals RedrawSize's 32 + 3 * 23 + 7.
+        ' equals RedrawSize's 32 + 3 * 23 + 7. A section collapsed by a header click opens again
+        ' to show the new item.
+        ItemPanel.Visible = True
         Me.Height = (ItemPanel.Controls.Count + 1) * 23 + ADDHEIGHT
     End Sub
 

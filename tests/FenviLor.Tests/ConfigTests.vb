@@ -417,6 +417,19 @@ Public Class ConfigTests
   End Sub
 
   <Fact>
+  Public Sub CrmIntegrationSetWhileItsSectionIsCollapsedIsShownInTheSection()
+    RunDialog(Sub(f)
+                SelectId(Find(f, "cmbMode"), "CRM")
+                ChooseAddin(f, IO.Path.Combine(Fixture.Folder, "Crm.xml"))
+                Find(f, "setAppName").Text = "Folded book"
+                Dim sec As ctlSection = CType(Mem(f, "m_secCrm"), ctlSection)
+                sec.Panel_Click(sec, EventArgs.Empty)
+                Click(f, "setAppEnable")
+                Assert.True(NavItem(f, "CRM:" & CStr(Find(f, "pnlCRM").Tag)).Visible)
+              End Sub)
+  End Sub
+
+  <Fact>
   Public Sub DeviceOfABrandedTypeIsLookedUpUnderTheSavedDeviceMode()
     Dim xSettings As dbPacket = xCombinedSettings.Clone("")
     xSettings.Value("Machine\DeviceMode") = "USER"
