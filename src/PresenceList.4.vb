@@ -207,9 +207,9 @@ error_handler:
 
             indx3 = InStr(src2, ",,," & sSubGroup & ",,,", CompareMethod.Text)
             If indx3 > 0 Then
-                ' Removing ",,," plus the name keeps the next separator, so ",,,SALES,,,HR,,,"
-                ' becomes ",,,HR,,,". Only groups with no header yet are left to add.
-                src2 = src2.Replace(",,," & sSubGroup, "")
+                ' The whole entry, found as above whatever its case, becomes one separator, so
+                ' ",,,SALES,,,HR,,," becomes ",,,HR,,,". Only groups with no header yet are left to add.
+                src2 = Replace(src2, ",,," & sSubGroup & ",,,", ",,,", , , CompareMethod.Text)
             End If
         End While
 
