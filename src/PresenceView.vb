@@ -762,13 +762,18 @@ Overrun:
         If e.Item Is Nothing Or e.Item.Tag Is Nothing Then
             e.DrawDefault = True : Exit Sub
         ElseIf e.Item.Selected Then
+            BackBrush.Dispose() : ForeBrush.Dispose()
             BackBrush = New SolidBrush(SystemColors.Highlight)
             ForeBrush = New SolidBrush(SystemColors.HighlightText)
             shBrush = Brushes.LightGray
             e.Graphics.FillRectangle(BackBrush, e.Bounds)
         Else
+            BackBrush.Dispose()
             BackBrush = New SolidBrush(Color.FromArgb(&HFFEDF2F9))
-            e.Graphics.DrawImage(My.Resources.PresenceOps, e.Bounds)
+            ' Each read of a resource makes a new bitmap; img1 holds it until it is drawn.
+            img1 = My.Resources.PresenceOps
+            e.Graphics.DrawImage(img1, e.Bounds)
+            img1.Dispose()
             e.Graphics.DrawRectangle(Pens.LightBlue, e.Bounds)
         End If
 
@@ -792,7 +797,9 @@ Overrun:
             If cx > TileSize.Width Then TileSize = New Size(cx, TileSize.Height)
         End If
         ' The second-line icon and text use the first match in this order: direction, then an
-        ' active forward, then DND, then the user profile.
+        ' active forward, then DND, then the user profile. One of them always replaces the blank
+        ' picture, which is disposed first.
+        img2.Dispose()
         If Len(xPacket("DirectionState")) > 0 Then
             img2 = EntityPicture("Direction", CStr(xPacket("DirectionState")), 0)
             sProfile = CStr(xPacket("ContactState"))
@@ -824,7 +831,8 @@ Overrun:
                               New Rectangle(j + 22, iTop + m_SecondOffset, TileSize.Width - 30, TileSize.Height - m_SecondOffset - 5))
         e.Graphics.DrawImage(img2, j + 4, iTop + m_SecondOffset + k, 16, 16)
         If IsTrue(xPacket("MessageState")) Then
-            e.Graphics.DrawImage(My.Resources.MailOn, e.Item.Bounds.Right - 18, iTop + k + 1, 16, 16)
+            img2.Dispose() : img2 = My.Resources.MailOn
+            e.Graphics.DrawImage(img2, e.Item.Bounds.Right - 18, iTop + k + 1, 16, 16)
         End If
 
         ' Draw the duration if available
@@ -1020,7 +1028,7 @@ Overrun:
             Return m_TileWidth
         End Get
         Set(ByVal Value As Object)
-            m_TileWidth = iWidth
+            m_TileWidth = Value
             If AutoWidth Or SizeMode = TileSizeMode.FitAll Then ResizeTileWidth()
         End Set
     End Property
