@@ -397,6 +397,7 @@ L0:
         ' Only a right-click opens a menu. It is rebuilt on every click from the actions the
         ' session reports for this entity.
         If e.Button = Windows.Forms.MouseButtons.Right Then
+            If m_Menu IsNot Nothing Then m_Menu.Dispose()
             m_Menu = New ContextMenuStrip
 
             '--I should already have the device in memory. So... no need to create a new packet.
