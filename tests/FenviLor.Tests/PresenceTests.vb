@@ -724,6 +724,34 @@ Public Class PresenceTests
   End Sub
 
   <Fact>
+  Public Sub GroupWhoseNameStartsWithAnotherGroupsNameGetsItsOwnHeader()
+    Dim pl As PresenceList = UserList()
+    CType(Mem(pl, "mnuGroupDept"), ToolStripMenuItem).PerformClick()
+    Try
+      gSession.dbSet("USER", New dbFilter("Id", "3"), New dbPacket("Values", "Department=Sales East"))
+      Assert.True(WaitFor(Function() CStr(RowOf(pl, "203").Cells("colDepartment").Value) = "Sales East"))
+      Dim sHeaders As String = ""
+      For Each r As DataGridViewRow In GridOf(pl).Rows
+        If CType(r.Tag, dbPacket).Value("Open", "@@@") <> "@@@" Then sHeaders &= "[" & CStr(r.Cells("colName").Value) & "]"
+      Next
+      Assert.True(sHeaders.Contains("[Sales]") AndAlso sHeaders.Contains("[Sales East]"), sHeaders)
+    Finally
+      gSession.dbSet("USER", New dbFilter("Id", "3"), New dbPacket("Values", "Department="))
+      CType(Mem(pl, "mnuGroupNone"), ToolStripMenuItem).PerformClick()
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub ManualTilesTakeTheTileWidthSet()
+    Dim pv As New PresenceView
+    Host(pv)
+    pv.Initialize(CType(devCommon, Interfaces.IDevice), "USER", New dbFilter, "OPERATOR")
+    pv.SizeMode = PresenceView.TileSizeMode.Manual
+    pv(0) = 250
+    Assert.Equal(pv.ClientSize.Width \ 2, pv.TileSize.Width)
+  End Sub
+
+  <Fact>
   Public Sub ADroppedUserStateOfThisUserReachesTheTraysAvailability()
     Try
       Drop("<Presence><User>anna</User><UserState>BUSY</UserState></Presence>")
