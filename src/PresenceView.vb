@@ -831,8 +831,9 @@ Overrun:
                               New Rectangle(j + 22, iTop + m_SecondOffset, TileSize.Width - 30, TileSize.Height - m_SecondOffset - 5))
         e.Graphics.DrawImage(img2, j + 4, iTop + m_SecondOffset + k, 16, 16)
         If IsTrue(xPacket("MessageState")) Then
-            img2.Dispose() : img2 = My.Resources.MailOn
-            e.Graphics.DrawImage(img2, e.Item.Bounds.Right - 18, iTop + k + 1, 16, 16)
+            img1 = My.Resources.MailOn
+            e.Graphics.DrawImage(img1, e.Item.Bounds.Right - 18, iTop + k + 1, 16, 16)
+            img1.Dispose()
         End If
 
         ' Draw the duration if available
