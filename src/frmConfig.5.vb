@@ -193,6 +193,7 @@ DealError:
             If xf.ShowDialog() = Windows.Forms.DialogResult.OK Then
                 xs.Text = xf.FileName
             End If
+            xf.Dispose()
         End If
 
         Return
