@@ -198,6 +198,7 @@ StartProcedure:
 
             xDoc.LoadXml(vFilter)
 
+            ' Cleared first: a failing command (errors resume) must not leave the last block's result.
             dbRslt = Nothing
             dbRslt = m_Session.dbSynchCommand(xDoc.DocumentElement.InnerXml)
             If dbRslt.Success Then
