@@ -1,6 +1,6 @@
 ''' <summary>
-''' The part of frmConfig that the other partial files call but that was not in the repository:
-''' the grid row fillers, the event/recording/social/CRM handlers and the nested delegates.
+''' The grid row fillers, the event/recording/social/CRM handlers and the nested delegates of
+''' frmConfig.
 ''' </summary>
 Partial Public Class frmConfig
     Inherits System.Windows.Forms.Form
