@@ -388,7 +388,7 @@ Public Class ConfigTests
     End Try
   End Sub
 
-  '--- faults mended
+  '--- the rules they rest on
 
   <Fact>
   Public Sub SavingKeepsCrmIntegrationsWhosePageWasNeverOpened()

@@ -1,6 +1,6 @@
 ''' <summary>
-''' Contacts, call history, the call filter, call details, recordings and the call tile (issue 10), as
-''' the program joins them, on the fixture's server (anna 201 signed in) with the rows each test adds.
+''' Contacts, call history, the call filter, call details, recordings and the call tile, as the
+''' program joins them, on the fixture's server (anna 201 signed in) with the rows each test adds.
 ''' Designer fields and private handlers are reached by name.
 ''' </summary>
 Public Class HistoryContactsTests
@@ -29,7 +29,7 @@ Public Class HistoryContactsTests
     Next
   End Sub
 
-  '--- jobs
+  '--- what the windows do
 
   <Fact>
   Public Sub ContactsSearchesTheDirectoryAndPagesBy25()
@@ -355,7 +355,7 @@ Public Class HistoryContactsTests
     fContact.Close()
   End Sub
 
-  '--- faults the jobs rest on
+  '--- the rules they rest on
 
   <Fact>
   Public Sub NewSearchWhileOnPage2ShowsOnlyTheNewResultsFromPage1()

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Messages (issue 9): Chat, MessageHistory, ctlMessage, ctlMessage3 and frmMsgOptions on the
+''' Messages: Chat, MessageHistory, ctlMessage, ctlMessage3 and frmMsgOptions on the
 ''' stand-in switch, signed in as anna (extension 201). Other users' messages come in as files
 ''' dropped in the device's drop folder; each test uses its own thread and texts.
 ''' </summary>
@@ -85,7 +85,7 @@ Public Class MessagesTests
     Return Nothing
   End Function
 
-  ' --- the jobs
+  ' --- what the windows do
 
   <Fact>
   Public Sub ChatLoadsItsThreadShowsNewMessagesAndMarksThemRead()
@@ -298,7 +298,7 @@ Public Class MessagesTests
     btn.PerformClick()
   End Sub
 
-  ' --- rules and branches the jobs rest on
+  ' --- the rules and branches they rest on
 
   <Fact>
   Public Sub ChatDrawsNoBubbleForARemovedMessage()

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The presence windows as the program joins them (issue 8): PresenceList, PresenceView, Presence,
+''' The presence windows as the program joins them: PresenceList, PresenceView, Presence,
 ''' frmSelectPeers, SessionStatus and frmAgent, on the fixture's users (anna 201 is signed in, ben 202,
 ''' carla 203 with no department) and on state changes dropped into the device's drop folder.
 ''' The controls' own handlers are reached through the events they handle (protected On... methods)
@@ -120,7 +120,7 @@ Public Class PresenceTests
     Return gSession.dbGet("EXTRADATA", New dbFilter("EntityId=" & gSession.User.Id & ",EntityType=US,Type=CUSTOMPRESENCE")).FirstEntity
   End Function
 
-  '--- PresenceList (P1-P8)
+  '--- PresenceList
 
   <Fact>
   Public Sub PresenceListShowsUsersGroupedAndFollowsDroppedStates()
@@ -316,7 +316,7 @@ Public Class PresenceTests
     CType(Mem(pl, "mnuGroupNone"), ToolStripMenuItem).PerformClick()
   End Sub
 
-  '--- PresenceView (V1, V2)
+  '--- PresenceView
 
   <Fact>
   Public Sub PresenceViewShowsUsersWithStatesAndOperatorTiles()
@@ -408,7 +408,7 @@ Public Class PresenceTests
     Assert.True(WaitFor(Function() Len(CStr(xBen.Value("LastChange"))) > 0 AndAlso CStr(xBen.Value("LastChange")) <> sRang))
   End Sub
 
-  '--- Presence (R1, R2)
+  '--- Presence
 
   <Fact>
   Public Sub PresenceShowsAUserAndFollowsItsChanges()
@@ -439,7 +439,7 @@ Public Class PresenceTests
     mnu.Close()
   End Sub
 
-  '--- frmSelectPeers (S1)
+  '--- frmSelectPeers
 
   <Fact>
   Public Sub SelectPeersReturnsTheChosenPeers()
@@ -483,7 +483,7 @@ Public Class PresenceTests
     Assert.Equal("User:2;", sPeers)
   End Sub
 
-  '--- SessionStatus (T1, T2) and frmAgent (J14)
+  '--- SessionStatus and frmAgent
 
   Private Function Status() As SessionStatus
     Dim s As New SessionStatus
@@ -584,7 +584,7 @@ Public Class PresenceTests
     End Try
   End Sub
 
-  '--- the rules the jobs rest on
+  '--- the rules they rest on
 
   <Fact>
   Public Sub CustomIdsMatchWholeIdsOnly()

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The tray (issue 6, jobs J1-J10): TrayMenu, frmPreview, frmDial and frmDigits as the start joins
+''' The tray: TrayMenu, frmPreview, frmDial and frmDigits as the start joins
 ''' them, signed in as anna (extension 201) on the stand-in switch. Outside calls and messages come
 ''' in as files dropped in the device's drop folder; each test uses its own numbers and leaves the
 ''' line idle.
@@ -147,7 +147,7 @@ Public Class TrayTests
     Next
   End Sub
 
-  '--- J1 the line state on the icon
+  '--- the line state on the icon
 
   <Fact>
   Public Sub J1_TheIconShowsTheLineAndBlinksRedWhileRinging()
@@ -171,7 +171,7 @@ Public Class TrayTests
     Assert.True(cIdle.G > 150 AndAlso cIdle.R < 150, "not green when idle")
   End Sub
 
-  '--- J2 the menu
+  '--- the menu
 
   <Fact>
   Public Sub J2_TheMenuComesFromThePacketHidesItemsByPolicyAndRaisesTheirActions()
@@ -209,7 +209,7 @@ Public Class TrayTests
     CloseForms("Presence")
   End Sub
 
-  '--- J3 dialing from the tray
+  '--- dialing from the tray
 
   <Fact>
   Public Sub J3_ANumberTypedInTheMenuDialsAndRecentDialsItAgain()
@@ -253,7 +253,7 @@ Public Class TrayTests
     Assert.Empty(lActions)
   End Sub
 
-  '--- J4 availability
+  '--- availability
 
   <Fact>
   Public Sub J4_TheAvailabilityMenuSetsTheUserStateAndChecksIt()
@@ -275,7 +275,7 @@ Public Class TrayTests
     End Try
   End Sub
 
-  '--- J5 call control
+  '--- call control
 
   ' Holds the call for a transfer to ben, who answers; returns the consultation call's preview.
   Private Shared Function Consult(ByVal xCall As dbPacket) As Form
@@ -352,7 +352,7 @@ Public Class TrayTests
     End Try
   End Sub
 
-  '--- J6 previews
+  '--- previews
 
   <Fact>
   Public Sub J6_AMessagePreviewShowsOnTopAndDismissMarksItRead()
@@ -477,7 +477,7 @@ Public Class TrayTests
     End Try
   End Sub
 
-  '--- J7 hints and clipboard dialing
+  '--- hints and clipboard dialing
 
   <Fact>
   Public Sub J7_AHintShowsUntilItsBalloonIsClosedOnce()
@@ -537,7 +537,7 @@ Public Class TrayTests
     End Try
   End Sub
 
-  '--- J8 mute during calls
+  '--- mute during calls
 
   Private Shared ReadOnly Property SystemMuted As Boolean
     Get
@@ -606,7 +606,7 @@ Public Class TrayTests
     End Try
   End Sub
 
-  '--- J9 the dial overlay
+  '--- the dial overlay
 
   <Fact>
   Public Sub J9_TheOverlayBesideANumberDialsItAndHangsUp()
@@ -672,7 +672,7 @@ Public Class TrayTests
     End Try
   End Sub
 
-  '--- J10 the keypad
+  '--- the keypad
 
   Private Shared Function Keypad() As Form
     Dim fFound As Form = Nothing
