@@ -1,13 +1,13 @@
 Friend Class frmDigits
     Public Device As UCClient.Interfaces.IDeviceTelephony = Nothing
     Public ConnectionId As String = ""
-    Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer250.Tick
+    Private Sub Timer250_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer250.Tick
         On Error GoTo errorHandler
         ' Checked every 250 ms; the keypad closes once another window is in the foreground.
         If GetForegroundWindow <> Handle Then Close()
         Exit Sub
 errorHandler:
-        DealError(Err.Description & "  @  frmDigits.Timer1_Tick")
+        DealError(Err.Description & "  @  frmDigits.Timer250_Tick")
         Resume Next
     End Sub
 
