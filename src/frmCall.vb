@@ -4,7 +4,7 @@ Partial Public Class frmCall
   Public Id As String = ""
 
   Private Sub frmCall_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-    On Error GoTo ERR_Renamed
+    On Error GoTo ErrorHandler
     Dim oResult As dbResult
     Dim oPkt As dbPacket = Nothing
 
@@ -50,7 +50,7 @@ Partial Public Class frmCall
     End If
     Exit Sub
 
-ERR_Renamed:
+ErrorHandler:
     DealError(Err.Description & "  @  frmCall.Load")
     ' Resume Next continues with the next statement, so a failing field keeps its "-" default
     ' while the remaining fields still fill.
@@ -58,7 +58,7 @@ ERR_Renamed:
   End Sub
   Function Duration(ByVal sDuration As String) As String
     Dim lDuration As Integer
-    On Error GoTo ERR_Renamed
+    On Error GoTo ErrorHandler
 
     lDuration = Val(sDuration)
     ' Val yields 0 for empty or non-numeric text, so missing durations show "-" just like zero
@@ -70,13 +70,13 @@ ERR_Renamed:
     End If
     Exit Function
 
-ERR_Renamed:
+ErrorHandler:
     DealError(Err.Description & "  @  frmCall.Duration")
     Resume Next
   End Function
 
   Function Direction(ByVal sDir As String, ByVal bMissed As Boolean) As String
-    On Error GoTo ERR_Renamed
+    On Error GoTo ErrorHandler
 
     ' Only the first letter counts, case-insensitively: "out" gives "Outbound", and an empty value
     ' falls to Case Else. A missed outbound call reads "No answer".
@@ -93,7 +93,7 @@ ERR_Renamed:
     Direction = Translate(sDir, False, "", "")
     Exit Function
 
-ERR_Renamed:
+ErrorHandler:
     DealError(Err.Description & "  @  frmCall.Direction")
     Resume Next
   End Function
@@ -102,12 +102,12 @@ ERR_Renamed:
   ''' The button sits off-screen as the form's CancelButton, so Escape runs this handler.
   ''' </summary>
   Private Sub btnClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClose.Click
-    On Error GoTo ERR_Renamed
+    On Error GoTo ErrorHandler
 
     Me.Close()
     Exit Sub
 
-ERR_Renamed:
+ErrorHandler:
     DealError(Err.Description & "  @  frmCall.btnClose_Click")
     Resume Next
   End Sub
