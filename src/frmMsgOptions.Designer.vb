@@ -2,7 +2,6 @@
 Partial Class frmMsgOptions
     Inherits System.Windows.Forms.Form
 
-    'Form ˜Zc¶x³ˆÐ¶˜½I·Ú×
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         Try
@@ -14,16 +13,8 @@ Partial Class frmMsgOptions
         End Try
     End Sub
 
-    'Windows ³ˆÃØº°¢³ÔÈ½B/ý½`ÄžÐÆÅ
     Private components As System.ComponentModel.IContainer
 
-    '- ÒÚÑ¥£ÅÇÆ× -
-    'Windows §v³ŒÆ²²Ÿ3€ÃÉÎ¶à½
-    'Á³ˆÐ¶˜Å·§÷ˆ Windows °EæŸ à±¸—ÉºŠ»¼¶ÒÚÑ¥*¿‘§¿ÅDÃˆ¹Ý¥ÀÆœ 
-    'Áà²ˆ××³ò‘Ç Windows °EæŸÅ·§¿¸²Ã Form §v¼ÀÆà>ÀÃ×¿¶ÔÃÉÇ 
-    'Ÿ»ƒ³©œ£¹. Áà²ˆ×Â¿§ºˆàºè·£ÐÆ°°ÇàÄÓ¶à Windows§÷ˆ 
-    '´ÄŸº§÷ˆÅ°æŸ¶×Â»Å .vb §¿ÅDÃ•½Ä¼ü¹ Windows °EæŸ÷ˆ±¸— ÁÃ•´ Áà³ˆÐ¶˜Å·§Ã×¿¶¬À¸— 
-    'º¶¿Å¥¶¥ÀÉÎ·¼Ç.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
         Me.pnlFont = New System.Windows.Forms.Panel

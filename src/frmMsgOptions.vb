@@ -6,11 +6,8 @@ Public Class frmMsgOptions
     Dim m_Text As String = ""
     Public Sub New()
 
-        ' •·¹»¼ÅH½™§
         InitializeComponent()
 
-        ' ±ƒÀÄéŠàÃ½×
-        ' (a.k.a. Ó»ˆÒÚÑ¥¼¼à|Å·§¶àÃé°¿Ú  ÐÆÆœ ÅD³ˆÐ¶˜à÷ˆ©ÕÂÚ§÷ˆ InitializeComponent() Ÿ»§ÞÚ¥ŸàøçÐÆÃÚ»¼à>ÀƸˆ)
 
     End Sub
 
