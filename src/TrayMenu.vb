@@ -172,7 +172,7 @@ L1:
 
     Private Sub mnuMakeCall_ItemClick(ByVal sender As Object, ByVal e As System.EventArgs)
         ' Under Mono the menu takes Enter from the box and raises the item's Click, not KeyPress.
-        If Not TypeOf e Is MouseEventArgs Then mnuMakeCall_KeyPress(sender, New KeyPressEventArgs(Chr(13)))
+        If Not TypeOf e Is MouseEventArgs Then mnuMakeCall_KeyPress(sender, New KeyPressEventArgs(vbCr))
     End Sub
 
     Private Sub mnuMakeCall_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -195,7 +195,7 @@ L0:
 L1:
         ' Enter (13) dials whatever is in the box and closes the menu. The item's menu packet goes
         ' with the action.
-        If Asc(e.KeyChar) = 13 Then
+        If e.KeyChar = vbCr Then
             RaiseAction("Dial(Destination=" & sender.TextBox.Text & ")", sender.tag)
             mnuTray.Hide()
         End If
