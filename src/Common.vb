@@ -296,7 +296,7 @@ eTrap:
         ShowInWindow(c, QT("Operator view"), sName, 640, 480)
         c.ShowActions = True
         AddHandler c.DoAction, AddressOf RunAction
-        c.Initialize(CType(devCommon, UCClient.Interfaces.IDevice), "USER", New UCClient.dbFilter, "OPERATOR")
+        c.Initialize(devCommon, "USER", New UCClient.dbFilter, "OPERATOR")
       Case "CONTACTS"
         Dim c As New Contacts
         f = ShowInWindow(c, QT("Contacts"), sName, 560, 420)
@@ -412,7 +412,7 @@ eTrap:
     xFilter.Value("DisplayName") = Trim(ts.Items("txtSearch").Text)
     xFilter.SubPacket("DisplayName").Attribute("Operator") = "Like"
     If CType(ts.Items("cmbSource"), ToolStripComboBox).SelectedIndex = 1 Then
-      c.Initialize(CType(devCommon, UCClient.Interfaces.IDevice), xFilter)
+      c.Initialize(devCommon, xFilter)
     Else
       c.Initialize(xFilter)
     End If
