@@ -494,7 +494,6 @@ L0:
         DealError(Err.Description & "  @  TrayMenu.RecentCheck")
         Resume Next
 L1:
-        Static TextBoxActive As String = ""
 
         Dim xContact As UCClient.dbPacket = Nothing
         Dim xRecent As UCClient.dbPacket = New dbPacket("Recent")
