@@ -815,15 +815,15 @@ L1:
         End If
         If Len(sId) = 0 Then Exit Sub
 
-        Dim nIni As Integer
+        Dim nIndex As Integer
         SyncLock gTrayMenu
-            For nIni = 1 To UBound(Previews)
-                If Previews(nIni) Is Nothing Then
-                ElseIf Previews(nIni).Disposing Then
+            For nIndex = 1 To UBound(Previews)
+                If Previews(nIndex) Is Nothing Then
+                ElseIf Previews(nIndex).Disposing Then
 
-                ElseIf Previews(nIni).Tag = sId Then
-                    Previews(nIni).ForceClose()
-                    Previews(nIni) = Nothing
+                ElseIf Previews(nIndex).Tag = sId Then
+                    Previews(nIndex).ForceClose()
+                    Previews(nIndex) = Nothing
                 End If
             Next
         End SyncLock
