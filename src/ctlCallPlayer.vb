@@ -10,7 +10,7 @@ Public Class ctlCallPlayer
     Public Function Play(ByVal dbpConnection As dbPacket) As dbResult
         On Error GoTo ErrorHandler
 
-        If wmp.playState > 1 Then wmp.Ctlcontrols.stop()
+        If wmp.playState > WMPLib.WMPPlayState.wmppsStopped Then wmp.Ctlcontrols.stop()
         wmp.close()
         wmp.URL = ""
 
