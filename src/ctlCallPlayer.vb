@@ -24,9 +24,9 @@ Public Class ctlCallPlayer
 
         If Not IO.File.Exists(IO.Path.Combine(sPath, sFile)) Then
 
-            Dim tmp As String() = dbpConnection.Value("FilenameFormat").ToString().Split(New String() {"- "}, StringSplitOptions.None)
-            Dim tmp2 As String() = sFile.Split(New String() {"- "}, StringSplitOptions.None)
-            Dim sYYYYMMDD As Object = tmp2(Array.IndexOf(tmp, "%1T %2T "))
+            Dim sFormatParts As String() = dbpConnection.Value("FilenameFormat").ToString().Split(New String() {"- "}, StringSplitOptions.None)
+            Dim sFileParts As String() = sFile.Split(New String() {"- "}, StringSplitOptions.None)
+            Dim sYYYYMMDD As Object = sFileParts(Array.IndexOf(sFormatParts, "%1T %2T "))
             sPath = IO.Path.Combine(sPath, "D" + sYYYYMMDD.Remove(sYYYYMMDD.IndexOf(" ")))
 
             If Not IO.File.Exists(IO.Path.Combine(sPath, sFile)) Then
