@@ -26,7 +26,7 @@ Public Class ctlCallPlayer
 
             Dim sFormatParts As String() = dbpConnection.Value("FilenameFormat").ToString().Split(New String() {"- "}, StringSplitOptions.None)
             Dim sFileParts As String() = sFile.Split(New String() {"- "}, StringSplitOptions.None)
-            Dim sYYYYMMDD As Object = sFileParts(Array.IndexOf(sFormatParts, "%1T %2T "))
+            Dim sYYYYMMDD As String = sFileParts(Array.IndexOf(sFormatParts, "%1T %2T "))
             sPath = IO.Path.Combine(sPath, "D" + sYYYYMMDD.Remove(sYYYYMMDD.IndexOf(" ")))
 
             If Not IO.File.Exists(IO.Path.Combine(sPath, sFile)) Then
@@ -39,8 +39,8 @@ Public Class ctlCallPlayer
         If sPath.EndsWith(".vaw", StringComparison.CurrentCultureIgnoreCase) Then
             If sLastFile <> "" AndAlso sLastFile <> IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Recordings", sFile & ".wav") Then If IO.File.Exists(sLastFile) Then IO.File.Delete(sLastFile)
 
-            Dim sVawPath As Object = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Recordings")
-            If Not IsInsideFolder(CStr(sVawPath), IO.Path.Combine(CStr(sVawPath), sFile & ".wav")) Then
+            Dim sVawPath As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Recordings")
+            If Not IsInsideFolder(sVawPath, IO.Path.Combine(sVawPath, sFile & ".wav")) Then
                 Return New dbResult("FAILURE", "NOTAVAILABLE", "File '" & sFile & "' is not a valid recording name")
             End If
             If Not IO.File.Exists(IO.Path.Combine(sVawPath, sFile) & ".wav") Then
