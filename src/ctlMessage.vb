@@ -21,7 +21,7 @@ Friend Class ctlMessage
     End Property
 
     Public Sub Render(ByVal Packet As dbPacket)
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         m_Config = Packet
         If m_Config Is Nothing Then
             m_Config = New dbPacket
@@ -44,7 +44,7 @@ Friend Class ctlMessage
 
         Redraw()
         Exit Sub
-L0:
+ErrorHandler:
         DealError(Err.Description & " @ ctlMessage.Render")
         Resume Next
 
@@ -52,7 +52,7 @@ L0:
 
 
     Private Sub Quote_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Quote.Paint
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim p As New Pen(Color.FromArgb(-8675651))
         ' Borders skip the corner pixels so the corner images show there.
         e.Graphics.DrawLine(p, 1, 0, Quote.Width - 1, 0)
@@ -69,26 +69,26 @@ L0:
             p.Dispose()
         End If
         Exit Sub
-L0:
+ErrorHandler:
         DealError(Err.Description & " @ ctlMessage.Quote_Paint")
         Resume Next
     End Sub
 
     Private Sub ctlMessage_GotFocus(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.GotFocus
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         ' Once recipients are filled in, focus goes to the empty body.
         If Len(txtDest.Text) > 0 And Len(txtBody.Text) = 0 Then
             txtBody.Focus()
         End If
         Exit Sub
-L0:
+ErrorHandler:
         DealError(Err.Description & " @ ctlMessage.GotFocus")
         Resume Next
     End Sub
 
 
     Public Sub Redraw()
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim X As Integer
         If Edit Or m_Config Is Nothing Then
             Quote.Height = 70
@@ -199,14 +199,14 @@ L0:
 
         Quote.Invalidate()
         Exit Sub
-L0:
+ErrorHandler:
         DealError(Err.Description & " @ ctlMessage.Redraw")
         Resume Next
     End Sub
 
 
     Public Function GetValues() As dbValues
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim mValues As New dbValues
         Dim mId As String
         mValues("Text") = txtBody.Text
@@ -218,7 +218,7 @@ L0:
         mValues("ThreadMessageId") = mId
 
         Return mValues
-L0:
+ErrorHandler:
         DealError(Err.Description & " @ ctlMessage.GetValues")
         Resume Next
     End Function
@@ -229,7 +229,7 @@ L0:
     ''' to the end in regular style.
     ''' </summary>
     Public Sub txtDest_Update(ByVal sText As String, ByVal bValid As Boolean)
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Dim mStart As Integer = Len(txtDest.Text)
 
         If mStart > 0 Then
@@ -249,13 +249,13 @@ L0:
         txtDest.SelectionLength = 0
         txtDest.SelectionFont = New Font(txtDest.Font.Name, txtDest.Font.Size, FontStyle.Regular)
         Exit Sub
-L0:
+ErrorHandler:
         DealError(Err.Description & " @ ctlMessage.txtDest_Update")
         Resume Next
     End Sub
 
     Private Sub txtDest_Enter(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles txtDest.Enter
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         txtDest.SelectionStart = 0
         txtDest.SelectionLength = Len(txtDest.Text)
         ' Entering the field clears all valid and invalid marks.
@@ -263,15 +263,15 @@ L0:
 
         txtDest.SelectionLength = 0
         Exit Sub
-L0:
+ErrorHandler:
         DealError(Err.Description & " @ ctlMessage.txtDest_Enter")
         Resume Next
     End Sub
 
     Private Sub ctlMessage_Resize(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Resize
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         Exit Sub
-L0:
+ErrorHandler:
         DealError(Err.Description & " @ ctlMessage.ctlMessage_Resize")
         Resume Next
     End Sub
