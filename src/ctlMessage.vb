@@ -53,7 +53,7 @@ ErrorHandler:
 
     Private Sub Quote_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Quote.Paint
         On Error GoTo ErrorHandler
-        Dim p As New Pen(Color.FromArgb(-8675651))
+        Dim p As New Pen(Color.FromArgb(&HFF7B9EBD))
         ' Borders skip the corner pixels so the corner images show there.
         e.Graphics.DrawLine(p, 1, 0, Quote.Width - 1, 0)
         e.Graphics.DrawLine(p, 1, Quote.Height - 1, Quote.Width - 1, Quote.Height - 1)
@@ -62,7 +62,7 @@ ErrorHandler:
         p.Dispose()
 
         If txtDest.Visible Then
-            p = New Pen(Color.FromArgb(-8675651))
+            p = New Pen(Color.FromArgb(&HFF7B9EBD))
             p.DashStyle = Drawing2D.DashStyle.Dot
             ' The dotted separator between recipients and body shows only in compose mode.
             e.Graphics.DrawLine(p, txtBody.Left, txtBody.Top - 3, txtBody.Right, txtBody.Top - 3)
