@@ -434,7 +434,7 @@ FuncFail:
 			p = New Pen(Color.SlateBlue)
 			.DrawLine(p, 0, 0, pnlDestination.Width, 0)
 			p.Dispose()
-			p = New Pen(Color.FromArgb(CType(&HFF7B9EBD, Integer)))
+			p = New Pen(Color.FromArgb(&HFF7B9EBD))
 			p.DashStyle = System.Drawing.Drawing2D.DashStyle.Dot
 			.DrawLine(p, 2, pnlDestination.Height - 2, pnlDestination.Width - 2, pnlDestination.Height - 2)
 			p.Dispose()
