@@ -305,10 +305,10 @@ StartProc:
 		Select Case UCase(sender.name)
 			Case "TSAGENTLOGIN"
 				Dim frm As New frmAgent()
-				Dim Result As UCClient.dbResult = frm.AttemptLoginOut(Me.ParentForm, m_Device, "LOGIN")
+				frm.AttemptLoginOut(Me.ParentForm, m_Device, "LOGIN")
 			Case "TSAGENTLOGOUT"
 				Dim frm As New frmAgent()
-				Dim Result As UCClient.dbResult = frm.AttemptLoginOut(Me.ParentForm, m_Device, "LOGOUT")
+				frm.AttemptLoginOut(Me.ParentForm, m_Device, "LOGOUT")
 			Case "TSPROFILEAVAILABLE", "TSPROFILEBUSY", "TSPROFILEAWAY"
 				If UCase(m_Device.GetProperty("ShortName")) = "UCCLIENT.COMMONDEVICE" Then
 					' Everything after "tsProfile" is passed on, e.g. "tsProfileAway" gives
