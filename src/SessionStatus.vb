@@ -107,7 +107,7 @@ ErrorHandler:
 StartProc:
 		' Both Enter and Escape end editing through the lost-focus path, so Escape also saves the
 		' text.
-		If e.KeyChar = vbCr Or e.KeyChar = Chr(27) Then txtMessage_LostFocus(Nothing, Nothing)
+		If e.KeyChar = vbCr Or e.KeyChar = ChrW(Keys.Escape) Then txtMessage_LostFocus(Nothing, Nothing)
 	End Sub
 
 	Private Sub txtMessage_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtMessage.LostFocus
@@ -200,7 +200,7 @@ ErrorHandler:
 		DealError(Err.Description + "  @  SessionStatus.tsForwardDest_KeyPress")
 		Resume Next
 StartProc:
-		If e.KeyChar = vbCr Or e.KeyChar = Chr(27) Then tsForwardDest_LostFocus(Nothing, Nothing)
+		If e.KeyChar = vbCr Or e.KeyChar = ChrW(Keys.Escape) Then tsForwardDest_LostFocus(Nothing, Nothing)
 	End Sub
 
 	Private Sub tsForwardDest_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs) Handles tsForwardDest.LostFocus
