@@ -232,8 +232,7 @@ DoError:
             ' LastDate starts at a sentinel, so the first entry always opens a group. Entries must
             ' arrive ordered by Start for each day to get a single group row.
             If LastDate <> D.Date Then
-                Dim seq As String = gTranslate.TranslateDateTime(D, True)
-                iRow = m_Grid.Rows.Add(My.Resources.TreeOpen, My.Resources.Blank1, seq)
+                iRow = m_Grid.Rows.Add(My.Resources.TreeOpen, My.Resources.Blank1, gTranslate.TranslateDateTime(D, True))
                 m_Grid.Rows(iRow).Height = RowHeightGroup
                 m_Grid.Rows(iRow).DefaultCellStyle = StyleGroup
                 ' The "Open" value is what marks a group row. The expand/collapse handlers treat
