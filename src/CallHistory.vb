@@ -814,13 +814,13 @@ DoError:
                 End If
 
                 ' Toggle the next group of records
-                Dim iMode As Integer
+                Dim iRow As Integer
                 ' Shows or hides the rows that follow, up to the next group row, which is
                 ' recognised by having an "Open" value.
-                For iMode = e.RowIndex + 1 To m_Grid.RowCount - 1
-                    Row = m_Grid.Rows(iMode).Tag
+                For iRow = e.RowIndex + 1 To m_Grid.RowCount - 1
+                    Row = m_Grid.Rows(iRow).Tag
                     If Row.Value("Open", "@@@") <> "@@@" Then Exit Sub  ' Stop when another group line is found
-                    m_Grid.Rows(iMode).Visible = bOpen
+                    m_Grid.Rows(iRow).Visible = bOpen
                 Next
             End If
 
