@@ -690,10 +690,10 @@ DoError:
         m_Grid.Rows.Clear()
         ' The message goes in column 4, the widest text column. A Nothing tag makes the click
         ' handlers ignore the row.
-        Dim xRow As Integer = m_Grid.Rows.Add(My.Resources.Blank1, My.Resources.Blank1, "", "", res.ErrorText, "", "")
-        m_Grid.Rows(xRow).Height = 40
-        m_Grid.Rows(xRow).DefaultCellStyle.SelectionBackColor = Color.White
-        m_Grid.Rows(xRow).Tag = Nothing
+        Dim iRow As Integer = m_Grid.Rows.Add(My.Resources.Blank1, My.Resources.Blank1, "", "", res.ErrorText, "", "")
+        m_Grid.Rows(iRow).Height = 40
+        m_Grid.Rows(iRow).DefaultCellStyle.SelectionBackColor = Color.White
+        m_Grid.Rows(iRow).Tag = Nothing
 
         RaiseEvent PageChanged()
 
