@@ -286,7 +286,7 @@ Failed_SearchContacts_Async:
             Dim xContact As dbPacket
             Dim xTelephone As dbPacket
             Dim xDkey As dbPacket
-            Dim xDials As String
+            Dim sDials As String
             Dim iNoDials As Integer
             Dim iMaxDials As Integer
             Dim xAddresses As dbPacket
@@ -300,12 +300,12 @@ Failed_SearchContacts_Async:
 
                 'Dial numbers
                 xTelephone = xContact.SubPacket("Telephone")
-                xDials = ""
+                sDials = ""
                 iMaxDials = 1
                 iNoDials = 0
                 For Each xDkey In xTelephone.SubPackets
                     If Len(xDkey.ToString) > 0 Then
-                        xDials &= vbCrLf & xDkey.ToString
+                        sDials &= vbCrLf & xDkey.ToString
                         iNoDials += 1
                         ' Numbers are stored as Dial1, Dial2, ... in display order. Clicks on the
                         ' Telephone cell and the context menu read them back by that number.
@@ -334,7 +334,7 @@ Failed_SearchContacts_Async:
 
                 ' Mid from position 3 drops the leading vbCrLf (two characters). An empty string
                 ' stays empty.
-                xDials = Mid(xDials, 3)
+                sDials = Mid(sDials, 3)
                 sAddresses = Mid(sAddresses, 3)
 
                 sEmail = xContact.Value("Email")
@@ -343,7 +343,7 @@ Failed_SearchContacts_Async:
                 End If
                 ' Cell order follows the columns: fold icon, hidden image, name, telephone, email,
                 ' town.
-                grdResults.Rows.Insert(i, Images, My.Resources.Blank1, xContact.Value("DisplayName"), xDials, sEmail, sAddresses)
+                grdResults.Rows.Insert(i, Images, My.Resources.Blank1, xContact.Value("DisplayName"), sDials, sEmail, sAddresses)
                 grdResults.Rows(i).Cells(2).ToolTipText = xContact.Value("DisplayName")
                 grdResults.Rows(i).Height = RowHeightLine * iMaxDials
                 grdResults.Rows(i).Tag = xContact
