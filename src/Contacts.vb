@@ -252,10 +252,7 @@ Failed_SearchContacts_Async:
         On Error GoTo Failed_SearchContactsResults
 
         If nLoad <> m_Loads Then Exit Sub
-        Images = Nothing
-        If Images Is Nothing Then
-            Images = My.Resources.Blank1
-        End If
+        Images = My.Resources.Blank1
 
         SyncLock grdResults
             For i = 0 To grdResults.RowCount - 1
