@@ -756,7 +756,7 @@ Failed_Load:
                 Case ColNumber
                     ' Finds which line of the cell was clicked, with 20 pixels per line as in
                     ' RowHeightLine. e.Y = 45 gives Int(2.25) + 1 = 3, so Dial3 is called.
-                    Rix = Int(e.Y / 20) + 1
+                    Rix = Int(e.Y / RowHeightLine) + 1
                     Number = xRow.Value("Dial" & Rix)
                     If Len(Number) > 0 Then
                         CType(FenviLor.gDevice, IDeviceTelephony).MakeCall(Number)
