@@ -39,7 +39,6 @@ Public Class Contacts
     Private Const RowHeightLine As Integer = 20
 
     Public Sub Initialize(ByVal Filter As dbFilter)
-        Dim xRow As dbPacket
         Dim Rix As Integer
 
         ' Every handler in this class reports the error and then continues with the next
