@@ -20,7 +20,7 @@ Friend Class CallItem
     End Sub
 
     Public Function Initialize(ByVal sEntityType As String, ByVal _Filter As UCClient.dbFilter) As Boolean
-      On Error GoTo L0
+      On Error GoTo ErrorHandler
 
       ' Cleared first so a failed lookup leaves Redraw and the timer doing nothing.
       Connection = Nothing
@@ -45,26 +45,26 @@ Friend Class CallItem
       Return True
 
       Exit Function
-L0:
+ErrorHandler:
       DealError(Err.Description & "  @  CallItem.Initialize")
       Resume Next
     End Function
 
     Private Sub Connection_Removed(ByVal sEntityId As String) Handles Connection.Removed
-      On Error GoTo L0
+      On Error GoTo ErrorHandler
 
       Connection_Updated(sEntityId, Nothing, "")
       ' Redraw one last time, then stop the timer so the shown duration freezes.
       Timer1.Enabled = False
 
       Exit Sub
-L0:
+ErrorHandler:
       DealError(Err.Description & "  @  CallItem.Connection_Removed")
       Resume Next
     End Sub
 
     Private Sub Connection_Updated(ByVal sEntityId As String, ByVal Packet As UCClient.dbPacket, ByVal sChanges As String) Handles Connection.Updated
-      On Error GoTo L0
+      On Error GoTo ErrorHandler
 
       If Me.InvokeRequired Then
         ' Entity events may arrive off the UI thread, so queue the call onto the thread that owns
@@ -76,13 +76,13 @@ L0:
       Redraw()
 
       Exit Sub
-L0:
+ErrorHandler:
       DealError(Err.Description & "  @  CallItem.Connection_Updated")
       Resume Next
     End Sub
 
     Public Sub Redraw()
-      On Error GoTo L0
+      On Error GoTo ErrorHandler
 
       If Connection Is Nothing Then Exit Sub
 
@@ -108,18 +108,18 @@ L0:
       txtDuration.Text = New TimeSpan(0, 0, DurationTotal).ToString()
 
       Exit Sub
-L0:
+ErrorHandler:
       DealError(Err.Description & "  @  CallItem.Redraw")
       Resume Next
     End Sub
     Public Sub Redraw(ByVal Packet As UCClient.dbPacket)
-      On Error GoTo L0
+      On Error GoTo ErrorHandler
 
       Connection.Merge(Packet, False)
       Redraw()
 
       Exit Sub
-L0:
+ErrorHandler:
       DealError(Err.Description & "  @  CallItem.Redraw")
       Resume Next
 
@@ -130,7 +130,7 @@ L0:
     End Sub
 
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
-      On Error GoTo L0
+      On Error GoTo ErrorHandler
 
       If Connection Is Nothing Then Exit Sub
 
@@ -142,7 +142,7 @@ L0:
       txtDuration.Text = dt.ToString()
 
       Exit Sub
-L0:
+ErrorHandler:
       DealError(Err.Description & "  @  CallItem.Redraw")
       Resume Next
 
