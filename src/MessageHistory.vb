@@ -495,30 +495,30 @@ PROC_ERR:
 
         On Error GoTo PROC_ERR
 
-        Dim sColumnI As String
-        Dim sColumns() As String
+        Dim sColumn As String
+        Dim sParts() As String
         Dim xColumn As DataGridViewColumn
 
 		' Each entry is "name,displayIndex,width". Width -1 hides the column, -2 shows it, and any
 		' other value sets the width, at least 10. For example, "colMsg3,0,5" gives width 10 and
 		' keeps the order. A display index is applied only when above 0.
-		For Each sColumnI In Columns.Split(";")
-			If Len(sColumnI) = 0 Then Continue For
+		For Each sColumn In Columns.Split(";")
+			If Len(sColumn) = 0 Then Continue For
 
-			sColumns = sColumnI.Split(",")
-			xColumn = grdDevice.Columns(sColumns(0))
+			sParts = sColumn.Split(",")
+			xColumn = grdDevice.Columns(sParts(0))
 			If xColumn Is Nothing Then Continue For
 
-			If Val(sColumns(2)) = -1 Then
+			If Val(sParts(2)) = -1 Then
 				xColumn.Visible = False
-		    ElseIf Val(sColumns(2)) = -2 Then
+		    ElseIf Val(sParts(2)) = -2 Then
 			    xColumn.Visible = True
 			Else
-				xColumn.Width = Math.Max(Val(sColumns(2)), 10)
+				xColumn.Width = Math.Max(Val(sParts(2)), 10)
 		    End If
 
-			If Val(sColumns(1)) > 0 Then
-				xColumn.DisplayIndex = Val(sColumns(1))
+			If Val(sParts(1)) > 0 Then
+				xColumn.DisplayIndex = Val(sParts(1))
 			End If
 		Next
 
