@@ -186,7 +186,7 @@ Partial Public Class frmConfig
                 m_DevControl.width = pnldevOther.Width
                 m_DevControl.Parent = pnldevOther
                 m_DevControl.Dock = DockStyle.Top
-                m_DevControl.anchor = 13
+                m_DevControl.anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right
 
                 ' The panel takes the device control's height and the user-mode panel is moved 5
                 ' pixels below it.
