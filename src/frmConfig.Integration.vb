@@ -360,7 +360,7 @@ DealError:
                                     ' Name holds the full type name, which becomes the combo
                                     ' item's Id in the UI phase.
                                     xp = New dbPacket("App", "Name=" & xc.FullName & ",Filename=" & Replace(xx, My.Application.Info.DirectoryPath & IO.Path.DirectorySeparatorChar, ""))
-                                    xn = CStr(DirectCast(xd, Interfaces.IComponent).GetProperty("Name"))
+                                    xn = CStr(xd.GetProperty("Name"))
                                     ' Falls back to the class name when the add-in reports no
                                     ' name.
                                     If Len(xn) = 0 Then xn = xc.Name
