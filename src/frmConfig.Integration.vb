@@ -318,7 +318,6 @@ DealError:
             Dim xd As Interfaces.IDeviceContacts
             Dim xp As dbPacket
             Dim xn As String
-            Dim xz As String = ""
 
             Dim xg As New dbPacket()
 
@@ -350,7 +349,6 @@ DealError:
                             ' listed.
                             If UCase(xc.Name) = "CONTACTSBASE" OrElse Strings.Left(xc.Name, 1) = "_" OrElse InStr(asExclude, "," & xc.Name & ",") > 0 Then
                             Else
-                                xz &= xc.Name & ","
                                 ' The include match ignores case.
                                 If Len(asInclude) <= 3 OrElse InStr(asInclude, "," & xc.Name & ",", CompareMethod.Text) Then
                                     ' An instance is made only to read its display name; if it

@@ -14,9 +14,6 @@ Partial Public Class frmConfig
         Dim objWorking As dbPacket
         Dim intPos As Integer
 
-        Dim sClass As String
-        sClass = ""
-
 
         ' Get the app id
         If xApp Is Nothing Then Exit Sub

@@ -19,12 +19,10 @@ Partial Public Class frmConfig
 
         Dim lIndex As Integer
         Dim lShortName As String
-        Dim lMachineXml As String
         ' Snapshot of the User subtree taken before any edits; it is compared at the end to decide
         ' whether the profile must be sent to the server, so it has to stay ahead of every change
         ' below.
         Dim lUserXml As String = m_Config.SubPacket("User", False).OuterXml
-        lMachineXml = m_Config.SubPacket("Machine", False).OuterXml
 
         Dim lLicense As String
         Dim lMode As String
