@@ -7,7 +7,7 @@ Partial Public Class frmConfig
         ' On any error the message is reported and execution resumes after the failing statement,
         ' so later steps still run.
         On Error GoTo DealError
-        Dim xn As dbPacket = Nothing
+        Dim xConfig As dbPacket = Nothing
 
         If m_CrmReady = False Then
             m_CrmPendingId = sId
@@ -22,8 +22,8 @@ Partial Public Class frmConfig
 
         ' An unknown id falls back to an empty packet, so the form shows defaults instead of
         ' failing.
-        If Not cfgCrm.TryGetValue(sId, xn) Then
-            xn = New dbPacket()
+        If Not cfgCrm.TryGetValue(sId, xConfig) Then
+            xConfig = New dbPacket()
         End If
 
 
@@ -40,7 +40,7 @@ Partial Public Class frmConfig
             setAppEnable.Tag = "SET"
             setAppType.Enabled = True
         Else
-            If IsTrue(xn.Value("Disabled", "0")) Then
+            If IsTrue(xConfig.Value("Disabled", "0")) Then
                 setAppEnable.Text = QT("&Enable", True)
                 setAppEnable.Tag = "ENABLE"
                 pnlCRMOptions.Enabled = False
@@ -57,8 +57,8 @@ Partial Public Class frmConfig
 
 
         ' The combo must be set before SetApp, which reads SelectedItem.
-        SetComboId(setAppType, CStr(xn.Value("ShortName")))
-        setAppName.Text = CStr(xn.Value("Name"))
+        SetComboId(setAppType, CStr(xConfig.Value("ShortName")))
+        setAppName.Text = CStr(xConfig.Value("Name"))
         SetApp(DirectCast(setAppType.SelectedItem, dbPacket), CStr(pnlCRM.Tag))
 
         setAppTestTel.Text = ""
@@ -75,10 +75,10 @@ DealError:
 
         If udp IsNot Nothing Then udp.Close()
         udp = New Net.Sockets.UdpClient()
-        Dim xn() As Byte = System.Text.Encoding.Unicode.GetBytes("<packet><command>FindServer</command></packet>")
+        Dim xRequest() As Byte = System.Text.Encoding.Unicode.GetBytes("<packet><command>FindServer</command></packet>")
         ' The request is sent as UTF-16 text to the address of setting Machine\DetectAddress, by
         ' default every host on the local segment.
-        udp.Send(xn, xn.Length, xCombinedSettings.Value("Machine\DetectAddress", "255.255.255.255"), 21059)
+        udp.Send(xRequest, xRequest.Length, xCombinedSettings.Value("Machine\DetectAddress", "255.255.255.255"), 21059)
 
         Threading.ThreadPool.QueueUserWorkItem(AddressOf Udp_Async, Nothing)
 
@@ -95,8 +95,8 @@ DealError:
         Dim endp As Net.IPEndPoint = Nothing
         ' Receive blocks until a reply arrives, which is why this runs on a pool thread; endp is
         ' filled in with the sender.
-        Dim xn() As Byte = udp.Receive(endp)
-        result = System.Text.Encoding.Unicode.GetString(xn)
+        Dim xReply() As Byte = udp.Receive(endp)
+        result = System.Text.Encoding.Unicode.GetString(xReply)
         ' Only the replying sender's address is used, not the reply text. BeginInvoke moves the
         ' update onto the UI thread that owns setServer.
         BeginInvoke(New Udp_Set_Delegate(AddressOf Udp_Set), endp.Address.ToString)
@@ -134,12 +134,12 @@ DealError:
     Private Sub verCopy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles verCopy.Click
         On Error GoTo DealError
 
-        Dim xn As New Text.StringBuilder
-        For Each sn As DataGridViewRow In verGrid.Rows
+        Dim xText As New Text.StringBuilder
+        For Each xRow As DataGridViewRow In verGrid.Rows
             ' Column 0 is not copied; each row becomes one tab-separated line.
-            xn.AppendLine(CStr(sn.Cells(1).Value & vbTab & sn.Cells(2).Value & vbTab & sn.Cells(3).Value))
+            xText.AppendLine(CStr(xRow.Cells(1).Value & vbTab & xRow.Cells(2).Value & vbTab & xRow.Cells(3).Value))
         Next
-        Clipboard.SetText(xn.ToString)
+        Clipboard.SetText(xText.ToString)
 
         Return
 DealError:
@@ -150,11 +150,11 @@ DealError:
     Private Sub logCopy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles logCopy.Click
         On Error GoTo DealError
 
-        Dim xn As New Text.StringBuilder
-        For Each sr As DataGridViewRow In logGrid.Rows
-            xn.AppendLine(CStr(sr.Cells(1).Value & vbTab & sr.Cells(2).Value & vbTab & sr.Cells(3).Value))
+        Dim xText As New Text.StringBuilder
+        For Each xRow As DataGridViewRow In logGrid.Rows
+            xText.AppendLine(CStr(xRow.Cells(1).Value & vbTab & xRow.Cells(2).Value & vbTab & xRow.Cells(3).Value))
         Next
-        Clipboard.SetText(xn.ToString)
+        Clipboard.SetText(xText.ToString)
 
         Return
 DealError:
@@ -165,35 +165,35 @@ DealError:
     Private Sub btnLoadPlay_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnWaitingPlay.Click, btnRingingPlay.Click, btnWaitingLoad.Click, btnRingingLoad.Click, btnMessagePlay.Click, btnMessageLoad.Click
         On Error GoTo DealError
 
-        Dim xs As TextBox
+        Dim txtSound As TextBox
         ' Dispatch depends on the button names: characters 4 to 7 of "btnRingingPlay" are "Ring".
         ' A renamed button falls into Case Else and does nothing.
         Select Case UCase(Mid(sender.name, 4, 4))
             Case "RING"
-                xs = setRingingSound
+                txtSound = setRingingSound
             Case "WAIT"
-                xs = setWaitingSound
+                txtSound = setWaitingSound
             Case "MESS"
-                xs = setMessageSound
+                txtSound = setMessageSound
             Case Else
                 Return
         End Select
 
         If UCase(Strings.Right(sender.name, 4)) = "PLAY" Then
-            PlaySound(SoundType.Message, xs.Text)
+            PlaySound(SoundType.Message, txtSound.Text)
         Else
-            Dim xf As New OpenFileDialog()
-            xf.CheckFileExists = True
-            xf.DefaultExt = "wav"
-            xf.DereferenceLinks = True
-            xf.FileName = xs.Text
-            xf.Filter = QT("Sound files") & " (*.wav;*.mid)|*.wav;*.mid|" & QT("All files") & " (*.*)|*.*"
-            xf.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & gAppName & "Sounds"
-            xf.Multiselect = False
-            If xf.ShowDialog() = Windows.Forms.DialogResult.OK Then
-                xs.Text = xf.FileName
+            Dim oDialog As New OpenFileDialog()
+            oDialog.CheckFileExists = True
+            oDialog.DefaultExt = "wav"
+            oDialog.DereferenceLinks = True
+            oDialog.FileName = txtSound.Text
+            oDialog.Filter = QT("Sound files") & " (*.wav;*.mid)|*.wav;*.mid|" & QT("All files") & " (*.*)|*.*"
+            oDialog.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & gAppName & "Sounds"
+            oDialog.Multiselect = False
+            If oDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
+                txtSound.Text = oDialog.FileName
             End If
-            xf.Dispose()
+            oDialog.Dispose()
         End If
 
         Return
@@ -223,22 +223,22 @@ DealError:
                 xfrm.Owner = Me
                 Dim xr As dbResult = xfrm.AttemptConfigure("", New dbPacket())
                 If xr.Success Then
-                    Dim xe As dbPacket = xr.Packet
+                    Dim xPacket As dbPacket = xr.Packet
 
-                    setDialApp.Checked = IsTrue(xe.Value("Modify\ApplicationOn", setDialApp.Checked))
-                    setDialClipboard.Checked = IsTrue(xe.Value("Modify\ClipboardOn", setDialClipboard.Checked))
-                    setDialTapi.Checked = IsTrue(xe.Value("Modify\TapiOn", setDialTapi.Checked))
+                    setDialApp.Checked = IsTrue(xPacket.Value("Modify\ApplicationOn", setDialApp.Checked))
+                    setDialClipboard.Checked = IsTrue(xPacket.Value("Modify\ClipboardOn", setDialClipboard.Checked))
+                    setDialTapi.Checked = IsTrue(xPacket.Value("Modify\TapiOn", setDialTapi.Checked))
                     ' Each flag keeps its current state when the result lacks it. InternetOn falls
                     ' back to InternetLinkOn first.
-                    setDialWebLink.Checked = IsTrue(xe.Value("Modify\InternetOn", xe.Value("Modify\InternetLinkOn", setDialWebLink.Checked)))
+                    setDialWebLink.Checked = IsTrue(xPacket.Value("Modify\InternetOn", xPacket.Value("Modify\InternetLinkOn", setDialWebLink.Checked)))
 
-                    Dim xn As Integer
-                    For Each xp As dbPacket In xe.SubPacket("Add").SubPackets
+                    Dim nRow As Integer
+                    For Each xp As dbPacket In xPacket.SubPacket("Add").SubPackets
                         With grdDialing.Rows
-                            xn = .Add(New Object() {IIf(UCase(xp.Value("Type")) = "WINDOWS", My.Resources.Application16, My.Resources.IE16), QT(CStr(xp.Value("Type"))), xp.Value("Application"), xp.Value("Form"), xp.Value("Textbox")})
+                            nRow = .Add(New Object() {IIf(UCase(xp.Value("Type")) = "WINDOWS", My.Resources.Application16, My.Resources.IE16), QT(CStr(xp.Value("Type"))), xp.Value("Application"), xp.Value("Form"), xp.Value("Textbox")})
                             ' The row Tag keeps the rule packet; export writes these Tags, so
                             ' every row needs one.
-                            grdDialing.Rows(xn).Tag = xp
+                            grdDialing.Rows(nRow).Tag = xp
                         End With
                     Next
                 End If
@@ -268,11 +268,11 @@ DealError:
                         ' An unreadable or invalid file leaves the grid unchanged. Imported rules
                         ' are added after the existing rows, not in place of them.
                         If xs Is Nothing OrElse xs.Valid = False Then Return
-                        Dim xn As Integer
+                        Dim nRow As Integer
                         For Each xp As dbPacket In xs.SubPackets
                             With grdDialing.Rows
-                                xn = .Add(New Object() {IIf(UCase(xp.Value("Type")) = "WINDOWS", My.Resources.Application16, My.Resources.IE16), QT(CStr(xp.Value("Type"))), xp.Value("Application"), xp.Value("Form"), xp.Value("Textbox")})
-                                grdDialing.Rows(xn).Tag = xp
+                                nRow = .Add(New Object() {IIf(UCase(xp.Value("Type")) = "WINDOWS", My.Resources.Application16, My.Resources.IE16), QT(CStr(xp.Value("Type"))), xp.Value("Application"), xp.Value("Form"), xp.Value("Textbox")})
+                                grdDialing.Rows(nRow).Tag = xp
                             End With
                         Next
                     Case Else
@@ -314,57 +314,57 @@ DealError:
             If InStr(Command(), "-beta", CompareMethod.Text) Then asInclude = "" : asExclude = ""
 
             'get object list
-            Dim xi As Reflection.Assembly
-            Dim xd As Interfaces.IDeviceContacts
+            Dim xAssembly As Reflection.Assembly
+            Dim xContacts As Interfaces.IDeviceContacts
             Dim xp As dbPacket
-            Dim xn As String
+            Dim sName As String
 
-            Dim xg As New dbPacket()
+            Dim xAddins As New dbPacket()
 
             ' Only the program folder itself is searched, not subfolders.
-            For Each xx As String In My.Computer.FileSystem.GetFiles(My.Application.Info.DirectoryPath, FileIO.SearchOption.SearchTopLevelOnly, "addin*.dll", "devOutlook.dll")
+            For Each sFile As String In My.Computer.FileSystem.GetFiles(My.Application.Info.DirectoryPath, FileIO.SearchOption.SearchTopLevelOnly, "addin*.dll", "devOutlook.dll")
 
-                xi = Nothing
-                xi = System.Reflection.Assembly.LoadFile(xx)
+                xAssembly = Nothing
+                xAssembly = System.Reflection.Assembly.LoadFile(sFile)
 
-                Dim xcls() As System.Type = Nothing
-                xcls = xi.GetExportedTypes
+                Dim xTypes() As System.Type = Nothing
+                xTypes = xAssembly.GetExportedTypes
 
-                If xcls Is Nothing Then
+                If xTypes Is Nothing Then
                     'addin assembly won't load (i.e. missing file)
                     'create dummy entry
-                    xn = Mid(xx, InStr(xx, "addin", CompareMethod.Text) + 5)
+                    sName = Mid(sFile, InStr(sFile, "addin", CompareMethod.Text) + 5)
                     ' Worked example: for "C:\App\addinFoo.dll" the text after "addin" is
                     ' "addinFoo.dll" minus the prefix, "Foo.dll", and cutting at the first "."
                     ' gives "Foo"; the stored Filename is "addinFoo.dll", relative to the program
                     ' folder.
-                    xn = Strings.Left(xn, InStr(xn & ".", ".") - 1)
-                    xp = New dbPacket("App", "Name=" & xn & ",Filename=" & Replace(xx, My.Application.Info.DirectoryPath & IO.Path.DirectorySeparatorChar, ""))
-                    xp.Value("Description") = xn & " - not installed"
-                    xg.Append(xp)
+                    sName = Strings.Left(sName, InStr(sName & ".", ".") - 1)
+                    xp = New dbPacket("App", "Name=" & sName & ",Filename=" & Replace(sFile, My.Application.Info.DirectoryPath & IO.Path.DirectorySeparatorChar, ""))
+                    xp.Value("Description") = sName & " - not installed"
+                    xAddins.Append(xp)
                 Else
-                    For Each xc As System.Type In (xcls)
-                        If xc.GetInterface("IDeviceContacts", True) IsNot Nothing Then
+                    For Each xType As System.Type In (xTypes)
+                        If xType.GetInterface("IDeviceContacts", True) IsNot Nothing Then
                             ' ContactsBase, names starting with "_" and excluded names are never
                             ' listed.
-                            If UCase(xc.Name) = "CONTACTSBASE" OrElse Strings.Left(xc.Name, 1) = "_" OrElse InStr(asExclude, "," & xc.Name & ",") > 0 Then
+                            If UCase(xType.Name) = "CONTACTSBASE" OrElse Strings.Left(xType.Name, 1) = "_" OrElse InStr(asExclude, "," & xType.Name & ",") > 0 Then
                             Else
                                 ' The include match ignores case.
-                                If Len(asInclude) <= 3 OrElse InStr(asInclude, "," & xc.Name & ",", CompareMethod.Text) Then
+                                If Len(asInclude) <= 3 OrElse InStr(asInclude, "," & xType.Name & ",", CompareMethod.Text) Then
                                     ' An instance is made only to read its display name; if it
                                     ' cannot be created, the type is skipped.
-                                    xd = DirectCast(CreateNetObjectFrom(xx, xc.FullName), Interfaces.IDeviceContacts)
-                                    If xd Is Nothing Then Continue For
+                                    xContacts = DirectCast(CreateNetObjectFrom(sFile, xType.FullName), Interfaces.IDeviceContacts)
+                                    If xContacts Is Nothing Then Continue For
                                     ' Name holds the full type name, which becomes the combo
                                     ' item's Id in the UI phase.
-                                    xp = New dbPacket("App", "Name=" & xc.FullName & ",Filename=" & Replace(xx, My.Application.Info.DirectoryPath & IO.Path.DirectorySeparatorChar, ""))
-                                    xn = CStr(xd.GetProperty("Name"))
+                                    xp = New dbPacket("App", "Name=" & xType.FullName & ",Filename=" & Replace(sFile, My.Application.Info.DirectoryPath & IO.Path.DirectorySeparatorChar, ""))
+                                    sName = CStr(xContacts.GetProperty("Name"))
                                     ' Falls back to the class name when the add-in reports no
                                     ' name.
-                                    If Len(xn) = 0 Then xn = xc.Name
-                                    xp.Value("Description") = xn
-                                    xg.Append(xp)
-                                    xd = Nothing
+                                    If Len(sName) = 0 Then sName = xType.Name
+                                    xp.Value("Description") = sName
+                                    xAddins.Append(xp)
+                                    xContacts = Nothing
                                 End If
                             End If
                         End If
@@ -372,28 +372,28 @@ DealError:
                 End If
             Next
 
-            gxAddins = xg
+            gxAddins = xAddins
 
             ' The UI phase runs only while the form is shown; otherwise gxAddins is still updated
             ' but the combo stays empty and m_CrmReady stays False.
-            If Me.Visible Then BeginInvoke(New Delegate_RenderSettingsCrm(AddressOf RenderSettingsCrm), xg)
+            If Me.Visible Then BeginInvoke(New Delegate_RenderSettingsCrm(AddressOf RenderSettingsCrm), xAddins)
         Else
 
             Dim xp As dbPacket = DirectCast(state, dbPacket)
 
             'populate drop down
             setAppType.Items.Clear()
-            Dim xn As dbPacket
-            xn = New dbPacket("App")
-            xn.Value("Description") = "(" & QT("Please select") & ")"
-            xn.ToStringName = "Description"
-            setAppType.Items.Add(xn)
+            Dim xApp As dbPacket
+            xApp = New dbPacket("App")
+            xApp.Value("Description") = "(" & QT("Please select") & ")"
+            xApp.ToStringName = "Description"
+            setAppType.Items.Add(xApp)
 
-            For Each xn In xp.SubPackets
-                xn.Value("Id") = xn.Value("Name")
-                xn.Value("Description") = QT(xn.Value("Description"))
-                xn.ToStringName = "Description"
-                setAppType.Items.Add(xn)
+            For Each xApp In xp.SubPackets
+                xApp.Value("Id") = xApp.Value("Name")
+                xApp.Value("Description") = QT(xApp.Value("Description"))
+                xApp.ToStringName = "Description"
+                setAppType.Items.Add(xApp)
             Next
             setAppType.SelectedIndex = 0
 
