@@ -14,7 +14,7 @@ Friend Class frmSelectPeers
         On Error GoTo Error_Handler
 
         Dim Filter As dbPacket = m_Filter.Clone("Filter")
-        Dim sPeerType As dbPacket
+        Dim xPeer As dbPacket
         Dim result As dbPacket
         Dim r As DataGridViewRow
 
@@ -34,28 +34,28 @@ Friend Class frmSelectPeers
         result = Device.GetPeers(Filter)
 
         Grid.Rows.Clear()
-        For Each sPeerType In result.SubPackets
+        For Each xPeer In result.SubPackets
             r = New DataGridViewRow
             r.CreateCells(Grid)
 
             ' The Id lives only in the row tag and is read back from it on OK.
-            r.Tag = sPeerType("Id")
+            r.Tag = xPeer("Id")
 
-            If Len(sPeerType("State")) > 0 Then
+            If Len(xPeer("State")) > 0 Then
                 bDisplayState = True        ' since a contact was found with a non-empty state,
                 '|| go ahead and display the state column
             End If
 
-            r.Cells(colPicture.Index).Value = EntityPicture(sPeerType("Type"), sPeerType("State"), 0)
+            r.Cells(colPicture.Index).Value = EntityPicture(xPeer("Type"), xPeer("State"), 0)
             r.Cells(colPhoto.Index).Value = My.Resources.Blank1
-            r.Cells(colCurrentTel.Index).Value = sPeerType("CurrentTel")
-            r.Cells(colShortName.Index).Value = sPeerType("ShortName")
-            If Not colState Is Nothing Then r.Cells(colState.Index).Value = Translate(Proper(sPeerType("State"), False), False, "", "")
-            r.Cells(colName.Index).Value = sPeerType("Name")
-            r.Cells(colType.Index).Value = Translate(sPeerType("Type"))
+            r.Cells(colCurrentTel.Index).Value = xPeer("CurrentTel")
+            r.Cells(colShortName.Index).Value = xPeer("ShortName")
+            If Not colState Is Nothing Then r.Cells(colState.Index).Value = Translate(Proper(xPeer("State"), False), False, "", "")
+            r.Cells(colName.Index).Value = xPeer("Name")
+            r.Cells(colType.Index).Value = Translate(xPeer("Type"))
             ' The cell shows the translated type, but the tag keeps the raw value so the caller
             ' gets the untranslated Type.
-            r.Cells(colType.Index).Tag = sPeerType("Type")
+            r.Cells(colType.Index).Tag = xPeer("Type")
             Grid.Rows.Add(r)
         Next
 
@@ -77,30 +77,30 @@ Error_Handler:
     Private Sub Init()
         On Error GoTo Error_Handler
 
-        Dim sPeers As dbPacket
+        Dim xPeerType As dbPacket
 
-        Dim FileTypes As New dbPacket("PeerType")
+        Dim xAll As New dbPacket("PeerType")
         Translate(Me)
 
-        FileTypes("Name") = QT("All", False, "", "")
+        xAll("Name") = QT("All", False, "", "")
 
         cmbType.Items.Clear()
 
-        Dim sPeerTypes As dbPacket = Device.GetProperty("PeerTypes")
+        Dim xPeerTypes As dbPacket = Device.GetProperty("PeerTypes")
 
         Me.Tag = Nothing
 
         ' The All entry is added and selected first, so the combo has a selection even when no
         ' peer types come back.
-        cmbType.Items.Add(FileTypes)
+        cmbType.Items.Add(xAll)
         cmbType.SelectedIndex = 0
 
-        If sPeerTypes Is Nothing Then Exit Sub
+        If xPeerTypes Is Nothing Then Exit Sub
 
-        For Each sPeers In sPeerTypes.SubPackets
-            sPeers("Name") = QT(sPeers("Name"), False, "", "")
-            sPeers.ToStringName = "Name"
-            cmbType.Items.Add(sPeers)
+        For Each xPeerType In xPeerTypes.SubPackets
+            xPeerType("Name") = QT(xPeerType("Name"), False, "", "")
+            xPeerType.ToStringName = "Name"
+            cmbType.Items.Add(xPeerType)
         Next
         Exit Sub
 
@@ -140,27 +140,27 @@ Error_Handler:
         Dim iResult As DialogResult = ShowDialog()
 
         If iResult = Windows.Forms.DialogResult.OK Then
-            Dim x As New dbPacket
-            Dim y As dbPacket = x.SubPacket("Entities", True)
-            Dim z As dbPacket
+            Dim xData As New dbPacket
+            Dim xEntities As dbPacket = xData.SubPacket("Entities", True)
+            Dim xPeer As dbPacket
             Dim dgr As DataGridViewRow
 
             ' Only selected rows are returned; pressing OK with nothing selected still gives
             ' SUCCESS with an empty Entities packet.
             For Each dgr In Grid.Rows
                 If dgr.Selected Then
-                    z = New dbPacket("Peer")
-                    z("Id") = dgr.Tag
-                    z("CurrentTel") = dgr.Cells(colCurrentTel.Index).Value
-                    z("ShortName") = dgr.Cells(colShortName.Index).Value
-                    z("Name") = dgr.Cells(colName.Index).Value
-                    z("Type") = dgr.Cells(colType.Index).Tag
+                    xPeer = New dbPacket("Peer")
+                    xPeer("Id") = dgr.Tag
+                    xPeer("CurrentTel") = dgr.Cells(colCurrentTel.Index).Value
+                    xPeer("ShortName") = dgr.Cells(colShortName.Index).Value
+                    xPeer("Name") = dgr.Cells(colName.Index).Value
+                    xPeer("Type") = dgr.Cells(colType.Index).Tag
 
-                    y.Append(z)
+                    xEntities.Append(xPeer)
                 End If
             Next
 
-            AttemptSelect = New dbResult("SUCCESS", x)
+            AttemptSelect = New dbResult("SUCCESS", xData)
             Exit Function
         End If
 
