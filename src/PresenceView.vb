@@ -82,7 +82,7 @@ Overrun:
         ' image lists, so images cached under an earlier picture type are not reused.
         PresenceView_Disposed()
 
-        ' A Filter is always present from here on, so the cast to dbPacket below can add fields to
+        ' A Filter is always present from here on, so the EXTENSION case below can add fields to
         ' it.
         If Filter Is Nothing Then Filter = New dbFilter
         If Len(sPictureType) = 0 Then sPictureType = "STATE"
@@ -121,7 +121,7 @@ Overrun:
                 ' EXTENSION is loaded as DEVICE restricted to ClassType DE, and it is saved as
                 ' DEVICE in m_EntityType.
                 sEntityType = "DEVICE"
-                DirectCast(Filter, dbPacket)("ClassType") = "DE"
+                Filter("ClassType") = "DE"
             Case "USER"
                 sColumns = "Id,ShortName,Name,Department,CurrentTel," & m_PictureType
         End Select
@@ -440,8 +440,8 @@ Overrun:
             img32 = Image.FromFile(sImgKey & "-" & sState & "32.png")
         End If
 
-        If img16 Is Nothing Then img16 = CType(EntityPicture(sImgKey, sState, 0), Image)
-        If img32 Is Nothing Then img32 = CType(EntityPicture(sImgKey, sState, 32), Image)
+        If img16 Is Nothing Then img16 = EntityPicture(sImgKey, sState, 0)
+        If img32 Is Nothing Then img32 = EntityPicture(sImgKey, sState, 32)
 
         ' Fall back to a blank image
         If img16 Is Nothing Then img16 = My.Resources.Blank1
@@ -975,7 +975,7 @@ Overrun:
         On Error GoTo Overrun
 
         ' Enter and Escape both go through the LostFocus path, which sends any typed destination.
-        If CStr(e.KeyChar) = vbCr Or e.KeyChar = ChrW(27) Then tsForwardDest_LostFocus(Nothing, Nothing)
+        If e.KeyChar = vbCr Or e.KeyChar = ChrW(27) Then tsForwardDest_LostFocus(Nothing, Nothing)
         Exit Sub
 
 Overrun:
@@ -1131,7 +1131,7 @@ Overrun:
         On Error GoTo Overrun
 
         ' Only valid peers are added, by their Id.
-        If _Peer.Valid Then AddPeer(CStr(_Peer.Id))
+        If _Peer.Valid Then AddPeer(_Peer.Id)
         Exit Sub
 
 Overrun:
