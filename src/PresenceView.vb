@@ -975,7 +975,7 @@ Overrun:
         On Error GoTo Overrun
 
         ' Enter and Escape both go through the LostFocus path, which sends any typed destination.
-        If e.KeyChar = vbCr Or e.KeyChar = ChrW(27) Then tsForwardDest_LostFocus(Nothing, Nothing)
+        If e.KeyChar = vbCr Or e.KeyChar = ChrW(Keys.Escape) Then tsForwardDest_LostFocus(Nothing, Nothing)
         Exit Sub
 
 Overrun:
