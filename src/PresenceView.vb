@@ -338,7 +338,6 @@ Overrun:
 
         Dim xp As dbPacket = DirectCast(itm.Tag, dbPacket)
         Dim zgroup As ListViewGroup = Nothing
-        Dim blnFlag As Boolean = False
         Dim sGroup As String = ""
         Dim sGroupKey As String
         Dim j As Integer
@@ -1102,7 +1101,6 @@ Overrun:
         On Error GoTo Overrun
 
         Dim _Peer As Peer
-        Dim xRow As DataGridViewRow
 
         ' Invoke waits for the UI thread, unlike the BeginInvoke used by the entity event
         ' handlers.
@@ -1111,7 +1109,6 @@ Overrun:
         If InStr("," & m_CustomIds, "," & sId & ",") > 0 Then Exit Sub
         m_CustomIds = m_CustomIds & sId & ","
 
-        xRow = New DataGridViewRow
         If Len(sId) = 0 Then Exit Sub
         _Peer = New Peer(m_Device, sId, True)
         ' Exit without adding the peer if the Peer data record is hidden
@@ -1162,8 +1159,6 @@ Overrun:
     Public Sub GroupAndSort(ByVal sGroupBy As String, ByVal sSortBy As String)
         On Error GoTo Overrun
 
-        Dim sGroupHistory As String = ",,,"
-        Dim sSortHistory As String = ",,,"
         m_Group = UCase(sGroupBy)
         m_Sort = UCase(sSortBy)
 
