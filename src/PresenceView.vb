@@ -337,7 +337,7 @@ Overrun:
         On Error GoTo Overrun
 
         Dim xp As dbPacket = DirectCast(itm.Tag, dbPacket)
-        Dim zgroup As ListViewGroup = Nothing
+        Dim oGroup As ListViewGroup = Nothing
         Dim sGroup As String = ""
         Dim sGroupKey As String
         Dim j As Integer
@@ -368,16 +368,16 @@ Overrun:
             End Select
             ' The key lookup returns Nothing for a missing group. A new group is created only
             ' while ShowGroups is on; otherwise the item stays ungrouped.
-            zgroup = Groups(sGroupKey)
-            If zgroup Is Nothing And ShowGroups Then
+            oGroup = Groups(sGroupKey)
+            If oGroup Is Nothing And ShowGroups Then
                 If blnUcType Then
                     ' State-type values are shown as translated, proper-cased labels.
                     ' DIRECTIONSTATE first maps its single letters to words.
-                    zgroup = New ListViewGroup(sGroupKey, QT(Proper(sGroup, False), False, "", ""))
+                    oGroup = New ListViewGroup(sGroupKey, QT(Proper(sGroup, False), False, "", ""))
                 Else
-                    zgroup = New ListViewGroup(sGroupKey, sGroup)
+                    oGroup = New ListViewGroup(sGroupKey, sGroup)
                 End If
-                Groups.Add(zgroup)
+                Groups.Add(oGroup)
             End If
         End If
 
@@ -400,7 +400,7 @@ Overrun:
         End If
 
         ' Set the group, which will move the item into place
-        itm.Group = zgroup
+        itm.Group = oGroup
         Exit Sub
 
 Overrun:
@@ -754,7 +754,7 @@ Overrun:
         Dim shBrush As Brush = Brushes.DarkGray
         Dim img1, img2 As Image
         Dim rct As Rectangle
-        Dim j, iTop, k, cx As Integer
+        Dim iLeft, iTop, iIconOffset, cx As Integer
         Dim sProfile As String = ""
         img2 = My.Resources.Blank1
 
@@ -781,11 +781,11 @@ Overrun:
         Dim sState As String = CStr(xPacket("State"))
         If Len(sState) = 0 Then sState = "OFFLINE"
         img1 = EntityPicture(m_EntityType, CStr(xPacket("AltState", sState)), 0)
-        j = e.Item.Bounds.X
+        iLeft = e.Item.Bounds.X
         iTop = e.Item.Bounds.Y
         ' Update the NameOffset to allow space to draw the Name
         cx = CInt(e.Graphics.MeasureString(CStr(xPacket("ShortName")), m_Font1,
-                                           e.Item.Bounds.Width - j - 20).Width + 5)
+                                           e.Item.Bounds.Width - iLeft - 20).Width + 5)
         ' The name column starts after the widest ShortName drawn so far, plus 5 pixels. It never
         ' shrinks until the font changes.
         If cx > m_NameOffset Then m_NameOffset = cx
@@ -814,24 +814,24 @@ Overrun:
         End If
 
         ' Draw the first-line information
-        k = CInt(Math.Max((FontHeight - 16) / 2, 0))
-        e.Graphics.DrawImage(img1, j + 1, iTop + k + 1, img1.Width, img1.Height)
+        iIconOffset = CInt(Math.Max((FontHeight - 16) / 2, 0))
+        e.Graphics.DrawImage(img1, iLeft + 1, iTop + iIconOffset + 1, img1.Width, img1.Height)
         e.Graphics.DrawString(CStr(xPacket("ShortName")), m_Font1, ForeBrush,
-                              New Rectangle(j + 21, iTop + 3, TileSize.Width - 23, m_SecondOffset - 5))
+                              New Rectangle(iLeft + 21, iTop + 3, TileSize.Width - 23, m_SecondOffset - 5))
         ' Below 80 pixels there is no room for the Name after the ShortName.
         If TileSize.Width >= 80 Then
             e.Graphics.DrawString(CStr(xPacket("Name")), m_Font1, ForeBrush,
-                                  New Rectangle(j + 21 + m_NameOffset, iTop + 3,
+                                  New Rectangle(iLeft + 21 + m_NameOffset, iTop + 3,
                                                 TileSize.Width - 23 - m_NameOffset, m_SecondOffset - 5))
         End If
 
         ' Draw the second-line information
         e.Graphics.DrawString(sProfile, m_Font2, ForeBrush,
-                              New Rectangle(j + 22, iTop + m_SecondOffset, TileSize.Width - 30, TileSize.Height - m_SecondOffset - 5))
-        e.Graphics.DrawImage(img2, j + 4, iTop + m_SecondOffset + k, 16, 16)
+                              New Rectangle(iLeft + 22, iTop + m_SecondOffset, TileSize.Width - 30, TileSize.Height - m_SecondOffset - 5))
+        e.Graphics.DrawImage(img2, iLeft + 4, iTop + m_SecondOffset + iIconOffset, 16, 16)
         If IsTrue(xPacket("MessageState")) Then
             img1 = My.Resources.MailOn
-            e.Graphics.DrawImage(img1, e.Item.Bounds.Right - 18, iTop + k + 1, 16, 16)
+            e.Graphics.DrawImage(img1, e.Item.Bounds.Right - 18, iTop + iIconOffset + 1, 16, 16)
             img1.Dispose()
         End If
 
@@ -851,7 +851,7 @@ Overrun:
             End If
             If Len(sProfile) > 0 Then
                 cx = CInt(e.Graphics.MeasureString(sProfile, m_Font2, 1000).Width + 2)
-                rct = New Rectangle(j + TileSize.Width - cx - 6, iTop + m_SecondOffset, cx, TileSize.Height - m_SecondOffset - 5)
+                rct = New Rectangle(iLeft + TileSize.Width - cx - 6, iTop + m_SecondOffset, cx, TileSize.Height - m_SecondOffset - 5)
                 ' The background is filled first so the duration covers any second-line text
                 ' beneath it.
                 e.Graphics.FillRectangle(BackBrush, rct)
