@@ -243,7 +243,7 @@ L0:
         Select Case Style
             Case PresenceStyles.SingleLine
                 Me.txtSecondLine.Text = ""
-                ' Text is cut to 50 characters before Proper; the message at 430 is cut to 100.
+                ' Text is cut to 50 characters before Proper; the message below is cut to 100.
                 Me.txtState.Text = Proper(Mid(o.Value("State"), 1, 50), False)
             Case PresenceStyles.Status
                 ' Status style falls back from AbsenceText to UserState to State.
