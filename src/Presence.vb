@@ -192,12 +192,12 @@ L0:
         On Error GoTo L0
         '---------------------------------------------------------------------------
         Dim sEntityType As String
-        Dim o As UCClient.dbPacket
+        Dim xEntity As UCClient.dbPacket
 
         ' The peer takes precedence over the device; If() returns the first of the two that is not
         ' Nothing.
-        o = If(m_Peer, CType(m_Device, UCClient.dbPacket))
-        If o Is Nothing Then
+        xEntity = If(m_Peer, CType(m_Device, UCClient.dbPacket))
+        If xEntity Is Nothing Then
             Me.picState.Image = EntityPicture(EntityType, "UNKNOWN", 0)
             Me.txtShortName.Text = ""
             Me.txtName.Text = QT("Unknown", False, "", "")
@@ -206,37 +206,37 @@ L0:
             Exit Sub
         End If
 
-        sEntityType = o.Attribute("Type", EntityType)
+        sEntityType = xEntity.Attribute("Type", EntityType)
 
-        If Me.txtShortName.Text <> o.Value("ShortName") Then Me.txtShortName.Text = o.Value("ShortName")
-        If Me.txtName.Text <> o.Value("Name") Then Me.txtName.Text = o.Value("Name")
+        If Me.txtShortName.Text <> xEntity.Value("ShortName") Then Me.txtShortName.Text = xEntity.Value("ShortName")
+        If Me.txtName.Text <> xEntity.Value("Name") Then Me.txtName.Text = xEntity.Value("Name")
         ' When short name and name are equal, the name moves into the short name's slot and the
         ' short name is blanked, so the text is not shown twice.
         If Me.txtShortName.Text = Me.txtName.Text Then Me.txtName.Left = Me.txtShortName.Left : Me.txtShortName.Text = ""
 
         ' m_State starts as "", so the first redraw always loads a state icon unless the packet's
         ' State is itself "". A missing State counts as "UNKNOWN".
-        If m_State <> o.Value("State", "UNKNOWN") Then
-            m_State = o.Value("State", "UNKNOWN")
+        If m_State <> xEntity.Value("State", "UNKNOWN") Then
+            m_State = xEntity.Value("State", "UNKNOWN")
             '--If the entity is device or user, update the picstate control.
             If sEntityType = "DEVICE" Or sEntityType = "USER" Then
                 Me.picState.SizeMode = PictureBoxSizeMode.CenterImage
                 Me.picState.Height = 20
                 Me.picState.Image = EntityPicture(sEntityType, m_State, 0)
-            ElseIf Len(o.Id) > 0 Then
+            ElseIf Len(xEntity.Id) > 0 Then
                 Me.picState.SizeMode = PictureBoxSizeMode.CenterImage
                 Me.picState.Height = 20
                 Me.picState.Image = m_Peer.Picture
             End If
         End If
 
-        If m_Direction <> o.Value("DirectionState", "") Then
-            m_Direction = o.Value("DirectionState", "")
+        If m_Direction <> xEntity.Value("DirectionState", "") Then
+            m_Direction = xEntity.Value("DirectionState", "")
             Me.picDirection.Image = EntityPicture("Direction", m_Direction, 0)
         End If
 
-        If m_UserState <> o.Value("UserState", "") Then
-            m_UserState = o.Value("UserState", "")
+        If m_UserState <> xEntity.Value("UserState", "") Then
+            m_UserState = xEntity.Value("UserState", "")
             Me.picUserState.Image = EntityPicture("UserState", m_UserState, 0)
         End If
 
@@ -244,19 +244,19 @@ L0:
             Case PresenceStyles.SingleLine
                 Me.txtSecondLine.Text = ""
                 ' Text is cut to 50 characters before Proper; the message below is cut to 100.
-                Me.txtState.Text = Proper(Mid(o.Value("State"), 1, 50), False)
+                Me.txtState.Text = Proper(Mid(xEntity.Value("State"), 1, 50), False)
             Case PresenceStyles.Status
                 ' Status style falls back from AbsenceText to UserState to State.
-                Me.txtSecondLine.Text = Proper(Mid(o.Value("AbsenceText", o.Value("UserState", o.Value("State"))), 1, 50), False)
+                Me.txtSecondLine.Text = Proper(Mid(xEntity.Value("AbsenceText", xEntity.Value("UserState", xEntity.Value("State"))), 1, 50), False)
             Case PresenceStyles.ContactName
-                Me.txtSecondLine.Text = o.Value("ContactState")
+                Me.txtSecondLine.Text = xEntity.Value("ContactState")
             Case PresenceStyles.Department
                 Me.txtSecondLine.Text = "Department"
             Case PresenceStyles.SkillGroup
                 Me.txtSecondLine.Text = "Skill group"
         End Select
-        Me.txtUserState.Text = Proper(Mid(o.Value("UserState"), 1, 50), False)
-        Me.txtMessage.Text = Proper(Mid(o.Value("AbsenceText"), 1, 100), False)
+        Me.txtUserState.Text = Proper(Mid(xEntity.Value("UserState"), 1, 50), False)
+        Me.txtMessage.Text = Proper(Mid(xEntity.Value("AbsenceText"), 1, 100), False)
 
         ' Each icon is re-parented onto the one below it, all at (0,0): user state on top of the
         ' state icon, direction on top of the user state. With transparent backgrounds the three
