@@ -375,8 +375,7 @@ done:
         ' Added events may be raised off the UI thread. BeginInvoke queues the same call on the UI
         ' thread and returns without waiting.
         If MyBase.InvokeRequired Then
-            Dim args() As Object = {sEntityId, EntityOrPeer}
-            Me.BeginInvoke(New Delegate_Devices_Added(AddressOf Devices_Added), args)
+            Me.BeginInvoke(New Delegate_Devices_Added(AddressOf Devices_Added), sEntityId, EntityOrPeer)
             Exit Sub
         End If
 
@@ -410,8 +409,7 @@ done:
         On Error GoTo done
 
         If MyBase.InvokeRequired Then
-            Dim args() As Object = {sEntityId}
-            Me.BeginInvoke(New Delegate_Removed(AddressOf Devices_Removed), args)
+            Me.BeginInvoke(New Delegate_Removed(AddressOf Devices_Removed), sEntityId)
             Exit Sub
         End If
 
