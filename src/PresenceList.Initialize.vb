@@ -414,7 +414,7 @@ done:
         End If
 
 ' Removing a row during For Each invalidates the enumerator, so after dropping a row with no Tag
-' the scan restarts from the top. Every untagged row is purged before a match is looked for.
+' the scan restarts from the top. Untagged rows met before the matching row are purged.
 again:
         For Each iRow In Me.Grid.Rows
             If iRow.Tag Is Nothing Then
