@@ -140,13 +140,13 @@ error_handler:
         ' plus "-A001", so each header sorts just ahead of its members. Group lists are
         ' ",,,"-delimited strings that start with a separator, e.g. ",,,SALES,,,HR,,,".
         On Error GoTo error_handler
-        Dim indx3 As Integer
+        Dim iPos As Integer
         Dim sSubGroup As String
         Dim bOpen As Boolean
         Dim iRow As Integer
-        Dim src1 As String = ",,,"
-        Dim src2 As String = ",,,"
-        Dim src0 As String
+        Dim sHeaderGroups As String = ",,,"
+        Dim sGroups As String = ",,,"
+        Dim sUsedGroups As String
 
         ' check that the presence list was not the default list for the view then show bottom othrq list only if anything has been previously set
         If Not gSession Is Nothing AndAlso (BottomToolStripMenuItem.CheckState = CheckState.Checked And gSession.HasPolicy("OtherHistory")) Then
@@ -172,7 +172,7 @@ error_handler:
         For iRow = 0 To Grid.RowCount - 1
             sSubGroup = CType(CType(Grid.Rows(iRow).Tag, dbPacket).Value("Group", ""), String)
             If Len(sSubGroup) > 0 Then  'Rows with a 2nd level group have this value set
-                src1 = src1 & sSubGroup & ",,,"
+                sHeaderGroups = sHeaderGroups & sSubGroup & ",,,"
             Else
                 If bOpen Then   'Set the 2 way group key
                     'Check to see if a new group (use the real value)
@@ -185,8 +185,8 @@ error_handler:
 
                     ' Each group is added once. The text compare ignores case, matching the
                     ' upper-cased sort key.
-                    If InStr(src2, ",,," & sSubGroup & ",,,", CompareMethod.Text) = 0 Then
-                        src2 = src2 & sSubGroup & ",,,"
+                    If InStr(sGroups, ",,," & sSubGroup & ",,,", CompareMethod.Text) = 0 Then
+                        sGroups = sGroups & sSubGroup & ",,,"
                     End If
                 Else    'If not grouping then ensure the group column
                     'does not prevent sorting
@@ -197,28 +197,28 @@ error_handler:
 
         'Remember the full list of top end groups
         'before removing the 2nd levels from the list
-        src0 = src2
+        sUsedGroups = sGroups
 
-        src1 = Mid(src1, 4)
-        While Len(src1) > 0
+        sHeaderGroups = Mid(sHeaderGroups, 4)
+        While Len(sHeaderGroups) > 0
             ' Appending a separator lets the last item be found the same way as the others.
-            sSubGroup = Mid(src1, 1, InStr(src1 & ",,,", ",,,") - 1)
-            src1 = Mid(src1, InStr(src1 & ",,,", ",,,") + 3)
+            sSubGroup = Mid(sHeaderGroups, 1, InStr(sHeaderGroups & ",,,", ",,,") - 1)
+            sHeaderGroups = Mid(sHeaderGroups, InStr(sHeaderGroups & ",,,", ",,,") + 3)
 
-            indx3 = InStr(src2, ",,," & sSubGroup & ",,,", CompareMethod.Text)
-            If indx3 > 0 Then
+            iPos = InStr(sGroups, ",,," & sSubGroup & ",,,", CompareMethod.Text)
+            If iPos > 0 Then
                 ' The whole entry, found as above whatever its case, becomes one separator, so
                 ' ",,,SALES,,,HR,,," becomes ",,,HR,,,". Only groups with no header yet are left to add.
-                src2 = Replace(src2, ",,," & sSubGroup & ",,,", ",,,", , , CompareMethod.Text)
+                sGroups = Replace(sGroups, ",,," & sSubGroup & ",,,", ",,,", , , CompareMethod.Text)
             End If
         End While
 
         'Add the first level groups
         'Use the grouping field as the sort key
-        src2 = Mid(src2, 4)
-        While Len(src2) > 0
-            sSubGroup = Mid(src2, 1, InStr(src2 & ",,,", ",,,") - 1)
-            src2 = Mid(src2, InStr(src2 & ",,,", ",,,") + 3)
+        sGroups = Mid(sGroups, 4)
+        While Len(sGroups) > 0
+            sSubGroup = Mid(sGroups, 1, InStr(sGroups & ",,,", ",,,") - 1)
+            sGroups = Mid(sGroups, InStr(sGroups & ",,,", ",,,") + 3)
 
             Dim row As New DataGridViewRow
             row.CreateCells(Grid)
@@ -242,7 +242,7 @@ error_handler:
         While iRow < Grid.RowCount
             sSubGroup = CType(CType(Grid.Rows(iRow).Tag, dbPacket).Value("Group", "@@@"), String)
             If sSubGroup <> "@@@" Then 'it is a 2nd level group
-                If InStr(src0, ",,," & sSubGroup & ",,,", CompareMethod.Text) = 0 Then   'all deleted groups
+                If InStr(sUsedGroups, ",,," & sSubGroup & ",,,", CompareMethod.Text) = 0 Then   'all deleted groups
                     Grid.Rows.RemoveAt(iRow)
                     Continue While
                 Else
