@@ -10,7 +10,7 @@ Partial Public Class PresenceList
         Dim StateDirection As New UCClient.dbPacket
         Dim StateForward As String
 
-        If CType(Grid.SelectedRows.Count, Integer) > 0 Then
+        If Grid.SelectedRows.Count > 0 Then
             StateDirection = Grid.SelectedRows(0).Tag
             ' A row whose packet has any "Open" value is shown as if nothing were selected; "@@@"
             ' only tells an absent key apart from an empty one.
@@ -71,7 +71,7 @@ Partial Public Class PresenceList
         ' History, SendMsg and SendSms read the selected packet from here, not from the grid.
         Toolbar.Tag = StateDirection
         If m_DeviceT IsNot Nothing Then
-            RedrawActions(CType(m_DeviceT, UCClient.Interfaces.IDevice).State, StateDirection)
+            RedrawActions(m_DeviceT.State, StateDirection)
         End If
 
         Exit Sub
