@@ -7,26 +7,26 @@ Partial Public Class PresenceList
         ' After DealError logs, Resume Next continues with the statement after the failing one, so
         ' the labels still get updated.
         On Error GoTo eh
-        Dim StateDirection As New UCClient.dbPacket
+        Dim xPeer As New UCClient.dbPacket
         Dim StateForward As String
 
         If Grid.SelectedRows.Count > 0 Then
-            StateDirection = Grid.SelectedRows(0).Tag
+            xPeer = Grid.SelectedRows(0).Tag
             ' A row whose packet has any "Open" value is shown as if nothing were selected; "@@@"
             ' only tells an absent key apart from an empty one.
-            If StateDirection.Value("Open", "@@@") <> "@@@" Then
-                StateDirection = New UCClient.dbPacket
+            If xPeer.Value("Open", "@@@") <> "@@@" Then
+                xPeer = New UCClient.dbPacket
             End If
         End If
-        lblCurrentTel.Text = CType(StateDirection.Value("CurrentTel", ""), String)
+        lblCurrentTel.Text = CType(xPeer.Value("CurrentTel", ""), String)
         ' Each label is placed at the right edge of the previous one, read after that label's text
         ' has been set.
         lblName.Left = lblCurrentTel.Right
-        lblName.Text = CType(StateDirection.Value("Name", ""), String)
+        lblName.Text = CType(xPeer.Value("Name", ""), String)
         lblDept.Left = lblName.Right
-        lblDept.Text = CType(StateDirection.Value("Department", ""), String)
+        lblDept.Text = CType(xPeer.Value("Department", ""), String)
 
-        Select Case UCase(StateDirection.Value("DirectionState"))
+        Select Case UCase(xPeer.Value("DirectionState"))
             Case "I"
                 picDirection.Image = My.Resources.CallI
             Case "O"
@@ -37,18 +37,18 @@ Partial Public Class PresenceList
                 picDirection.Image = My.Resources.Blank1
         End Select
 
-        lblContact.Text = CType(StateDirection.Value("ContactState", ""), String)
+        lblContact.Text = CType(xPeer.Value("ContactState", ""), String)
 
-        StateForward = CType(StateDirection.Value("ForwardState", "OFF"), String)
+        StateForward = CType(xPeer.Value("ForwardState", "OFF"), String)
 
-        picVM.Visible = IsTrue(CType(StateDirection.Value("MessageState"), String))
+        picVM.Visible = IsTrue(CType(xPeer.Value("MessageState"), String))
 
         ' Active forwarding hides the DND state. The "OFF" default makes a missing ForwardState
         ' show nothing.
         If Len(StateForward) > 0 And UCase(StateForward) <> "OFF" Then
             picForward.Image = My.Resources.ForwardAll16
-            lblForward.Text = FenviLor.Translate(StateDirection.Value("ForwardState", "OFF"))
-        ElseIf IsTrue(CType(StateDirection.Value("DndState", "OFF"), String)) Then
+            lblForward.Text = FenviLor.Translate(xPeer.Value("ForwardState", "OFF"))
+        ElseIf IsTrue(CType(xPeer.Value("DndState", "OFF"), String)) Then
             picForward.Image = My.Resources.Dnd16
             lblForward.Text = FenviLor.Translate("DND", False, "", "")
         Else
@@ -56,12 +56,12 @@ Partial Public Class PresenceList
             lblForward.Text = ""
         End If
 
-        lblMessage.Text = CType(StateDirection.Value("AbsenceText", ""), String)
+        lblMessage.Text = CType(xPeer.Value("AbsenceText", ""), String)
 
         ' When a device is attached, RedrawActions sets this back to True afterwards.
         tsMakeCall.Enabled = Len(lblCurrentTel.Text) > 0
-        tsSendMsg.Enabled = Len(StateDirection.Value("ShortName")) > 0
-        mnuSendSms.Enabled = Len(StateDirection.Value("Mobile")) > 0
+        tsSendMsg.Enabled = Len(xPeer.Value("ShortName")) > 0
+        mnuSendSms.Enabled = Len(xPeer.Value("Mobile")) > 0
 
         If Len(lblForward.Text) = 0 Then
             lblMessage.Left = lblForward.Left
@@ -69,9 +69,9 @@ Partial Public Class PresenceList
             lblMessage.Left = lblForward.Right + 5
         End If
         ' History, SendMsg and SendSms read the selected packet from here, not from the grid.
-        Toolbar.Tag = StateDirection
+        Toolbar.Tag = xPeer
         If m_DeviceT IsNot Nothing Then
-            RedrawActions(m_DeviceT.State, StateDirection)
+            RedrawActions(m_DeviceT.State, xPeer)
         End If
 
         Exit Sub
