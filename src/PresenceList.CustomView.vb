@@ -50,9 +50,9 @@ ErrHand:
 
     Public Sub LoadCustom()
         On Error GoTo ErrHand
-        Dim f As DataGridViewColumn
+        Dim Col As DataGridViewColumn
         Dim dbR As dbResult
-        Dim tS As String()
+        Dim sParts As String()
         Dim strColumns As String = Columns
         Dim tsSub As ToolStripMenuItem
         Dim dbP As dbPacket
@@ -122,32 +122,32 @@ ErrHand:
         ' Each entry is "Name,DisplayIndex,Width". A width of -1 hides the column, -2 shows it at
         ' its current width, and any other value becomes the width with a floor of 10. For
         ' example, "colName,2,5;" puts the column at display index 2 with width 10.
-        For Each var As String In strColumns.Split(";"c)
-            If Len(var) = 0 Then Continue For
-            tS = var.Split(","c)
-            f = Grid.Columns(tS(0))
-            If f Is Nothing Then Continue For
-            If Val(tS(2)) = -1 Then
-                f.Visible = False
-            ElseIf Val(tS(2)) = -2 Then
-                f.Visible = True
+        For Each sEntry As String In strColumns.Split(";"c)
+            If Len(sEntry) = 0 Then Continue For
+            sParts = sEntry.Split(","c)
+            Col = Grid.Columns(sParts(0))
+            If Col Is Nothing Then Continue For
+            If Val(sParts(2)) = -1 Then
+                Col.Visible = False
+            ElseIf Val(sParts(2)) = -2 Then
+                Col.Visible = True
             Else
-                f.Width = CInt(Math.Max(Val(tS(2)), 10))
+                Col.Width = CInt(Math.Max(Val(sParts(2)), 10))
             End If
             ' A display index of 0 is never applied, so a column saved at position 0 keeps its
             ' current position.
-            If Val(tS(1)) > 0 Then f.DisplayIndex = CInt(Val(tS(1)))
+            If Val(sParts(1)) > 0 Then Col.DisplayIndex = CInt(Val(sParts(1)))
         Next
 
         mnuColumns.Items.Clear()
-        For Each f In Grid.Columns
+        For Each Col In Grid.Columns
             ' Columns with an empty header get no menu item, so the user cannot hide or show them.
-            If Len(f.HeaderText) Then
-                tsSub = New ToolStripMenuItem(f.HeaderText)
+            If Len(Col.HeaderText) Then
+                tsSub = New ToolStripMenuItem(Col.HeaderText)
                 ' tsColumn_Click uses this Tag to find the column.
-                tsSub.Tag = f.Name
+                tsSub.Tag = Col.Name
                 AddHandler tsSub.Click, AddressOf tsColumn_Click
-                tsSub.Checked = f.Visible
+                tsSub.Checked = Col.Visible
                 mnuColumns.Items.Add(tsSub)
             End If
         Next
