@@ -142,13 +142,13 @@ Overrun:
         ' get no text, image or group yet. The flag has to be cleared before GroupAndSort, whose
         ' Redraw fills in every item in one pass.
         m_NoRedraw = True
-        Dim xConfigValues() As String
+        Dim sIds() As String
         If UCase(sEntityType) = "CUSTOM" Then
             ' Add the peers one-at-a-time from the current PeerIds list
-            xConfigValues = m_CustomIds.Split(","c)
+            sIds = m_CustomIds.Split(","c)
             ' AddPeer skips ids already listed, so the list is emptied before they are added again.
             m_CustomIds = ""
-            For Each sId As String In xConfigValues
+            For Each sId As String In sIds
                 If Len(sId) Then AddPeer(sId)
             Next
         ElseIf m_FirstParty Or InStr(Command(), "Demo1", CompareMethod.Text) Then
