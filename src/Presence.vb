@@ -86,12 +86,12 @@ Public Class Presence
 
     Private Sub Status_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         '---------------------------------------------------------------------------
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         '---------------------------------------------------------------------------
 
         Exit Sub
         '---------------------------------------------------------------------------
-L0:
+ErrorHandler:
         Common.DealError(Err.Description & "  @  PresenceItem.Status_Load")
         Resume Next
         '---------------------------------------------------------------------------
@@ -99,7 +99,7 @@ L0:
 
     Public Function Initialize(ByVal sEntityType As String, ByVal _Filter As UCClient.dbFilter) As Boolean
         '---------------------------------------------------------------------------
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         '---------------------------------------------------------------------------
         Dim sIncludeFields As String = ""
 
@@ -130,7 +130,7 @@ L0:
         RingTimer.AttachEvent(AddressOf RingTimer_Tick)
         Return True
         '---------------------------------------------------------------------------
-L0:
+ErrorHandler:
         Common.DealError(Err.Description & "  @  PresenceItem.Initialize")
         Resume Next
         '---------------------------------------------------------------------------
@@ -138,7 +138,7 @@ L0:
 
     Public Function Initialize(ByVal sPeerId As String) As Boolean
         '---------------------------------------------------------------------------
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         '---------------------------------------------------------------------------
         m_Peer = New UCClient.Peer(sPeerId, True)
         EntityType = "PEER"
@@ -146,7 +146,7 @@ L0:
         RingTimer.AttachEvent(AddressOf RingTimer_Tick)
         Return True
         '---------------------------------------------------------------------------
-L0:
+ErrorHandler:
         Common.DealError(Err.Description & "  @  PresenceItem.Initialize2")
         Resume Next
         '---------------------------------------------------------------------------
@@ -154,12 +154,12 @@ L0:
 
     Private Sub Device_Removed(ByVal sEntityId As String) Handles m_Device.Removed, m_Peer.Removed
         '---------------------------------------------------------------------------
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         '---------------------------------------------------------------------------
 
         Exit Sub
         '---------------------------------------------------------------------------
-L0:
+ErrorHandler:
         Common.DealError(Err.Description & "  @  PresenceItem.Device_Removed")
         Resume Next
         '---------------------------------------------------------------------------
@@ -167,7 +167,7 @@ L0:
 
     Private Sub Device_Updated(ByVal sEntityId As String, ByVal Packet As UCClient.dbPacket, ByVal sChanges As String) Handles m_Device.Updated, m_Peer.Updated
         '---------------------------------------------------------------------------
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         '---------------------------------------------------------------------------
 
         '--Invoked because this is called by a different thread.
@@ -181,7 +181,7 @@ L0:
         Exit Sub
 
         '---------------------------------------------------------------------------
-L0:
+ErrorHandler:
         Common.DealError(Err.Description & "  @  PresenceItem.Device_Updated")
         Resume Next
         '---------------------------------------------------------------------------
@@ -189,7 +189,7 @@ L0:
 
     Public Sub Redraw()
         '---------------------------------------------------------------------------
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         '---------------------------------------------------------------------------
         Dim sEntityType As String
         Dim xEntity As UCClient.dbPacket
@@ -270,7 +270,7 @@ L0:
         Exit Sub
 
         '---------------------------------------------------------------------------
-L0:
+ErrorHandler:
         ' After an error is reported, execution resumes at the next statement, so the fields after
         ' a failing one are still updated.
         Common.DealError(Err.Description & "  @  PresenceItem.Redraw")
@@ -285,7 +285,7 @@ L0:
     ''' </summary>
     Public Sub Redraw(ByVal Packet As UCClient.dbPacket)
         '---------------------------------------------------------------------------
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         '---------------------------------------------------------------------------
 
         If Packet Is Nothing Then Exit Sub
@@ -309,7 +309,7 @@ L0:
         Redraw()
         Exit Sub
         '---------------------------------------------------------------------------
-L0:
+ErrorHandler:
         Common.DealError(Err.Description & "  @  PresenceItem.Redraw2")
         Resume Next
         '---------------------------------------------------------------------------
@@ -321,7 +321,7 @@ L0:
     ''' </summary>
     Public Sub Redraw(ByVal sDirective As String)
         '---------------------------------------------------------------------------
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         '---------------------------------------------------------------------------
         Select Case UCase(sDirective)
             Case "NORMAL"
@@ -331,7 +331,7 @@ L0:
         End Select
         Exit Sub
         '---------------------------------------------------------------------------
-L0:
+ErrorHandler:
         Common.DealError(Err.Description & "  @  PresenceItem.Redraw3")
         Resume Next
         '---------------------------------------------------------------------------
@@ -339,7 +339,7 @@ L0:
 
     Public Function GetProperty(ByVal sPropertyName As String) As Object
         '---------------------------------------------------------------------------
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         '---------------------------------------------------------------------------
 
         Select Case UCase(sPropertyName)
@@ -351,7 +351,7 @@ L0:
         ' Unknown property names return "" rather than Nothing.
         Return ""
         '---------------------------------------------------------------------------
-L0:
+ErrorHandler:
         Common.DealError(Err.Description & "  @  PresenceItem.GetProperty")
         Resume Next
         '---------------------------------------------------------------------------
@@ -359,7 +359,7 @@ L0:
 
     Public Sub SetProperty(ByVal sPropertyName As String, ByVal oValue As Object)
         '---------------------------------------------------------------------------
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         '---------------------------------------------------------------------------
         Select Case UCase(sPropertyName)
             ' The short name and second line start 10 px past the picture. For example, a width of
@@ -380,7 +380,7 @@ L0:
         End Select
         Exit Sub
         '---------------------------------------------------------------------------
-L0:
+ErrorHandler:
         Common.DealError(Err.Description & "  @  PresenceItem.SetProperty")
         Resume Next
         '---------------------------------------------------------------------------
@@ -388,7 +388,7 @@ L0:
 
     Private Sub Presence_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseClick, txtName.MouseClick, txtMessage.MouseClick, txtUserState.MouseClick, txtSecondLine.MouseClick, txtShortName.MouseClick, picState.MouseClick, SecondLine.MouseClick, picDirection.MouseClick, picUserState.MouseClick
         '---------------------------------------------------------------------------
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         '---------------------------------------------------------------------------
         Dim xActions As UCClient.dbPacket
         Dim xAction As UCClient.dbPacket
@@ -415,7 +415,7 @@ L0:
 
         Exit Sub
         '---------------------------------------------------------------------------
-L0:
+ErrorHandler:
         Common.DealError(Err.Description & "  @  PresenceItem.Presence_MouseClick")
         Resume Next
         '---------------------------------------------------------------------------
@@ -423,7 +423,7 @@ L0:
 
     Private Sub Presence_MouseEnter(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.MouseEnter, txtName.MouseEnter, txtMessage.MouseEnter, txtUserState.MouseEnter, txtSecondLine.MouseEnter, txtShortName.MouseEnter, picState.MouseEnter, SecondLine.MouseEnter, picDirection.MouseEnter, picUserState.MouseEnter
         '---------------------------------------------------------------------------
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         '---------------------------------------------------------------------------
 
         If Me.BackColor <> Color.FromKnownColor(KnownColor.Highlight) Then
@@ -438,7 +438,7 @@ L0:
 
         Exit Sub
         '---------------------------------------------------------------------------
-L0:
+ErrorHandler:
         Common.DealError(Err.Description & "  @  PresenceItem.Presence_MouseEnter")
         Resume Next
         '---------------------------------------------------------------------------
@@ -446,7 +446,7 @@ L0:
 
     Private Sub Presence_MouseLeave(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.MouseLeave, txtName.MouseLeave, txtMessage.MouseLeave, txtUserState.MouseLeave, txtSecondLine.MouseLeave, txtShortName.MouseLeave, SecondLine.MouseLeave, picState.MouseLeave, picDirection.MouseLeave, picUserState.MouseLeave
         '---------------------------------------------------------------------------
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         '---------------------------------------------------------------------------
 
         Me.BackColor = m_BackColor
@@ -455,7 +455,7 @@ L0:
 
         Exit Sub
         '---------------------------------------------------------------------------
-L0:
+ErrorHandler:
         Common.DealError(Err.Description & "  @  PresenceItem.Presence_MouseLeave")
         Resume Next
         '---------------------------------------------------------------------------
@@ -468,7 +468,7 @@ L0:
     ''' </summary>
     Sub RingTimer_Tick(ByVal Quarter As Integer)
         '---------------------------------------------------------------------------
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         '---------------------------------------------------------------------------
 
         ' The timer ticks on a pool thread; the picture is changed on the UI thread.
@@ -498,7 +498,7 @@ L0:
         End If
         Exit Sub
         '---------------------------------------------------------------------------
-L0:
+ErrorHandler:
         Common.DealError(Err.Description & "  @  PresenceItem.RingTimer_Tick")
         Resume Next
         '---------------------------------------------------------------------------
@@ -509,12 +509,12 @@ L0:
     ''' </summary>
     Private Sub m_Menu_ItemClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.ToolStripItemClickedEventArgs) Handles m_Menu.ItemClicked
         '---------------------------------------------------------------------------
-        On Error GoTo L0
+        On Error GoTo ErrorHandler
         '---------------------------------------------------------------------------
         RaiseEvent DoAction(e.ClickedItem.Tag, Nothing)
         Exit Sub
         '---------------------------------------------------------------------------
-L0:
+ErrorHandler:
         Common.DealError(Err.Description & "  @  PresenceItem.m_Menu_ItemClicked")
         Resume Next
         '---------------------------------------------------------------------------

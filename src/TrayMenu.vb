@@ -42,14 +42,14 @@ Public Class TrayMenu
     End Sub
 
     Public Sub Initialize(ByVal sCaption As String, ByVal xMenu As UCClient.dbPacket)
-        ' Error pattern used throughout: an error jumps to L0 and is reported through DealError.
+        ' Error pattern used throughout: an error jumps to ErrorHandler and is reported through DealError.
         ' Resume Next then carries on with the statement after the one that failed.
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  TrayMenu.ShowTray")
         Resume Next
-L1:
+StartProcedure:
 
         Dim tsmItem As ToolStripItem = Nothing
         Dim tsmRecent As ToolStripMenuItem = Nothing
@@ -160,12 +160,12 @@ L1:
     End Sub
 
     Private Sub mnuMakeCall_Click(ByVal sender As Object, ByVal e As System.EventArgs)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  TrayMenu.mnuMakeCall_Click")
         Resume Next
-L1:
+StartProcedure:
         ' Selecting all text lets typing replace the placeholder.
         sender.Select(0, Len(sender.Text))
     End Sub
@@ -176,23 +176,23 @@ L1:
     End Sub
 
     Private Sub mnuMakeCall_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  TrayMenu.mnuMakeCall_Enter")
         Resume Next
-L1:
+StartProcedure:
         sender.TextBox.ForeColor = Color.Black
         sender.TextBox.Font = New Font("Segoe UI", 9)
     End Sub
 
     Private Sub mnuMakeCall_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  TrayMenu.mnuMakeCall_KeyPress")
         Resume Next
-L1:
+StartProcedure:
         ' Enter (13) dials whatever is in the box and closes the menu. The item's menu packet goes
         ' with the action.
         If e.KeyChar = vbCr Then
@@ -202,24 +202,24 @@ L1:
     End Sub
 
     Private Sub mnuMakeCall_LostFocus(ByVal sender As Object, ByVal e As System.EventArgs)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  TrayMenu.mnuMakeCall_Enter")
         Resume Next
-L1:
+StartProcedure:
         sender.TextBox.ForeColor = Color.DarkGray
         sender.TextBox.Text = QT("(Enter number to dial)")
         sender.TextBox.Font = New Font("Segoe UI", 9, FontStyle.Italic)
     End Sub
 
     Private Sub TrayItem_Click(ByVal sender As Object, ByVal e As System.EventArgs)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  TrayMenu.TrayItem_Click")
         Resume Next
-L1:
+StartProcedure:
 
         Dim xField As dbPacket = sender.tag
         RaiseAction(xField.Value("Action"), xField)
@@ -227,12 +227,12 @@ L1:
 
     Public Sub Initialize(ByVal sCaption As String, ByVal xMenu As dbPacket, ByVal Device As UCClient.Interfaces.IDevice)
         'For use within QuickDial
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  TrayMenu.ShowTray2")
         Resume Next
-L1:
+StartProcedure:
 
         ' The ring timer is attached only once per instance, however often this is called.
         If m_TrayActive = False Then
@@ -248,12 +248,12 @@ L1:
 
     Public Sub ShowTrayIcon(ByVal sState As String)
         'For use within QuickDial
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & " @ UiSession.ShowTrayIcon")
         Resume Next
-L1:
+StartProcedure:
 
         If Not TrayIcon.Icon Is Nothing Then
             Win32.DestroyIcon(TrayIcon.Icon.Handle)
@@ -288,12 +288,12 @@ L1:
 
     Private Sub RingTimer_Tick(ByVal Quarter As Integer)
         'For use within QuickDial
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  TrayMenu.RingTimer_Tick")
         Resume Next
-L1:
+StartProcedure:
 
         If Not TrayIcon.Icon Is Nothing AndAlso ((m_State = "RINGING" AndAlso Quarter Mod 2 = 0) OrElse m_State = "HELD") Then
             Win32.DestroyIcon(TrayIcon.Icon.Handle)
@@ -325,12 +325,12 @@ L1:
 
     Private Sub TrayIcon_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles TrayIcon.MouseClick
         'For use within QuickDial
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  TrayMenu.TrayIcon_Click")
         Resume Next
-L1:
+StartProcedure:
         ' The right button opens the menu, which is no click on the icon.
         If CType(e, MouseEventArgs).Button <> MouseButtons.Left Then Exit Sub
 
@@ -339,24 +339,24 @@ L1:
 
     Private Sub TrayIcon_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles TrayIcon.DoubleClick
         'For use within QuickDial
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  TrayMenu.TrayIcon_DoubleClick")
         Resume Next
-L1:
+StartProcedure:
 
         RaiseAction("DoubleClick", New dbPacket)
     End Sub
 
     Private Sub TrayIcon_BalloonTipClicked(ByVal sender As Object, ByVal e As System.EventArgs) Handles TrayIcon.BalloonTipClicked
         'MUST be within Quickdial
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & " @ modInterface.TrayIcon_BalloonTipClicked")
         Resume Next
-L1:
+StartProcedure:
 
         If Len(TrayIcon.Tag) > 0 Then
             ' A tag "Dial(<n>)" sends <n> to MakeCall through gDevice. Any other tag is raised as
@@ -372,12 +372,12 @@ L1:
     End Sub
 
     Private Sub TrayIcon_BalloonTipClosed(ByVal sender As Object, ByVal e As System.EventArgs) Handles TrayIcon.BalloonTipClosed
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & " @ modInterface.TrayIcon_BalloonTipClosed")
         Resume Next
-L1:
+StartProcedure:
 
         ' Appending a space lets an unset Tag be tested without error. A closed hint stores "1"
         ' under User\Hint\<name>, which ShowHint reads.
@@ -391,12 +391,12 @@ L1:
     End Sub
 
     Private Sub m_Device_DeviceEvent(ByVal Packet As UCClient.dbPacket) Handles m_Device.DeviceEvent
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  TrayMenu.m_Device_DeviceEvent")
         Resume Next
-L1:
+StartProcedure:
 
         Select Case UCase(Packet.Value("Event"))
             Case "CONNECTIONUPDATE"
@@ -466,12 +466,12 @@ L1:
     End Sub
 
     Public Sub SetUserState(ByVal sUserState As String)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  TrayMenu.SetUserState")
         Resume Next
-L1:
+StartProcedure:
         ' Menu items are changed on the parent form's thread, so calls from other threads are
         ' queued there.
         If Not Me.ParentForm Is Nothing AndAlso Me.ParentForm.InvokeRequired Then
@@ -488,12 +488,12 @@ L1:
     End Sub
 
     Private Sub RecentCheck(ByVal xConnPacket As UCClient.dbPacket)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  TrayMenu.RecentCheck")
         Resume Next
-L1:
+StartProcedure:
 
         Dim xContact As UCClient.dbPacket = Nothing
         Dim xRecent As UCClient.dbPacket = New dbPacket("Recent")
@@ -546,24 +546,24 @@ L1:
     End Sub
 
     Public Sub ClearRecent()
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  TrayMenu.RecentClear")
         Resume Next
-L1:
+StartProcedure:
 
         m_xRecent = New dbPacket("Recent")
         My.Computer.FileSystem.WriteAllText(m_RecentFile, m_xRecent.OuterXml, False)
     End Sub
 
     Private Sub TrayMenu_Disposed() Handles Me.Disposed
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & " @ TrayMenu.UiSession_Disposed")
         Resume Next
-L1:
+StartProcedure:
 
         ' Only the three-argument Initialize sets m_TrayActive.
         If m_TrayActive Then
@@ -579,12 +579,12 @@ L1:
     Public Sub UpdatePreview(ByVal sId As String, ByVal sEntityType As String, ByVal Packet As UCClient.dbPacket)
         ' Handle Trayicon Popup windows
         Dim nSlot As Integer
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  TrayMenu.UpdatePreview")
         Resume Next
-L1:
+StartProcedure:
 
         ' Invoke waits until the preview is created or updated on the control's thread, so the
         ' caller blocks meanwhile.
@@ -679,12 +679,12 @@ L1:
     Public Event DoAction(ByVal sAction As String, ByVal xValues As UCClient.dbPacket)
 
     Friend Sub RaiseAction(ByVal sCommand As String, ByVal xValues As UCClient.dbPacket)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  TrayMenu.RaiseAction")
         Resume Next
-L1:
+StartProcedure:
         ' Commands run on the parent form's thread, and BeginInvoke returns at once. Without a
         ' parent form the command runs on the calling thread.
         If Not Me.ParentForm Is Nothing AndAlso Me.ParentForm.InvokeRequired Then
@@ -801,12 +801,12 @@ L1:
     Private Delegate Sub Delegate_UpdatePreview(ByVal sId As String, ByVal sEntityType As String, ByVal Packet As UCClient.dbPacket)
 
     Public Sub RemovePreview(ByVal sId As String)
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  TrayMenu.RemovePreview")
         Resume Next
-L1:
+StartProcedure:
 
         ' Unlike UpdatePreview, removal is queued with BeginInvoke and returns at once.
         If Me.InvokeRequired Then
@@ -832,12 +832,12 @@ L1:
     Public Delegate Sub Delegate_SetUserState(ByVal sUserState As String)
 
     Private Sub mnuTray_Opening(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles mnuTray.Opening
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & " @ TrayMenu.mnuTray_Opening")
         Resume Next
-L1:
+StartProcedure:
 
         Dim nCount As Integer
         Dim tsmItem As ToolStripItem
@@ -879,12 +879,12 @@ L1:
     End Sub
 
     Public Function ShowHint(ByVal sHint As String, ByVal sText As String) As Boolean
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & " @ modInterface.TrayHint")
         Resume Next
-L1:
+StartProcedure:
 
         ' An empty hint name always shows. A named hint shows only while its stored setting is
         ' false. The "#" tag lets BalloonTipClosed record it.
@@ -901,12 +901,12 @@ L1:
 
     Friend Sub MuteSound(ByVal bMute As Boolean)
         'MUST be within Quickdial
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & " @ basInterface.MuteSound")
         Resume Next
-L1:
+StartProcedure:
 
         Dim nWaveVol As Integer = 0
         ' -2 means no volume has been saved yet, and unmuting then leaves the volume as it is.
@@ -945,12 +945,12 @@ L1:
 
     Public Sub DisplaySessionOrPowerChanged(ByVal sender As Object, ByVal e As EventArgs)
         'Responds to SessionSwitch event, triggered by SwitchUser, LockWorkstation, WindowsKey^L, etc
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  FenviLor.DisplaySessionOrPowerChanged")
         Resume Next
-L1:
+StartProcedure:
 
         Dim nCount As Integer
 
@@ -966,12 +966,12 @@ L1:
     End Sub
 
     Private Sub TrayIcon_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles TrayIcon.MouseMove
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         DealError(Err.Description & "  @  FenviLor.TrayIcon_MouseMove")
         Resume Next
-L1:
+StartProcedure:
 
         Static LastMessage As Date
 

@@ -38,14 +38,14 @@ Friend Class frmPreview
         'Inputs:        n/a
         'Outputs:       n/a
         '------------------------------------------------------------
-        On Error GoTo L0
-        ' Any runtime error jumps to L0 and is logged. Resume Next then carries on at the
+        On Error GoTo ErrorHandler
+        ' Any runtime error jumps to ErrorHandler and is logged. Resume Next then carries on at the
         ' following statement, so one failed step does not stop the rest.
-        GoTo L1
-L0:
+        GoTo StartProcedure
+ErrorHandler:
         Common.DealError(Err.Description & " @ frmPreview.Initialize")
         Resume Next
-L1:
+StartProcedure:
 
         ' BeginInvoke queues the call on the UI thread and returns at once, so callers on other
         ' threads do not wait for the work.
@@ -82,12 +82,12 @@ L1:
         '               xValues         The values of this entity type
         'Outputs:       n/a
         '------------------------------------------------------------
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         Common.DealError(Err.Description & " @ PreviewPanel.Render")
         Resume Next
-L1:
+StartProcedure:
 
         If Me.InvokeRequired Then Me.BeginInvoke(New Delegate_Render(AddressOf Render), New Object() {sEntityType, xValues}) : Exit Sub
 
@@ -328,12 +328,12 @@ L1:
         'Inputs:        n/a
         'Outputs:       n/a
         '------------------------------------------------------------
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         Common.DealError(Err.Description & " @ PreviewPanel.Caption_MouseDown")
         Resume Next
-L1:
+StartProcedure:
         ' Releasing capture and sending a caption hit lets Windows drag the borderless form as if
         ' by its title bar.
         Win32.ReleaseCapture()
@@ -348,12 +348,12 @@ L1:
         'Inputs:        n/a
         'Outputs:       n/a
         '------------------------------------------------------------
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         Common.DealError(Err.Description & "  @  PreviewPanel.DoAction")
         Resume Next
-L1:
+StartProcedure:
         Panel.BackgroundImage = libBranding.GetBrandingImage("BannerM")
         Caption.ForeColor = libBranding.GetBrandingColor("BannerForecolor", Color.White)
 
@@ -377,12 +377,12 @@ L1:
         'Inputs:        n/a
         'Outputs:       n/a
         '------------------------------------------------------------
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         Common.DealError(Err.Description & " @ PreviewPanel.FadeTimer_Tick")
         Resume Next
-L1:
+StartProcedure:
         ' After the first long delay the timer ticks every 200 ms, taking 0.05 off each time. From
         ' 0.8 that is about 16 ticks, roughly 3.2 seconds, before the form closes.
         SetTimer(200)
@@ -404,12 +404,12 @@ L1:
         'Inputs:        n/a
         'Outputs:       n/a
         '------------------------------------------------------------
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         Common.DealError(Err.Description & " @ PreviewPanel.SetTimer")
         Resume Next
-L1:
+StartProcedure:
         SetTimer(iDuration, True)
     End Sub
 
@@ -420,12 +420,12 @@ L1:
         'Inputs:        n/a
         'Outputs:       n/a
         '------------------------------------------------------------
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         Common.DealError(Err.Description & " @ PreviewPanel.SetTimer")
         Resume Next
-L1:
+StartProcedure:
         ' Zero means use the User\FadeTimer setting (default 5000 ms) and lift the fade level to
         ' at least 80%, which is what revives a fading preview.
         If iDuration = 0 Then
@@ -453,12 +453,12 @@ L1:
         'Inputs:        n/a
         'Outputs:       n/a
         '------------------------------------------------------------
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         Common.DealError(Err.Description & " @ PreviewPanel.ForceClose")
         Resume Next
-L1:
+StartProcedure:
         If Me.InvokeRequired Then Me.BeginInvoke(New Delegate_ForceClose(AddressOf ForceClose)) : Exit Sub
         Me.Close()
     End Sub
@@ -470,12 +470,12 @@ L1:
         'Inputs:        n/a
         'Outputs:       n/a
         '------------------------------------------------------------
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         Common.DealError(Err.Description & " @ PreviewPanel.picClose_Click")
         Resume Next
-L1:
+StartProcedure:
         ' Me.Tag identifies this preview to the tray when removing it.
         oTrayMenu.RaiseAction(sender.tag, Nothing)
         oTrayMenu.RemovePreview(Me.Tag)
@@ -491,12 +491,12 @@ L1:
         'Inputs:        n/a
         'Outputs:       n/a
         '------------------------------------------------------------
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         Common.DealError(Err.Description & " @ PreviewPanel.btnActions_Click")
         Resume Next
-L1:
+StartProcedure:
         ' Every button passes the contact or message packet. Only message previews are removed
         ' afterwards; call previews stay open.
         oTrayMenu.RaiseAction(sender.tag, m_xContact)
@@ -510,12 +510,12 @@ L1:
         'Inputs:        n/a
         'Outputs:       n/a
         '------------------------------------------------------------
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         Common.DealError(Err.Description & " @ PreviewPanel.calContactName_Click")
         Resume Next
-L1:
+StartProcedure:
         ' The Tag is set only when a call is rendered, so clicks before that do nothing.
         If Len(calContactName.Tag) = 0 Then Exit Sub
         oTrayMenu.RaiseAction(calContactName.Tag, m_xContact)
@@ -529,12 +529,12 @@ L1:
         'Inputs:        n/a
         'Outputs:       n/a
         '------------------------------------------------------------
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         Common.DealError(Err.Description & " @ PreviewPanel.frmPreview_MouseMove")
         Resume Next
-L1:
+StartProcedure:
         If Not m_Opacity = 1 Then
             m_Opacity = 1
             Me.Opacity = m_Opacity
@@ -552,12 +552,12 @@ L1:
         'Inputs:        n/a
         'Outputs:       n/a
         '------------------------------------------------------------
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         Common.DealError(Err.Description & " @ PreviewPanel.pnlCall_Click")
         Resume Next
-L1:
+StartProcedure:
         oTrayMenu.RaiseAction(pnlCall.Tag, m_xContact)
     End Sub
 
@@ -570,12 +570,12 @@ L1:
         'Inputs:        n/a
         'Outputs:       n/a
         '------------------------------------------------------------
-        On Error GoTo L0
-        GoTo L1
-L0:
+        On Error GoTo ErrorHandler
+        GoTo StartProcedure
+ErrorHandler:
         Common.DealError(Err.Description & " @ PreviewPanel.pnlMessage_Click")
         Resume Next
-L1:
+StartProcedure:
         ' Message2 clicks come here too and use Message.Tag. Empty parts are skipped.
         For Each sFrom As String In CStr(Message.Tag).Split(";"c)
             If Len(sFrom) > 0 Then oTrayMenu.RaiseAction(sFrom, Nothing)
@@ -592,12 +592,12 @@ L1:
             'Inputs:        n/a
             'Outputs:       n/a
             '------------------------------------------------------------
-            On Error GoTo L0
-            GoTo L1
-L0:
+            On Error GoTo ErrorHandler
+            GoTo StartProcedure
+ErrorHandler:
             Common.DealError(Err.Description & " @ frmPhone.CreateParams")
             Resume Next
-L1:
+StartProcedure:
 
             Dim cParams As CreateParams = MyBase.CreateParams
 
