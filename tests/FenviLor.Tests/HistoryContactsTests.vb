@@ -302,8 +302,9 @@ Public Class HistoryContactsTests
     Assert.True(gSession.dbSet("CONNECTIONHISTORY", New dbFilter("Id=H14N"), xValues, New dbOptions("CanCreate")).Success)
 
     ' The presence list's History action on ben's row.
-    Common.RunAction("OtherHistory(,Name=Ben Carter)", New dbPacket("Peer", "Filter\UserId=2"))
+    Common.RunAction("OtherHistory(,Name=Carter, Ben)", New dbPacket("Peer", "Filter\UserId=2"))
     Dim h As CallHistory = WindowOf(Of CallHistory)(m_Forms)
+    Assert.Equal(QT("Call history") & ": Carter, Ben", h.FindForm().Text)
     Assert.True(WaitFor(Function() FindCall(h, "H14INT") >= 0))
     Assert.True(FindCall(h, "1001") < 0)
     ' Ben called 203: the other party is the called one.

@@ -320,6 +320,10 @@ Public Class TrayTests
       Dim xResult As UCClient.dbResult = gSession.dbGet("COMPANY", New dbFilter("DisplayName", "Newcontact Person"))
       Assert.True(xResult.Success AndAlso xResult.FirstEntity IsNot Nothing, "no contact created")
       Assert.Equal("01632960107", CStr(xResult.FirstEntity.Value("Telephone\Work")))
+      ' The call history's New contact: the name runs on past its comma.
+      Common.DeviceAction("DeviceAction(Action=CreateContact,Tel=01632961301,Name=Okafor, Tunde)")
+      xResult = gSession.dbGet("COMPANY", New dbFilter("Telephone\Work", "01632961301"))
+      Assert.Equal("Okafor, Tunde", CStr(xResult.FirstEntity?.Value("DisplayName")))
     Finally
       HangupAll()
     End Try
