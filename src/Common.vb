@@ -653,15 +653,17 @@ eTrap:
     Return Guid.NewGuid().ToString(If(bBraces, "B", "D"))
   End Function
 
-  ''' <summary>Splits an action's arguments at a comma that begins the next Name= argument only,
-  ''' so a value may hold commas ("Name=Okafor, Tunde").</summary>
-  Private Const ArgumentSeparator As String = ",(?=\s*[\w\\]+=)"
+  ''' <summary>The arguments between an action's brackets, split only at a comma that begins the
+  ''' next Name= argument, so a value may hold commas ("Name=Okafor, Tunde").</summary>
+  Private Function ActionArguments(ByVal sAction As String) As String()
+    Dim sArgs As String = Mid(sAction & "", InStr(sAction & "", "(") + 1)
+    If Right(sArgs, 1) = ")" Then sArgs = Left(sArgs, Len(sArgs) - 1)
+    Return System.Text.RegularExpressions.Regex.Split(sArgs, ",(?=\s*[\w\\]+=)")
+  End Function
 
   ''' <summary>The value of Name= in an action such as "Dial(Destination=123)" ("" if none).</summary>
   Public Function GetParam(ByVal sCommand As String, ByVal sName As String) As String
-    Dim sArgs As String = Mid(sCommand & "", InStr(sCommand & "", "(") + 1)
-    If Right(sArgs, 1) = ")" Then sArgs = Left(sArgs, Len(sArgs) - 1)
-    For Each sArg As String In System.Text.RegularExpressions.Regex.Split(sArgs, ArgumentSeparator)
+    For Each sArg As String In ActionArguments(sCommand)
       Dim iEq As Integer = InStr(sArg, "=")
       If iEq > 0 AndAlso String.Equals(Trim(Left(sArg, iEq - 1)), sName, StringComparison.OrdinalIgnoreCase) Then Return Mid(sArg, iEq + 1)
     Next
@@ -842,9 +844,7 @@ eTrap:
   Public Sub DeviceAction(ByVal sAction As String)
     On Error GoTo eTrap
     Dim xValues As New UCClient.dbPacket("Values")
-    Dim sArgs As String = Mid(sAction & "", InStr(sAction & "", "(") + 1)
-    If Right(sArgs, 1) = ")" Then sArgs = Left(sArgs, Len(sArgs) - 1)
-    For Each sArg As String In System.Text.RegularExpressions.Regex.Split(sArgs, ArgumentSeparator)
+    For Each sArg As String In ActionArguments(sAction)
       If InStr(sArg, "=") > 1 Then xValues.Value(Trim(Left(sArg, InStr(sArg, "=") - 1))) = Mid(sArg, InStr(sArg, "=") + 1)
     Next
     gTrayMenu.RaiseAction(sAction, xValues)
